@@ -1,0 +1,19 @@
+#!/usr/bin/env bash
+# Builds the native stand-ins and both programs into out/, then runs all tests under Mono and Xvfb.
+set -euo pipefail
+cd "$(dirname "$0")"
+root=$PWD
+export MONO_IOMAP=all LD_LIBRARY_PATH="$root/stubs/lib" PATH="$root/stubs/bin:$PATH"
+make -s -C stubs
+build() { dotnet build "$1" -c Release -o "out/$2" -nologo -v q -clp:ErrorsOnly; cp stubs/lib/*.so "out/$2/"; }
+build src/App.vbproj ZALBEREX
+build src/DVD_Protection/DVD_Protection.csproj DVD_Protection
+runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/*/tools/net472/xunit.console.exe | tail -1)
+status=0
+for t in tests/*/; do
+  name=$(basename "$t")
+  [ -n "$(ls "$t"*proj 2>/dev/null)" ] || continue
+  build "$t" "$name"
+  xvfb-run -a mono "$runner" "out/$name/$name.dll" -noshadow -xml "out/$name.xml" || status=1
+done
+exit $status
