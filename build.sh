@@ -8,12 +8,16 @@ make -s -C stubs
 build() { dotnet build "$1" -c Release -o "out/$2" -nologo -v q -clp:ErrorsOnly; cp stubs/lib/*.so "out/$2/"; }
 build src/App.vbproj ZALBEREX
 build src/DVD_Protection/DVD_Protection.csproj DVD_Protection
-runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/*/tools/net472/xunit.console.exe | tail -1)
-status=0
+status=0; passed=0; failed=0
 for t in tests/*/; do
   name=$(basename "$t")
   [ -n "$(ls "$t"*proj 2>/dev/null)" ] || continue
   build "$t" "$name"
+  runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/*/tools/net472/xunit.console.exe | tail -1)
+  rm -f "out/$name.xml"
   xvfb-run -a mono "$runner" "out/$name/$name.dll" -noshadow -xml "out/$name.xml" || status=1
+  count() { grep -o " $1=\"[0-9]*\"" "out/$name.xml" 2>/dev/null | head -1 | tr -dc 0-9; }
+  passed=$((passed + $(count passed || true) + 0)); failed=$((failed + $(count failed || true) + 0))
 done
+echo "$passed passed, $failed failed"
 exit $status
