@@ -2,11 +2,14 @@ namespace FileSystem
 {
     /// <summary>
     /// Each library owns a band: ISO 101-106, DVD 111-129 with abort at 199, Blu-ray 201-222 with
-    /// abort at 299. ERR_OK is the only zero value. New codes belong inside their library's band,
+    /// abort at 299. ERR_OK (also named ERROR_SUCCESS and NoError) is the only zero value. New codes belong inside their library's band,
     /// below its abort code.
     /// </summary>
     public enum ErrorCode
     {
+        // Form1's other names for success; declared first, so that Mono prints a zero as ERR_OK
+        NoError = ERR_OK,
+        ERROR_SUCCESS = ERR_OK,
         ERR_OK = 0,
         // Error Code reserve for ISO Library
         ERR_ISO_READ_STREAM_FAIL = 101,

@@ -134,8 +134,8 @@ namespace FileSystem
                 }
                 // Both positions are rebuilt on every pass, because the source and output extents
                 // may split at different places.
-                myInStream.Position = (long)(file1.allocations[idx_file1].start + ISOStart) * UDF_SEC_SIZE + (long)offset_file1;
-                myOutStream.Position = (long)(file2.allocations[idx_file2].start + lenHeader) * UDF_SEC_SIZE + (long)offset_file2;
+                myInStream.Position = (long)(file1.allocations[idx_file1].start + ISOStart) * (long)UDF_SEC_SIZE + (long)offset_file1;
+                myOutStream.Position = (long)(file2.allocations[idx_file2].start + lenHeader) * (long)UDF_SEC_SIZE + (long)offset_file2;
                 if (file1.isExtended)
                 {
                     myOutStream.Position += (long)file1.lenDataOffset;
@@ -159,14 +159,14 @@ namespace FileSystem
                 // number of sectors.
                 if (!myForm.Read_Stream(myInStream, buf1, 0, (int)((read + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE * UDF_SEC_SIZE)))
                 {
-                    log("讀取原始檔案時發生錯誤 {0}, LSN {1}", new object[] { file1.strName, myInStream.Position / UDF_SEC_SIZE });
+                    log("讀取原始檔案時發生錯誤 {0}, LSN {1}", new object[] { file1.strName, myInStream.Position / (long)UDF_SEC_SIZE });
                     logReadErrorFile(file1.strName, false);
                     return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
                 }
 
                 if (!myForm.Read_DStream(myOutStream, buf2, 0, (int)((read + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE * UDF_SEC_SIZE)))
                 {
-                    log("讀取輸出檔案時發生錯誤 {0}, LSN {1}", new object[] { file2.strName, myOutStream.Position / UDF_SEC_SIZE });
+                    log("讀取輸出檔案時發生錯誤 {0}, LSN {1}", new object[] { file2.strName, myOutStream.Position / (long)UDF_SEC_SIZE });
                     logReadErrorFile(file2.strName, true);
                     return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
                 }
@@ -493,7 +493,7 @@ namespace FileSystem
         
         /// <summary>
         /// Marks the disc as DVD-Video only when VIDEO_TS and AUDIO_TS exist and every VIDEO_TS.VOB
-        /// has at least one VTS_01_0.ENC with the same 6-character parent prefix. The lists
+        /// has at least one VTS_01_0.IFO with the same 6-character parent prefix. The lists
         /// returned by findNode are sorted in place.
         /// </summary>
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
@@ -505,7 +505,7 @@ namespace FileSystem
                 return;
             }
             var list_vob = findNode("VIDEO_TS.VOB");
-            var list_enc = findNode("VTS_01_0.ENC");
+            var list_enc = findNode("VTS_01_0.IFO");
             List<UDF_NODE> list_vob_filtered = list_vob;
             list_vob_filtered.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
             {
@@ -535,10 +535,10 @@ namespace FileSystem
             int j = 0;
             int cnt = 0;
             // Both lists are walked in parent-name order. Each VOB entry must match one or more
-            // ENC entries in a row, or detection stops with isDVDVIDEO false.
+            // IFO entries in a row, or detection stops with isDVDVIDEO false.
             while (i < list_vob_filtered.Count)
             {
-                if (j < list_enc_filtered.Count && list_enc_filtered[j].strName.Substring(0, 6).ToUpper() == list_vob_filtered[i].strName.Substring(0, 6).ToUpper())
+                if (j < list_enc_filtered.Count && list_enc_filtered[j].parent.strName.Substring(0, 6).ToUpper() == list_vob_filtered[i].parent.strName.Substring(0, 6).ToUpper())
                 {
                     cnt++;
                     j++;
@@ -595,7 +595,7 @@ namespace FileSystem
         /// <summary>
         /// For each protected title set, adds numDummy decoy VOB, BUP and menu entries. The entries
         /// reuse the real file's ICB, length and allocations. Numbering starts after the highest
-        /// existing two-digit number in the first VIDEO_TS.VOB node name, after the sort. With
+        /// existing two-digit number in the VTS_nn_0.IFO names, the last after the sort. With
         /// SwapProtectVTS, the real set may first be renamed to a random number in the decoy range,
         /// and the pair is recorded in SwapVTSList.
         /// </summary>
@@ -607,7 +607,7 @@ namespace FileSystem
             {
                 return;
             }
-            List<UDF_NODE> nodes_vmg = findNode("VIDEO_TS/VIDEO_TS.VOB");
+            List<UDF_NODE> nodes_vmg = findNode("VIDEO_TS/VTS_*_0.IFO");
             List<UDF_NODE> nodes_vmg_vmg = nodes_vmg;
             nodes_vmg_vmg.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
             {
