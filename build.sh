@@ -15,7 +15,7 @@ for t in tests/*/; do
   build "$t" "$name"
   runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/*/tools/net472/xunit.console.exe | tail -1)
   rm -f "out/$name.xml"
-  xvfb-run -a mono "$runner" "out/$name/$name.dll" -noshadow -xml "out/$name.xml" || status=1
+  xvfb-run -a mono "$runner" "out/$name/$name.dll" -noshadow -parallel none -xml "out/$name.xml" || status=1
   count() { grep -o " $1=\"[0-9]*\"" "out/$name.xml" 2>/dev/null | head -1 | tr -dc 0-9; }
   passed=$((passed + $(count passed || true) + 0)); failed=$((failed + $(count failed || true) + 0))
 done

@@ -931,7 +931,7 @@ Public Class frmMain
         Dim appPath As String
 
         appPath = System.AppDomain.CurrentDomain.BaseDirectory.ToString
-        Dim aHandle As Integer = Me.ActiveForm.Handle.ToInt32
+        Dim aHandle As Integer = Me.Handle.ToInt32
         Dim ret As Object
         ret = HtmlHelp(aHandle, TrailingSlash(appPath) + "CopyLock.chm", 0, 0)
         'ignore the html help return value.

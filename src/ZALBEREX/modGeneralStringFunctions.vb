@@ -119,7 +119,7 @@ Module modGeneralStringFunctions
 	''' </summary>
 	Public Function RemoveBracketedText(ByVal str As String) As String
 		Dim oldstr As String
-		Dim startb As Long
+		Dim startb As Integer
 		Dim endb As Long
 		Dim c As String
 		
