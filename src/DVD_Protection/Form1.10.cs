@@ -592,7 +592,7 @@ namespace DVD_Protection
             {
                 if (mod.ModuleName != moduleName)
                     continue;
-                FreeLibrary(mod.BaseAddress);
+                createDongle.NativeMethods.FreeLibrary(mod.BaseAddress);
             }
         }
 

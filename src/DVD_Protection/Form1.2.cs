@@ -12,6 +12,7 @@ using System.Runtime.CompilerServices;
 using System.Security.Cryptography;
 using createDongle;
 using FileSystem;
+using E_ISO_FORMAT = DVD_Protection.ISOType.Format;
 
 namespace DVD_Protection
 {

@@ -198,7 +198,7 @@ namespace DVD_Protection
                     browseDestinationToolStripMenuItem.Enabled = false;
                     sIsoPos = dlg1.SelectedPath;
                     // Strips the trailing backslash so the device path below becomes "\\.\X:" and
-                    // the root comparison can add it back.
+                    // the selection compares with the drive's name, which is the root.
                     if (sIsoPos.EndsWith("\\")) sIsoPos = sIsoPos.Remove(sIsoPos.Length - 1);
 
                     // The selection must be an optical drive, its root folder, and ready. Each
@@ -213,7 +213,7 @@ namespace DVD_Protection
                         sourceLabel.Text = LanguageString.Source_Disc + resourceManager.GetString("lbNotChoose");
                         sourceSizeLabel.Text = "";
                     }
-                    else if (new System.IO.DirectoryInfo(sIsoPos).Root.ToString() != sIsoPos + "\\")
+                    else if (new DriveInfo(sIsoPos).Name.TrimEnd('\\') != sIsoPos)
                     {
                         
                         MessageBox.Show(

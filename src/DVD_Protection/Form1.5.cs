@@ -1,5 +1,4 @@
 using System;
-using ePubXF;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;

@@ -8,7 +8,7 @@ using System.Management;
 using System.Security.Permissions;
 using System.Resources;
 using System.Security.Cryptography;
-using DVD_Protection.FileSystem;
+using FileSystem;
 
 namespace DVD_Protection
 {

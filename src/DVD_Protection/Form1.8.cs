@@ -15,7 +15,6 @@ using System.Security.Permissions;
 using Microsoft.Win32;
 using System.Security.Principal;
 
-using OpenCopyProtection;
 using FileSystem;
 using DiskManagement;
 
@@ -189,8 +188,8 @@ namespace DVD_Protection {
         [MethodImpl(MethodImplOptions.NoInlining)]
         private void AddRemoveUSBHandler() {
             ManagementScope objScope = new ManagementScope(Support.StringTable.eh1msj65w(27280));
-            objScope.Options.EnablePrivileges = true;
             try {
+                objScope.Options.EnablePrivileges = true;
                 WqlEventQuery objEventQuery = new WqlEventQuery();
                 objEventQuery.EventClassName = Support.StringTable.eh1msj65w(27304);
                 objEventQuery.WithinInterval = new TimeSpan(0, 0, 3);
@@ -212,8 +211,8 @@ namespace DVD_Protection {
         [MethodImpl(MethodImplOptions.NoInlining)]
         private void AddInsertUSBHandler() {
             ManagementScope objScope = new ManagementScope(Support.StringTable.eh1msj65w(27450));
-            objScope.Options.EnablePrivileges = true;
             try {
+                objScope.Options.EnablePrivileges = true;
                 WqlEventQuery objEventQuery = new WqlEventQuery();
                 objEventQuery.EventClassName = Support.StringTable.eh1msj65w(27474);
                 objEventQuery.WithinInterval = new TimeSpan(0, 0, 3);

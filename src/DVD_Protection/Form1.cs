@@ -50,7 +50,7 @@ namespace DVD_Protection {
                     readSpeed.ReadSpeed = UInt16.MaxValue;
 
                     UInt32 dwBytesReturned1 = 8;
-                    DeviceControl.DeviceIoControl(disk1, 0x24060, &readSpeed, (UInt32)sizeof(DeviceControl._CDROM_SET_SPEED), null, (UInt32)0, &dwBytesReturned1, 0);
+                    DeviceControl.DeviceIoControl(disk1, 0x24060, &readSpeed, (UInt32)sizeof(DeviceControl._CDROM_SET_SPEED), null, (UInt32)0, &dwBytesReturned1, null);
 
                     System.IO.Stream input = new System.IO.FileStream(disk1, System.IO.FileAccess.Read);
                     try {
@@ -518,7 +518,7 @@ namespace DVD_Protection {
             sourceIso = destinationIso = null;
             this.isfromDisc = false;
             sIsoPos = null;
-            this.CloseButton.EnableDisable(this, true);
+            CloseButton.EnableDisable(this, true);
         }
 
         #endregion

@@ -1,0 +1,251 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using Xunit;
+
+namespace DVD_Protection.Tests
+{
+    // The window's jobs, on Form1 as Program makes it and shown (Form1_Load_1 runs). No dongle is
+    // here, so the window opens with its jobs locked; the job tests begin behind that check, at the
+    // code the locked buttons call. The window test classes share one collection, so their message
+    // boxes and settings don't meet.
+    [Collection("Windows")]
+    public class Form1Tests : IDisposable
+    {
+        readonly string dir = Path.Combine(Path.GetTempPath(), "Form1Tests" + Guid.NewGuid().ToString("N"));
+        readonly Form1 form = new Form1();
+        readonly List<string> boxes = new List<string>();
+
+        // Mono's WinForms context posts to the thread that first used it, maybe another test's;
+        // this one posts to the form's thread, where the tests pump, as Windows' own context does.
+        class FormContext : SynchronizationContext
+        {
+            readonly Control control;
+            public FormContext(Control control) { this.control = control; }
+            public override void Post(SendOrPostCallback d, object state) { control.BeginInvoke(d, state); }
+        }
+
+        public Form1Tests()
+        {
+            Directory.CreateDirectory(dir);
+            Answering(() => form.Show(), () => form.Visible && Application.OpenForms.OfType<LoadForm>().Count() == 0);
+            // Every text the program shows reads as its own name (the real ones are hidden).
+            foreach (FieldInfo f in typeof(LanguageString).GetFields(BindingFlags.Public | BindingFlags.Static))
+                f.SetValue(null, f.Name);
+            boxes.Clear();
+        }
+
+        public void Dispose()
+        {
+            form.Dispose();
+            Properties.Settings.Default.Reset();
+            Directory.Delete(dir, true);
+        }
+
+        object Call(string method, params object[] args)
+        {
+            return typeof(Form1).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(form, args);
+        }
+
+        T Get<T>(string field)
+        {
+            return (T)typeof(Form1).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
+        }
+
+        static T Get<T>(object o, string field)
+        {
+            return (T)o.GetType().GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(o);
+        }
+
+        void Set(string field, object value)
+        {
+            typeof(Form1).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).SetValue(form, value);
+        }
+
+        // Runs a job on this thread, then pumps messages until done() holds; each message box that
+        // opens is noted ("caption: text") and closed with OK or Yes, a dialog with its OK button.
+        void Answering(Action job, Func<bool> done = null)
+        {
+            var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += delegate
+            {
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                {
+                    if (f.GetType().Name == "MessageBoxForm")
+                    {
+                        boxes.Add(f.Text + ": " + Get<string>(f, "msgbox_text"));
+                        f.DialogResult = f.Controls.OfType<Button>().Any(b => b.DialogResult == DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
+                    }
+                    else if (f.AcceptButton != null)
+                        f.AcceptButton.PerformClick();
+                }
+            };
+            timer.Start();
+            try
+            {
+                job();
+                for (int i = 0; done != null && !done() && i < 600; i++)
+                {
+                    Application.DoEvents();
+                    Thread.Sleep(50);
+                }
+            }
+            finally { timer.Stop(); timer.Dispose(); }
+        }
+
+        static void be32(byte[] b, int pos, uint value)
+        {
+            b[pos] = (byte)(value >> 24); b[pos + 1] = (byte)(value >> 16); b[pos + 2] = (byte)(value >> 8); b[pos + 3] = (byte)value;
+        }
+
+        // A DVD-Video image of one title set whose title VOB has titleSectors sectors, made by
+        // genisoimage (the VIDEO_TS layout of EngineDvdTests).
+        internal static void MakeDvdImage(string isoPath, int titleSectors = 3)
+        {
+            string root = isoPath + ".d", ts = Path.Combine(root, "VIDEO_TS");
+            Directory.CreateDirectory(ts);
+            Directory.CreateDirectory(Path.Combine(root, "AUDIO_TS"));
+            byte[] vmg = new byte[4096];
+            System.Text.Encoding.ASCII.GetBytes("DVDVIDEO-VMG").CopyTo(vmg, 0);
+            be32(vmg, 0x0C, 4); be32(vmg, 0x1C, 1); vmg[0x3F] = 1; be32(vmg, 0xC0, 2); be32(vmg, 0xC4, 1);
+            vmg[2049] = 1; be32(vmg, 2052, 19); vmg[2056] = 0x3C; vmg[2057] = 1; vmg[2059] = 1; vmg[2062] = 1; vmg[2063] = 1; be32(vmg, 2064, 5);
+            byte[] vts = new byte[2048];
+            System.Text.Encoding.ASCII.GetBytes("DVDVIDEO-VTS").CopyTo(vts, 0);
+            be32(vts, 0x0C, (uint)titleSectors + 2); be32(vts, 0xC0, 1); be32(vts, 0xC4, 2);
+            byte[] title = new byte[titleSectors * 2048];
+            for (int i = 0; i < title.Length; i++)
+                title[i] = (byte)(i * 7 + i / 2048);
+            File.WriteAllBytes(Path.Combine(ts, "VIDEO_TS.IFO"), vmg);
+            File.WriteAllBytes(Path.Combine(ts, "VIDEO_TS.BUP"), vmg);
+            File.WriteAllBytes(Path.Combine(ts, "VIDEO_TS.VOB"), new byte[2048]);
+            File.WriteAllBytes(Path.Combine(ts, "VTS_01_0.IFO"), vts);
+            File.WriteAllBytes(Path.Combine(ts, "VTS_01_0.BUP"), vts);
+            File.WriteAllBytes(Path.Combine(ts, "VTS_01_0.VOB"), new byte[2048]);
+            File.WriteAllBytes(Path.Combine(ts, "VTS_01_1.VOB"), title);
+            Process p = Process.Start(new ProcessStartInfo("genisoimage", "-quiet -dvd-video -udf -V TESTDVD -o \"" + isoPath + "\" \"" + root + "\"") { UseShellExecute = false });
+            p.WaitForExit();
+            Directory.Delete(root, true);
+            Assert.Equal(0, p.ExitCode);
+        }
+
+        // Browse source with the path its dialog gives, and the destination its dialog gives.
+        string BrowseDvd(int titleSectors)
+        {
+            string image = Path.Combine(dir, "movie.iso");
+            MakeDvdImage(image, titleSectors);
+            Answering(() => Call("browseSource", image, ""));
+            Set("dIsoPos", Path.Combine(dir, "movie_out.iso"));
+            SynchronizationContext.SetSynchronizationContext(new FormContext(form));
+            return image;
+        }
+
+        [Fact]
+        public void WindowOpensWithItsControlsAndNoDongleLocksTheJobs()
+        {
+            Assert.True(form.Visible);
+            Assert.Empty(Application.OpenForms.OfType<LoadForm>());
+            Assert.Equal(25, form.Controls.Count);
+            Assert.Equal(5, form.MainMenuStrip.Items.Count);
+            Assert.False(Get<Button>("browseSourceBtn").Enabled);
+            Assert.False(Get<Button>("goBtn").Enabled);
+            Assert.True(Get<CheckBox>("OCP_CheckBox").Enabled);
+            Assert.Equal(System.Drawing.Color.IndianRed, Get<Label>("label2").BackColor);
+        }
+
+        [Fact]
+        public void BrowseSourceParsesADvdImageAndShowsItsSizes()
+        {
+            string image = BrowseDvd(3);
+
+            Assert.Empty(boxes);
+            Assert.EndsWith("movie.iso", Get<Label>("sourceLabel").Text);
+            Assert.Equal(new FileInfo(image).Length / 1048576 + "MB", Get<Label>("sourceSizeLabel").Text);
+            Assert.Equal(Get<ISOType>("destinationIso").size / 1048576 + "MB", Get<Label>("destinationSizeLabel").Text);
+            Assert.True(Get<ISOType>("destinationIso").size > new FileInfo(image).Length);
+            Assert.True(Get<Button>("browseDestinationBtn").Enabled);
+        }
+
+        [Fact]
+        public void GoConvertsAndTheResultPassesVerify()
+        {
+            BrowseDvd(3);
+            string output = Get<string>("dIsoPos");
+
+            // The worker's end is awaited without pumping, so the dongle unit the completion takes
+            // is not asked for yet.
+            Call("goBtn_Go");
+            for (int i = 0; i < 600 && Get<int>("convertState") == 0; i++)
+                Thread.Sleep(50);
+
+            Assert.Equal(1, Get<int>("convertState"));
+            Assert.Equal(FileSystem.ErrorCode.ERR_OK, Get<FileSystem.ErrorCode>("JobErrorCode"));
+            Assert.Equal(Get<ISOType>("destinationIso").size, new FileInfo(output).Length);
+
+            // The completion then finds no dongle to take the unit from and removes the result.
+            Answering(() => { }, () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
+            Assert.False(File.Exists(output));
+        }
+
+        [Fact]
+        public void AbortStopsAConversion()
+        {
+            BrowseDvd(8192);
+            string output = Get<string>("dIsoPos");
+
+            Call("goBtn_Go");
+            Call("abortBtn_Click", form, EventArgs.Empty);
+            for (int i = 0; i < 600 && Get<int>("convertState") == 0; i++)
+                Thread.Sleep(50);
+
+            Assert.Equal(2, Get<int>("convertState"));
+            Assert.False(Get<Button>("abortBtn").Enabled);
+            Answering(() => { }, () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
+            Assert.False(File.Exists(output));
+            Assert.Equal(new[] { "MessageBoxTitle_Abort: Message_aborted" }, boxes);
+        }
+
+        [Fact]
+        public void ALanguageItemSavesItsChoice()
+        {
+            CultureInfo before = Thread.CurrentThread.CurrentUICulture;
+            try
+            {
+                Record.Exception(() => Call("japaneseToolStripMenuItem_Click", form, EventArgs.Empty));
+
+                // The culture names are hidden strings that the StringTable stand-in does not give
+                // back, so only the saved choice is checked here.
+                Properties.Settings.Default.Reload();
+                Assert.Equal(4, Properties.Settings.Default.SelectLanguage);
+            }
+            finally { Thread.CurrentThread.CurrentUICulture = before; }
+        }
+
+        [Fact]
+        public void DefaultBurningOptionsSavesItsSetting()
+        {
+            var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += delegate
+            {
+                foreach (Form2 f in Application.OpenForms.OfType<Form2>().Where(f => f.Modal).ToList())
+                {
+                    Get<CheckBox>(f, "checkBox_Verify").Checked = true;
+                    Get<ComboBox>(f, "comboBox_DVDSpeed").Text = "4x";
+                    f.AcceptButton.PerformClick();
+                }
+            };
+            timer.Start();
+            Call("defaultBurningOptionsToolStripMenuItem_Click", form, EventArgs.Empty);
+            timer.Stop();
+
+            Properties.Settings.Default.Reload();
+            Assert.True(Properties.Settings.Default.isVerifyDisc);
+            Assert.Equal("4x", Properties.Settings.Default.DVDWriteSpeed);
+        }
+    }
+}
