@@ -3,11 +3,13 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 root=$PWD
-export MONO_IOMAP=all LD_LIBRARY_PATH="$root/stubs/lib" PATH="$root/stubs/bin:$PATH"
+export MONO_IOMAP=all LD_LIBRARY_PATH="$root/stubs/lib" PATH="$root/stubs/bin:$PATH" ProgramFiles="$root/stubs/bin"
 make -s -C stubs
 build() { dotnet build "$1" -c Release -o "out/$2" -nologo -v q -clp:ErrorsOnly; cp stubs/lib/*.so "out/$2/"; }
 build src/App.vbproj ZALBEREX
 build src/DVD_Protection/DVD_Protection.csproj DVD_Protection
+# Mono checks the relative path imagXtract\ImagXTract.exe literally but runs it with '/'.
+cp -r stubs/bin/imagXtract out/DVD_Protection/ && ln -sfn imagXtract/ImagXTract.exe 'out/DVD_Protection/imagXtract\ImagXTract.exe'
 status=0; passed=0; failed=0
 for t in tests/*/; do
   name=$(basename "$t")
@@ -15,7 +17,7 @@ for t in tests/*/; do
   build "$t" "$name"
   runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/*/tools/net472/xunit.console.exe | tail -1)
   rm -f "out/$name.xml"
-  xvfb-run -a mono "$runner" "out/$name/$name.dll" -noshadow -parallel none -xml "out/$name.xml" || status=1
+  xvfb-run -a env LD_PRELOAD="$root/stubs/lib/libcdrom.so" mono "$runner" "out/$name/$name.dll" -noshadow -parallel none -xml "out/$name.xml" || status=1
   count() { grep -o " $1=\"[0-9]*\"" "out/$name.xml" 2>/dev/null | head -1 | tr -dc 0-9; }
   passed=$((passed + $(count passed || true) + 0)); failed=$((failed + $(count failed || true) + 0))
 done

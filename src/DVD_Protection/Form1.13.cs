@@ -235,7 +235,7 @@ namespace DVD_Protection
 
         private void showLogFileBtn_Click(object sender, EventArgs e)
         {
-            System.Diagnostics.Process.Start(getAppDataPath("system.log"));
+            System.Diagnostics.Process.Start("notepad", getAppDataPath("system.log"));
         }
 
         private void exitToolStripMenuItem_Click(object sender, EventArgs e)
