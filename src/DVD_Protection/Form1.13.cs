@@ -153,13 +153,17 @@ namespace DVD_Protection
             buttonDisableOCP();
             AddInsertUSBHandler();
             AddRemoveUSBHandler();
-            // The loading window is closed on its own thread, which ends LoadThread; the abort
-            // ends it if the window is not up yet.
-            foreach (Form f in new System.Collections.ArrayList(Application.OpenForms))
+            // The loading window is closed on its own thread once it is up, which ends LoadThread.
+            // An abort while that thread is inside the window system can leave its lock held, so
+            // it is only the last resort.
+            for (int i = 0; i < 50 && !loadThread.Join(100); i++)
             {
-                if (f is LoadForm && f.IsHandleCreated)
+                foreach (Form f in new System.Collections.ArrayList(Application.OpenForms))
                 {
-                    f.Invoke(new MethodInvoker(f.Close));
+                    if (f is LoadForm && f.IsHandleCreated)
+                    {
+                        f.BeginInvoke(new MethodInvoker(f.Close));
+                    }
                 }
             }
             loadThread.Abort();
