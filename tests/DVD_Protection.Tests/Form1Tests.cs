@@ -193,6 +193,26 @@ namespace DVD_Protection.Tests
         }
 
         [Fact]
+        public void GoConvertsABdImageAndTheResultPassesVerify()
+        {
+            // The destination is given with the source, as the rebuild does, so no BD notice asks.
+            string image = Path.Combine(dir, "movie.iso"), output = Path.Combine(dir, "movie_out.iso");
+            File.WriteAllBytes(image, EngineBdTests.BuildBd());
+            Set("dIsoPos", output);
+            Answering(() => Call("browseSource", image, output));
+            SynchronizationContext.SetSynchronizationContext(new FormContext(form));
+
+            Call("goBtn_Go");
+            for (int i = 0; i < 600 && Get<int>("convertState") == 0; i++)
+                Thread.Sleep(50);
+
+            Assert.Equal(1, Get<int>("convertState"));
+            Assert.Equal(FileSystem.ErrorCode.ERR_OK, Get<FileSystem.ErrorCode>("JobErrorCode"));
+            Assert.Equal(Get<ISOType>("destinationIso").size, new FileInfo(output).Length);
+            Answering(() => { }, () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
+        }
+
+        [Fact]
         public void AbortStopsAConversion()
         {
             BrowseDvd(8192);
