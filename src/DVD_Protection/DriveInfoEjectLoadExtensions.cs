@@ -347,7 +347,7 @@ namespace DVD_Protection
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        public static bool check_disc_profile(this System.IO.DriveInfo drive, byte profile, ref int isBD, ref int isDVD, ref int isRW, ref int isPLUS, ref int isDL)
+        public static bool check_disc_profile(this System.IO.DriveInfo drive, byte profile, ref int isBD, ref int isDVD, ref int isRW, ref int isDL, ref int isPLUS)
         {
             isRW = 0;
             isBD = 0;

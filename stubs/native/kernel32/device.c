@@ -127,7 +127,7 @@ static void scsi(struct sptd *p, uint8_t *buffer, uint32_t size, const struct st
     int present = !tray_open, blank = st->st_size == 0, profile;
     if (setting && *setting) profile = (int)strtol(setting, NULL, 16);
     else profile = blank ? 0x11 : st->st_size > 4173824LL * SECTOR ? 0x40 : 0x10;
-    if (blank) blocks = profile >= 0x40 ? 12219392 : (profile == 0x15 || profile == 0x16 || profile == 0x2B) ? 4173824 : 2295104;
+    if (blank || is_rewritable(profile)) blocks = profile >= 0x40 ? 12219392 : (profile == 0x15 || profile == 0x16 || profile == 0x2B) ? 4173824 : 2295104;
     switch (cdb[0]) {
     case 0x00: /* TEST UNIT READY */
         if (!present) { key = 2; asc = 0x3A; ascq = 2; }
