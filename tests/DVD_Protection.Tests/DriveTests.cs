@@ -57,47 +57,13 @@ namespace DVD_Protection.Tests
             return (T)typeof(Form1).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
         }
 
-        // Runs a job on this thread, then pumps messages until done() holds; each message box that
-        // opens is noted ("caption: text") and closed with OK or Yes, a dialog with its OK button.
-        void Answering(Action job, Func<bool> done = null)
-        {
-            var timer = new System.Windows.Forms.Timer { Interval = 100 };
-            timer.Tick += delegate
-            {
-                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
-                {
-                    if (f.GetType().Name == "MessageBoxForm")
-                    {
-                        boxes.Add(f.Text + ": " + f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f));
-                        f.DialogResult = f.Controls.OfType<Button>().Any(b => b.DialogResult == DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
-                    }
-                    else
-                        (f.AcceptButton ?? Controls(f).OfType<Button>().FirstOrDefault(b => b.Text == "OK"))?.PerformClick();
-                }
-            };
-            timer.Start();
-            try
-            {
-                job();
-                for (int i = 0; done != null && !done() && i < 600; i++)
-                {
-                    Application.DoEvents();
-                    Thread.Sleep(50);
-                }
-            }
-            finally { timer.Stop(); timer.Dispose(); }
-        }
-
-        static IEnumerable<Control> Controls(Control c)
-        {
-            return c.Controls.Cast<Control>().SelectMany(k => new[] { k }.Concat(Controls(k)));
-        }
+        void Answering(Action job) { Form1Tests.Answering(boxes, job); }
 
         [Fact]
         public void BrowseDiscReadsTheDriveAndShowsItsSizes()
         {
             string image = Path.Combine(dir, "disc.iso");
-            Form1Tests.MakeDvdImage(image, 600);
+            EngineDvdTests.MakeDvdImage(image, 600);
             Open(image);
 
             // The folder dialog opens on the CD-ROM drive; OK takes it.

@@ -68,9 +68,11 @@ namespace DVD_Protection.Tests
             typeof(Form1).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).SetValue(form, value);
         }
 
+        void Answering(Action job, Func<bool> done = null) { Answering(boxes, job, done); }
+
         // Runs a job on this thread, then pumps messages until done() holds; each message box that
         // opens is noted ("caption: text") and closed with OK or Yes, a dialog with its OK button.
-        void Answering(Action job, Func<bool> done = null)
+        internal static void Answering(List<string> boxes, Action job, Func<bool> done = null)
         {
             var timer = new System.Windows.Forms.Timer { Interval = 100 };
             timer.Tick += delegate
@@ -82,8 +84,8 @@ namespace DVD_Protection.Tests
                         boxes.Add(f.Text + ": " + Get<string>(f, "msgbox_text"));
                         f.DialogResult = f.Controls.OfType<Button>().Any(b => b.DialogResult == DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
                     }
-                    else if (f.AcceptButton != null)
-                        f.AcceptButton.PerformClick();
+                    else
+                        (f.AcceptButton ?? Controls(f).OfType<Button>().FirstOrDefault(b => b.Text == "OK"))?.PerformClick();
                 }
             };
             timer.Start();
@@ -99,46 +101,16 @@ namespace DVD_Protection.Tests
             finally { timer.Stop(); timer.Dispose(); }
         }
 
-        static void be32(byte[] b, int pos, uint value)
+        static IEnumerable<Control> Controls(Control c)
         {
-            b[pos] = (byte)(value >> 24); b[pos + 1] = (byte)(value >> 16); b[pos + 2] = (byte)(value >> 8); b[pos + 3] = (byte)value;
-        }
-
-        // A DVD-Video image of one title set whose title VOB has titleSectors sectors, made by
-        // genisoimage (the VIDEO_TS layout of EngineDvdTests).
-        internal static void MakeDvdImage(string isoPath, int titleSectors = 3)
-        {
-            string root = isoPath + ".d", ts = Path.Combine(root, "VIDEO_TS");
-            Directory.CreateDirectory(ts);
-            Directory.CreateDirectory(Path.Combine(root, "AUDIO_TS"));
-            byte[] vmg = new byte[4096];
-            System.Text.Encoding.ASCII.GetBytes("DVDVIDEO-VMG").CopyTo(vmg, 0);
-            be32(vmg, 0x0C, 4); be32(vmg, 0x1C, 1); vmg[0x3F] = 1; be32(vmg, 0xC0, 2); be32(vmg, 0xC4, 1);
-            vmg[2049] = 1; be32(vmg, 2052, 19); vmg[2056] = 0x3C; vmg[2057] = 1; vmg[2059] = 1; vmg[2062] = 1; vmg[2063] = 1; be32(vmg, 2064, 5);
-            byte[] vts = new byte[2048];
-            System.Text.Encoding.ASCII.GetBytes("DVDVIDEO-VTS").CopyTo(vts, 0);
-            be32(vts, 0x0C, (uint)titleSectors + 2); be32(vts, 0xC0, 1); be32(vts, 0xC4, 2);
-            byte[] title = new byte[titleSectors * 2048];
-            for (int i = 0; i < title.Length; i++)
-                title[i] = (byte)(i * 7 + i / 2048);
-            File.WriteAllBytes(Path.Combine(ts, "VIDEO_TS.IFO"), vmg);
-            File.WriteAllBytes(Path.Combine(ts, "VIDEO_TS.BUP"), vmg);
-            File.WriteAllBytes(Path.Combine(ts, "VIDEO_TS.VOB"), new byte[2048]);
-            File.WriteAllBytes(Path.Combine(ts, "VTS_01_0.IFO"), vts);
-            File.WriteAllBytes(Path.Combine(ts, "VTS_01_0.BUP"), vts);
-            File.WriteAllBytes(Path.Combine(ts, "VTS_01_0.VOB"), new byte[2048]);
-            File.WriteAllBytes(Path.Combine(ts, "VTS_01_1.VOB"), title);
-            Process p = Process.Start(new ProcessStartInfo("genisoimage", "-quiet -dvd-video -udf -V TESTDVD -o \"" + isoPath + "\" \"" + root + "\"") { UseShellExecute = false });
-            p.WaitForExit();
-            Directory.Delete(root, true);
-            Assert.Equal(0, p.ExitCode);
+            return c.Controls.Cast<Control>().SelectMany(k => new[] { k }.Concat(Controls(k)));
         }
 
         // Browse source with the path its dialog gives, and the destination its dialog gives.
         string BrowseDvd(int titleSectors)
         {
             string image = Path.Combine(dir, "movie.iso");
-            MakeDvdImage(image, titleSectors);
+            EngineDvdTests.MakeDvdImage(image, titleSectors);
             Answering(() => Call("browseSource", image, ""));
             Set("dIsoPos", Path.Combine(dir, "movie_out.iso"));
             SynchronizationContext.SetSynchronizationContext(new FormContext(form));
