@@ -141,8 +141,8 @@ namespace DVD_Protection
         }
 
         /// <summary>
-        /// Shows the loading window while the settings, texts and the key are read, and starts
-        /// watching for the key being plugged in or pulled out.
+        /// Shows the loading window while the settings and texts are read, then checks the key and
+        /// starts watching for it being plugged in or pulled out.
         /// </summary>
         private void Form1_Load_1(object sender, EventArgs e)
         {
@@ -150,12 +150,10 @@ namespace DVD_Protection
             loadThread.Start();
             load_default_values(true);
             ChageLanguage();
-            buttonDisableOCP();
-            AddInsertUSBHandler();
-            AddRemoveUSBHandler();
-            // The loading window is closed on its own thread once it is up, which ends LoadThread.
-            // An abort while that thread is inside the window system can leave its lock held, so
-            // it is only the last resort.
+            // The loading window is closed on its own thread once it is up, which ends LoadThread,
+            // before the dongle check can show a message box: Mono's X11 driver mixes up the events
+            // of two threads' windows shown at once. An abort while that thread is inside the
+            // window system can leave its lock held, so it is only the last resort.
             for (int i = 0; i < 50 && !loadThread.Join(100); i++)
             {
                 foreach (Form f in new System.Collections.ArrayList(Application.OpenForms))
@@ -167,6 +165,9 @@ namespace DVD_Protection
                 }
             }
             loadThread.Abort();
+            buttonDisableOCP();
+            AddInsertUSBHandler();
+            AddRemoveUSBHandler();
         }
 
         /// <summary>
