@@ -143,21 +143,25 @@ namespace DVD_Protection.Tests
             Assert.True(Get<Button>("browseDestinationBtn").Enabled);
         }
 
+        // Go, with the worker's end awaited without pumping, so the dongle unit the completion takes
+        // is not asked for yet: the image is converted and verified, at the size the parse projected.
+        void GoConverts(string output)
+        {
+            Call("goBtn_Go");
+            for (int i = 0; i < 600 && Get<int>("convertState") == 0; i++)
+                Thread.Sleep(50);
+            Assert.Equal(1, Get<int>("convertState"));
+            Assert.Equal(FileSystem.ErrorCode.ERR_OK, Get<FileSystem.ErrorCode>("JobErrorCode"));
+            Assert.Equal(Get<ISOType>("destinationIso").size, new FileInfo(output).Length);
+        }
+
         [Fact]
         public void GoConvertsAndTheResultPassesVerify()
         {
             BrowseDvd(3);
             string output = Get<string>("dIsoPos");
 
-            // The worker's end is awaited without pumping, so the dongle unit the completion takes
-            // is not asked for yet.
-            Call("goBtn_Go");
-            for (int i = 0; i < 600 && Get<int>("convertState") == 0; i++)
-                Thread.Sleep(50);
-
-            Assert.Equal(1, Get<int>("convertState"));
-            Assert.Equal(FileSystem.ErrorCode.ERR_OK, Get<FileSystem.ErrorCode>("JobErrorCode"));
-            Assert.Equal(Get<ISOType>("destinationIso").size, new FileInfo(output).Length);
+            GoConverts(output);
 
             // The completion then finds no dongle to take the unit from and removes the result.
             Answering(() => { }, () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
@@ -174,13 +178,7 @@ namespace DVD_Protection.Tests
             Answering(() => Call("browseSource", image, output));
             SynchronizationContext.SetSynchronizationContext(new FormContext(form));
 
-            Call("goBtn_Go");
-            for (int i = 0; i < 600 && Get<int>("convertState") == 0; i++)
-                Thread.Sleep(50);
-
-            Assert.Equal(1, Get<int>("convertState"));
-            Assert.Equal(FileSystem.ErrorCode.ERR_OK, Get<FileSystem.ErrorCode>("JobErrorCode"));
-            Assert.Equal(Get<ISOType>("destinationIso").size, new FileInfo(output).Length);
+            GoConverts(output);
             Answering(() => { }, () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
         }
 
