@@ -952,7 +952,7 @@ Public Class frmMain
     Private Sub txtLB_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
     End Sub
 
-    Private Sub txtLB_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
+    Friend Sub txtLB_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
         'this simply kills all input other than numbers
         If e.KeyChar >= "0" And e.KeyChar <= "9" Then Exit Sub
         ' Chr(8) is Backspace and Chr(46) is ".". Both pass, along with digits and Enter; anything

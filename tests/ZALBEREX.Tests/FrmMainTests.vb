@@ -6,12 +6,14 @@ Imports ZALBEREX
 
 ''' <summary>
 ''' Answers the modal boxes that open while frmMain works: a message box is closed and its text kept,
-''' a file dialog gets the next queued file name and is confirmed.
+''' a file dialog gets the next queued file name and is confirmed, Tools > Options gets the next
+''' queued text typed into its box and is closed with OK, or with Cancel once Cancel is set.
 ''' </summary>
 Friend Class Boxes
     Implements IDisposable
     Public ReadOnly Texts As New List(Of String)
     Private ReadOnly files As New Queue(Of String)
+    Public Cancel As Boolean
     Private WithEvents tmr As New Timer() With {.Interval = 50}
 
     Public Sub New(ParamArray fileNames() As String)
@@ -27,6 +29,15 @@ Friend Class Boxes
             If text IsNot Nothing Then
                 Texts.Add(CStr(text.GetValue(f)))
                 f.Close()
+            ElseIf TypeOf f Is dlgOptions Then
+                If files.Count = 0 Then Continue For
+                Dim box = f.Controls.OfType(Of TextBox)().Single()
+                box.SelectAll()
+                For Each c In files.Dequeue()
+                    Dim m = Message.Create(box.Handle, &H102, New IntPtr(AscW(c)), IntPtr.Zero)
+                    GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(box, New Object() {m})
+                Next
+                f.BeginInvoke(New Action(AddressOf CType(If(Cancel, f.CancelButton, f.AcceptButton), Button).PerformClick))
             ElseIf files.Count > 0 Then
                 f.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = files.Dequeue()
                 f.BeginInvoke(New Action(AddressOf CType(f.AcceptButton, Button).PerformClick))
@@ -46,11 +57,15 @@ Public Class FrmMainTests
     Private ReadOnly form As frmMain
     Private ReadOnly loadTexts As List(Of String)
 
-    ''' <summary>frmMain as the program opens it, its Load behind the refusing dongle stand-in.</summary>
+    ''' <summary>
+    ''' frmMain as the program opens it: its default instance, which dlgOptions reaches too, with its
+    ''' Load behind the refusing dongle stand-in. Closing it lets the next test get a new one.
+    ''' </summary>
     Public Sub New()
         Directory.CreateDirectory(dir)
         Using b As New Boxes()
-            form = New frmMain()
+            Dim forms = GetType(frmMain).Assembly.GetType("My.MyProject").GetProperty("Forms", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+            form = CType(forms.GetType().GetProperty("frmMain").GetValue(forms), frmMain)
             form.Show()
             loadTexts = b.Texts
         End Using
@@ -165,6 +180,26 @@ Public Class FrmMainTests
             Assert.Contains("is already protected", b.Texts.Single())
         End Using
         Assert.Equal("", SourcePathFile)
+    End Sub
+
+    <Fact>
+    Public Sub OptionsLayerBreakReachesEngineAndCancelKeepsIt()
+        ' The box's key rule swallows the letter.
+        Using b As New Boxes("12a34")
+            Handler("OptionsToolStripMenuItem_Click")
+        End Using
+        Dim dest = Path.Combine(dir, "layer.vcp"), mark(2047) As Byte
+        Browse(Image("layer.iso", 200, True), dest)
+        Handler("cmdGo_Click")
+        Using s As New FileStream(dest, FileMode.Open)
+            s.Seek(-2048, SeekOrigin.End)
+            s.Read(mark, 0, 2048)
+        End Using
+        Assert.Contains("PROTECTED IMAGE" & vbNullChar & "1234" & vbNullChar, Text.Encoding.ASCII.GetString(mark))
+        Using b As New Boxes("99") With {.Cancel = True}
+            Handler("OptionsToolStripMenuItem_Click")
+        End Using
+        Assert.Equal(1234, form.m_LayerBreak)
     End Sub
 
     <Fact>

@@ -3,7 +3,8 @@
  * declares; Mono loads this libdvdx.so for "dvdx.dll". Only the members the program calls are here.
  * It works on the image it is given: the check reads the ISO 9660 volume descriptor at sector 16,
  * the conversion copies the image in pieces on a worker thread and ends it with a sector holding
- * this engine's mark, which the check then knows as already protected.
+ * this engine's mark, which the check then knows as already protected, followed by the layer break
+ * vcp_dvdx was given, as decimal text.
  * The dongle (dvdx_dong_offset) is a licence device: this stand-in has none and always refuses.
  */
 #include <limits.h>
@@ -24,6 +25,7 @@ static const char mark[] = "DVDX STAND-IN PROTECTED IMAGE";
 
 struct job {
     char in[PATH_MAX], out[PATH_MAX];
+    int layer_break;
     volatile int progress, result, abort;
 };
 
@@ -103,6 +105,7 @@ static void *worker(void *arg)
     }
     memset(buf, 0, sizeof buf);
     memcpy(buf, mark, sizeof mark);
+    snprintf(buf + sizeof mark, SECTOR - sizeof mark, "%d", j->layer_break);
     if (rv == 0 && fwrite(buf, 1, SECTOR, out) != SECTOR) rv = 10;
     if (fclose(out) != 0 && rv == 0) rv = 10;
     fclose(in);
@@ -116,7 +119,6 @@ int vcp_dvdx(const char *inFile, int layerBreak, const char *outFile, uint32_t *
 {
     pthread_t t;
     struct job *j;
-    (void)layerBreak;
     if (strlen(inFile) >= PATH_MAX) return 1;
     if (strlen(outFile) >= PATH_MAX) return 2;
     pthread_mutex_lock(&lock);
@@ -124,6 +126,7 @@ int vcp_dvdx(const char *inFile, int layerBreak, const char *outFile, uint32_t *
     j = &jobs[num_jobs];
     strcpy(j->in, inFile);
     strcpy(j->out, outFile);
+    j->layer_break = layerBreak;
     j->progress = 0;
     j->result = RESULT_STILL_ACTIVE;
     j->abort = 0;
