@@ -149,7 +149,7 @@ namespace DVD_Protection
             Thread loadThread = new Thread(new ThreadStart(LoadThread));
             loadThread.Start();
             load_default_values(true);
-            ChageLanguage();
+            ApplyLanguage();
             // The loading window is closed on its own thread once it is up, which ends LoadThread,
             // before the dongle check can show a message box: Mono's X11 driver mixes up the events
             // of two threads' windows shown at once. An abort while that thread is inside the
@@ -258,28 +258,44 @@ namespace DVD_Protection
             SkipMessageToolStripMenuItem.Checked = !SkipMessageToolStripMenuItem.Checked;
         }
 
+        /// <summary>
+        /// ChageLanguage, with a culture name this system doesn't know written to the console, so
+        /// the start and the Language items go on and the saved choice stays.
+        /// </summary>
+        private void ApplyLanguage()
+        {
+            try
+            {
+                ChageLanguage();
+            }
+            catch (System.Globalization.CultureNotFoundException ex)
+            {
+                Console.WriteLine(ex.ToString());
+            }
+        }
+
         private void englishToolStripMenuItem_Click(object sender, EventArgs e)
         {
             Properties.Settings.Default.SelectLanguage = 1;
-            ChageLanguage();
+            ApplyLanguage();
         }
 
         private void chineseTToolStripMenuItem_Click(object sender, EventArgs e)
         {
             Properties.Settings.Default.SelectLanguage = 2;
-            ChageLanguage();
+            ApplyLanguage();
         }
 
         private void chineseSToolStripMenuItem_Click(object sender, EventArgs e)
         {
             Properties.Settings.Default.SelectLanguage = 3;
-            ChageLanguage();
+            ApplyLanguage();
         }
 
         private void japaneseToolStripMenuItem_Click(object sender, EventArgs e)
         {
             Properties.Settings.Default.SelectLanguage = 4;
-            ChageLanguage();
+            ApplyLanguage();
         }
 
         /// <summary>

@@ -230,7 +230,7 @@ namespace DVD_Protection
                 return;
             }
 
-            string[] SourceISO_Name = sIsoPos.Split('\\');
+            string[] SourceISO_Name = sIsoPos.Split(Path.DirectorySeparatorChar);
             string iso_name = SourceISO_Name[SourceISO_Name.Length - 1];
             try
             {
@@ -520,7 +520,7 @@ namespace DVD_Protection
                         Stream fr = openFileDialog1.OpenFile();
                         sIsoPos = openFileDialog1.FileName;
 
-                        string[] SourceISO_Name = sIsoPos.Split('\\');
+                        string[] SourceISO_Name = sIsoPos.Split(Path.DirectorySeparatorChar);
                         string iso_name = SourceISO_Name[SourceISO_Name.Length - 1];
                         try
                         {

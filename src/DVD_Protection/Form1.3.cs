@@ -147,9 +147,9 @@ namespace DVD_Protection
                 }
 
                 dIsoPos = saveFileDialog1.FileName;
-                // Takes the text after the last backslash as the display name. A path without a
-                // backslash shows whole.
-                String[] tempDPos = dIsoPos.Split('\\');
+                // Takes the text after the last directory separator as the display name. A path
+                // without one shows whole.
+                String[] tempDPos = dIsoPos.Split(Path.DirectorySeparatorChar);
                 String tempDFileName = tempDPos[tempDPos.Length - 1];
                 destinationLabel.Text = tempDFileName;
 

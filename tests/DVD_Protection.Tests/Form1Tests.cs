@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -201,19 +200,42 @@ namespace DVD_Protection.Tests
         }
 
         [Fact]
-        public void ALanguageItemSavesItsChoice()
+        public void AfterALanguageItemTheNextStartStillOpensTheWindow()
         {
-            CultureInfo before = Thread.CurrentThread.CurrentUICulture;
-            try
-            {
-                Record.Exception(() => Call("japaneseToolStripMenuItem_Click", form, EventArgs.Empty));
+            // The culture names are hidden strings that the StringTable stand-in does not give
+            // back, so the culture can't switch; the choice is saved all the same.
+            Call("englishToolStripMenuItem_Click", form, EventArgs.Empty);
 
-                // The culture names are hidden strings that the StringTable stand-in does not give
-                // back, so only the saved choice is checked here.
-                Properties.Settings.Default.Reload();
-                Assert.Equal(4, Properties.Settings.Default.SelectLanguage);
+            using (Form1 next = new Form1())
+            {
+                Answering(() => next.Show(), () => next.Visible && Application.OpenForms.OfType<LoadForm>().Count() == 0);
+                Assert.True(next.Visible);
+                // The end of Form1_Load_1 locks the jobs, as no dongle is here.
+                Assert.Equal(System.Drawing.Color.IndianRed, Get<Label>(next, "label2").BackColor);
             }
-            finally { Thread.CurrentThread.CurrentUICulture = before; }
+            Properties.Settings.Default.Reload();
+            Assert.Equal(1, Properties.Settings.Default.SelectLanguage);
+        }
+
+        [Fact]
+        public void GoInOcpModeConvertsEveryQueuedImage()
+        {
+            // Two images, as Browse source queues them when several are picked.
+            string first = Path.Combine(dir, "first.iso"), second = Path.Combine(dir, "second.iso");
+            EngineDvdTests.MakeDvdImage(first);
+            EngineDvdTests.MakeDvdImage(second);
+            Get<CheckBox>("OCP_CheckBox").Checked = true;
+            Answering(() => Call("browseSource", first, ""));
+            Get<List<string>>("FilePath").Add(second);
+            Set("dIsoPos", Path.Combine(dir, "first.ocp"));
+            SynchronizationContext.SetSynchronizationContext(new FormContext(form));
+
+            Answering(() => Call("goBtn_Go"), () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
+
+            // A job whose verify fails has its output removed and ends the run in ConvertFail.
+            Assert.Equal(new[] { "MessageBoxTitle_Finish: Message_finished" }, boxes);
+            Assert.True(File.Exists(Path.Combine(dir, "first.ocp")));
+            Assert.True(File.Exists(Path.Combine(dir, "second.ocp")));
         }
 
         [Fact]
