@@ -593,23 +593,23 @@ namespace FileSystem
                 pvd->maxInterchangeLevel = 3;
                 pvd->characterSetList = pvd->maxCharacterSetList = 1;
                 setDString(&pvd->volumeSetIdentifier.FixedElementField, 128, myVolumeID);
-                setCharspec(&pvd->descriptorCharacterSet);
-                setCharspec(&pvd->explanatoryCharacterSet);
+                putCharspec(&pvd->descriptorCharacterSet);
+                putCharspec(&pvd->explanatoryCharacterSet);
 
                 PartitionDescriptor* pd = (PartitionDescriptor*)(p + size);
                 pd->volumeDescriptorSequenceNumber = 1;
                 pd->partitionFlag = 1;
-                setEntityID(&pd->partitionContents, "+NSR03", 0);
+                putEntity(&pd->partitionContents, "+NSR03", 0);
                 pd->accessType = (UInt32)PARTITION_ACCESS_TYPE.PARTITION_ACCESS_TYPE_READONLY;
                 pd->partitionStartingLocation = (UInt32)BD_PARTITION_START;
                 pd->partitionLength = (UInt32)lenPartition;
 
                 LogicalVolumeDescriptor* lvd = (LogicalVolumeDescriptor*)(p + 2 * size);
                 lvd->volumeDescriptorSequenceNumber = 2;
-                setCharspec(&lvd->descriptorCharacterSet);
+                putCharspec(&lvd->descriptorCharacterSet);
                 setDString(&lvd->logicalVolumeIdentifier.FixedElementField, 128, myVolumeID);
                 lvd->logicalBlockSize = (UInt32)UDF_SEC_SIZE;
-                setEntityID(&lvd->domainIdentifier, BD_DOMAIN_ID, BD_UDF_REVISION);
+                putEntity(&lvd->domainIdentifier, BD_DOMAIN_ID, BD_UDF_REVISION);
                 lvd->logicalVolumeContentsUse.extentLength = (UInt32)UDF_SEC_SIZE;   // file set descriptor, metadata block 0
                 lvd->logicalVolumeContentsUse.extentLocation.partitionReferenceNumber = 1;
                 lvd->numPartitionMaps = 2;
@@ -623,7 +623,7 @@ namespace FileSystem
                 PartitionMapMetadata* map2 = (PartitionMapMetadata*)(map1 + 1);
                 map2->partitionMapType = PARTITION_MAP_TYPE_TWO;
                 map2->partitionMapLength = (Byte)sizeof(PartitionMapMetadata);
-                setEntityID(&map2->partitionTypeIdentifier, BD_METADATA_ID, BD_UDF_REVISION);
+                putEntity(&map2->partitionTypeIdentifier, BD_METADATA_ID, BD_UDF_REVISION);
                 map2->volumeSequenceNumber = 1;
                 map2->metadataFileLocation = 0;
                 map2->metadataMirrorLocation = 1;
@@ -667,14 +667,14 @@ namespace FileSystem
                 FileSetDescriptor* fsd = (FileSetDescriptor*)p;
                 fsd->interchangeLevel = fsd->maxInterchangeLevel = 3;
                 fsd->characterSetList = fsd->maxCharacterSetList = 1;
-                setCharspec(&fsd->logicalVolumeIdentifierCharacterSet);
+                putCharspec(&fsd->logicalVolumeIdentifierCharacterSet);
                 setDString(&fsd->logicalVolumeIdentifier.FixedElementField, 128, myVolumeID);
-                setCharspec(&fsd->fileSetCharacterSet);
+                putCharspec(&fsd->fileSetCharacterSet);
                 setDString(&fsd->fileSetIdentifier.FixedElementField, 32, myVolumeID);
                 fsd->rootDirectoryICB.extentLength = (UInt32)UDF_SEC_SIZE;
                 fsd->rootDirectoryICB.extentLocation.logicalBlockNumber = (UInt32)directories[0].secICBNew;
                 fsd->rootDirectoryICB.extentLocation.partitionReferenceNumber = 1;
-                setEntityID(&fsd->domainIdentifier, BD_DOMAIN_ID, BD_UDF_REVISION);
+                putEntity(&fsd->domainIdentifier, BD_DOMAIN_ID, BD_UDF_REVISION);
             }
             setTag(buf, 0, TAG_IDENTIFIER.TAG_IDENTIFIER_FILE_SET_DESC, 0, 512);
             setTag(buf, (int)UDF_SEC_SIZE, TAG_IDENTIFIER.TAG_IDENTIFIER_TERMI_DESC, 1, 512);
@@ -790,17 +790,6 @@ namespace FileSystem
             for (int i = 0; i < len; i++)
                 p[i] = name[i];
             p[size - 1] = (byte)len;
-        }
-
-        static unsafe void setCharspec(Charspec* cs)
-        {
-            UTILITY.convertStr2BytePtr(&cs->characterSetInfo.FixedElementField, OSTA_CHARSET_CS0);
-        }
-
-        static unsafe void setEntityID(EntityID* e, String id, UInt16 revision)
-        {
-            UTILITY.convertStr2BytePtr(&e->identifier.FixedElementField, id);
-            *(UInt16*)&e->identifierSuffix.FixedElementField = revision;
         }
 
         /// <summary>

@@ -393,7 +393,7 @@ namespace FileSystem
             buf[off + 4] = sum;
         }
 
-        static unsafe void putEntity(EntityID* e, String id, UInt16 suffix)
+        protected static unsafe void putEntity(EntityID* e, String id, UInt16 suffix)
         {
             byte* p = &e->identifier.FixedElementField;
             for (int i = 0; i < id.Length && i < 23; i++)
@@ -412,12 +412,10 @@ namespace FileSystem
             p[size - 1] = (byte)(len + 1);
         }
 
-        static unsafe void putCharspec(Charspec* c)
+        protected static unsafe void putCharspec(Charspec* c)
         {
             c->characterSetType = 0;
-            byte* p = &c->characterSetInfo.FixedElementField;
-            for (int i = 0; i < OSTA_CHARSET_CS0.Length; i++)
-                p[i] = (byte)OSTA_CHARSET_CS0[i];
+            UTILITY.convertStr2BytePtr(&c->characterSetInfo.FixedElementField, OSTA_CHARSET_CS0);
         }
 
         static unsafe void putTimestamp(Timestamp* t, DateTime d)
