@@ -381,7 +381,7 @@ namespace DiskLib
             get
             {
                 // A null mobj or a null value gives DateTime.MinValue as the marker for "no date".
-                try { return (DateTime)mobj["InstallDate"]; }
+                try { return ManagementDateTimeConverter.ToDateTime(mobj["InstallDate"].ToString()); }
                 catch (NullReferenceException) { return DateTime.MinValue; }
             }
         }
@@ -510,14 +510,15 @@ namespace DiskLib
                     // Spaces are removed and the text is lowered before matching. For example
                     // "Fixed hard disk media" becomes "fixedharddiskmedia" and maps to Fixed. The
                     // pattern "( *)" removes runs of spaces only, not tabs.
-                    string mediaTypeString = Regex.Replace(this.MediaTypeString, "( *)", "").ToLower().Trim();
+                    string mediaTypeString = Regex.Replace(this.MediaTypeString ?? "", "( *)", "").ToLower().Trim();
 
                     switch (mediaTypeString)
                     {
-                        // Several spellings lead to the same result: both fixed-disk forms give
-                        // Fixed, and both unknown forms give Unknown. Text that matches no case
+                        // Several spellings lead to the same result: both external and both
+                        // fixed-disk forms give their type, and both unknown forms give Unknown. Text that matches no case
                         // also gives Unknown.
                         case "externalharddisk":
+                        case "externalharddiskmedia":
                             return MediaTypes.ExternalHardDisk;
                         case "removablenonfloppy":
                             return MediaTypes.RemovableNonFloppy;
@@ -819,9 +820,8 @@ namespace DiskLib
             [MethodImpl(MethodImplOptions.NoInlining)]
             get
             {
-                // Only ManagementException is caught. A null SerialNumber value makes ToString
-                // throw NullReferenceException, which reaches the caller.
-                try { return this.mobj["SerialNumber"].ToString(); }
+                // A null SerialNumber value gives null, as a ManagementException does.
+                try { return this.mobj["SerialNumber"]?.ToString(); }
                 catch (ManagementException) { return null; }
             }
         }

@@ -27,8 +27,9 @@ namespace DiskLib
         {
             List<PartitionInfo> partitions = new List<PartitionInfo>();
 
-            ManagementObjectSearcher s = new ManagementObjectSearcher("SELECT * FROM Win32_DiskDrive");
-            foreach (ManagementObject o in s.Get())
+            using (ManagementObjectSearcher s = new ManagementObjectSearcher("SELECT * FROM Win32_DiskDrive"))
+            using (ManagementObjectCollection found = s.Get())
+            foreach (ManagementObject o in found)
             {
                 if (o["DeviceID"].ToString() == diskID)
                 {
@@ -52,8 +53,9 @@ namespace DiskLib
         {
             List<PartitionInfo> partitions = new List<PartitionInfo>();
 
-            ManagementObjectSearcher s = new ManagementObjectSearcher("SELECT * FROM Win32_DiskPartition");
-            foreach (ManagementObject o in s.Get())
+            using (ManagementObjectSearcher s = new ManagementObjectSearcher("SELECT * FROM Win32_DiskPartition"))
+            using (ManagementObjectCollection found = s.Get())
+            foreach (ManagementObject o in found)
             {
                 PartitionInfo partition = new PartitionInfo(o["DeviceID"].ToString());
                 partitions.Add(partition);
@@ -70,8 +72,9 @@ namespace DiskLib
         {
             this.partitionID = partitionID;
 
-            ManagementObjectSearcher s = new ManagementObjectSearcher("SELECT * FROM Win32_DiskPartition");
-            foreach (ManagementObject o in s.Get())
+            using (ManagementObjectSearcher s = new ManagementObjectSearcher("SELECT * FROM Win32_DiskPartition"))
+            using (ManagementObjectCollection found = s.Get())
+            foreach (ManagementObject o in found)
             {
                 if (o["DeviceID"].ToString() == partitionID)
                 {
@@ -383,14 +386,13 @@ namespace DiskLib
         [System.ComponentModel.Category("General")]
         public DateTime InstallDate
         {
-            // Unboxing requires the stored value to already be a DateTime; a raw WMI datetime
-            // string would throw InvalidCastException here. A missing object gives
-            // DateTime.MinValue.
+            // WMI gives the date as a DMTF datetime string, which is converted here. A missing
+            // object or value gives DateTime.MinValue.
             get
             {
                 try
                 {
-                    return (DateTime)mobj["InstallDate"];
+                    return ManagementDateTimeConverter.ToDateTime(mobj["InstallDate"].ToString());
                 }
                 catch (NullReferenceException)
                 {

@@ -132,7 +132,7 @@ namespace FileSystem
             public byte recordAttribute;
             public BB16 recordLength;
             public fixed byte systemIdentifier[32];
-            public fixed byte systemUse[4];
+            public fixed byte systemUse[64];
             public byte extendedAttributeRecordVersion;
             public byte escapeSequenceLength;
             public fixed byte reserved[64];

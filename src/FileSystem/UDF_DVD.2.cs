@@ -168,7 +168,7 @@ namespace FileSystem
                 {
                     log("讀取輸出檔案時發生錯誤 {0}, LSN {1}", new object[] { file2.strName, myOutStream.Position / (long)UDF_SEC_SIZE });
                     logReadErrorFile(file2.strName, true);
-                    return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+                    return ErrorCode.ERR_UDF_DVD_READ_DSTREAM_FAIL;
                 }
 
                 // The output VOB carries rewritten navigation packets. The source chunk is patched
