@@ -444,17 +444,17 @@ namespace DVD_Protection
         [System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.Demand, Name = "FullTrust")]
         private void deleteDll()
         {
-            try
+            int stat = -1;
+            for (int i = 0; i < 20; i++)
             {
-                int stat = -1;
-                for (int i = 0; i < 20; i++)
+                if (stat == 0)
+                    break;
+
+                if (stat != -1) System.Threading.Thread.Sleep(WaitDisc_SleepTime);
+                stat = 0;
+
+                try
                 {
-                    if (stat == 0)
-                        break;
-
-                    if (stat != -1) System.Threading.Thread.Sleep(WaitDisc_SleepTime);
-                    stat = 0;
-
                     if (File.Exists(@"dlltmp/DiscUtils.Core.dll"))
                     {
                         stat += 1;
@@ -481,11 +481,11 @@ namespace DVD_Protection
                         File.Delete(@"dlltmp/Ionic.Zip.dll");
                     }
                 }
-            }
-            catch (Exception e)
-            {
-                // We won't care any dll if exist
-                e.ToString();
+                catch (Exception e)
+                {
+                    // A file still locked is tried again on the next pass
+                    e.ToString();
+                }
             }
         }
 

@@ -542,7 +542,7 @@ namespace DVD_Protection
                         if (checkMark(fr) == false)
                         {
                             sourceLabel.Text = iso_name;
-                            if (FilePath.Count > 1) { sourceLabel.Text = sourceLabel.Text + " ...and other " + FilePath.Count + " ISO"; }
+                            if (FilePath.Count > 1) { sourceLabel.Text = sourceLabel.Text + " ...and other " + (FilePath.Count - 1) + " ISO"; }
                             if (DestISO_path == "")
                             {
                                 dIsoPos = null;
@@ -565,13 +565,13 @@ namespace DVD_Protection
                                 System.Console.WriteLine("ISO_info:");
                                 parse(fr);
                                 // A parse that asks for a rebuild is handed to
-                                // mountBuildButton_Click. If that returns true, this method exits
-                                // without closing the stream opened above.
+                                // mountBuildButton_Click. If that returns true, this method closes
+                                // the stream opened above and exits.
                                 if (parseErrorToRebuild)
                                 {
                                     parseErrorToRebuild = false;
                                     if(mountBuildButton_Click())
-                                        { return; }
+                                        { fr.Close(); return; }
                                 }
                             }
                             catch (Exception iso_exception)

@@ -266,6 +266,8 @@ namespace DVD_Protection
                             Console.WriteLine(new DriveInfo(sIsoPos).VolumeLabel + " are imagined to DVDProtector 1.2 format");
                             MessageBox.Show(new DriveInfo(sIsoPos).VolumeLabel + LanguageString.Message_already_converted,
                                 (LanguageString.MessageBoxTitle_Error));
+                            sIso_isoReader.Close();
+                            hDevice.Close();
                         }
                         else
                         {
@@ -289,12 +291,11 @@ namespace DVD_Protection
                                 Console.WriteLine("\nsource parse...");
                                 this.parse(sIso_isoReader);
                                 // When parsing asks for a rebuild and the rebuild path returns
-                                // true, the method returns at once. The stream and handle are then
-                                // not closed in this method.
+                                // true, the stream and handle are closed and the method returns.
                                 if (parseErrorToRebuild)
                                 {
                                     parseErrorToRebuild = false;
-                                    if (this.mountBuildButton_Click()) return;
+                                    if (this.mountBuildButton_Click()) { sIso_isoReader.Close(); hDevice.Close(); return; }
                                 }
                             }
                             catch (Exception exc)
@@ -382,7 +383,7 @@ namespace DVD_Protection
                                 sourceSizeLabel.Text = "";
                             }
                             // Closes the stream before the handle it wraps. The earlier-marked
-                            // branch never reaches this point.
+                            // branch closes them itself.
                             sIso_isoReader.Close();
                             sIso_isoReader.Dispose();
                             hDevice.Close();

@@ -65,8 +65,8 @@ namespace DVD_Protection
 
                     //総処理時間 00時間00分00秒
                     w.WriteLine(LanguageString.Message_BuildLog_Title_TotalElapseTime + string.Format(LanguageString.Message_BuildLog_Title_Hours, (int)elapseTime.TotalHours)
-                        + LanguageString.Message_BuildLog_Title_Minutes + string.Format(LanguageString.Message_BuildLog_Title_Minutes, elapseTime.Minutes)
-                        + LanguageString.Message_BuildLog_Title_Seconds + string.Format(LanguageString.Message_BuildLog_Title_Seconds, elapseTime.Seconds));
+                        + string.Format(LanguageString.Message_BuildLog_Title_Minutes, elapseTime.Minutes)
+                        + string.Format(LanguageString.Message_BuildLog_Title_Seconds, elapseTime.Seconds));
 
 
                     w.WriteLine(LanguageString.Message_BuildLog_Title_Detail);
@@ -196,6 +196,7 @@ namespace DVD_Protection
             //开始调用进程
             process.Start();
             process.WaitForExit();
+            process.Close();
         }
         
         [MethodImplAttribute(MethodImplOptions.NoInlining)]
@@ -404,9 +405,8 @@ namespace DVD_Protection
             methodParams += " /CHECKFILEFRAGMENTATION NO";
             methodParams += " /MAXDVDR YES";
 
-            // This label is appended after any volumeLabel argument, so the command line always
-            // ends with this fixed label.
-            methodParams += " /VOLUMELABEL \"XF_DISC\"";
+            // This fixed label is given only when no volumeLabel argument was.
+            if (volumeLabel == "") methodParams += " /VOLUMELABEL \"XF_DISC\"";
 
 
             //開始設置进程调用参数
@@ -431,7 +431,9 @@ namespace DVD_Protection
 
             // The value returned is the burner's exit code. -1 is returned only when the burner
             // cannot be found or the source list is empty.
-            return process.ExitCode;
+            int exitCode = process.ExitCode;
+            process.Close();
+            return exitCode;
         }
 
         #endregion
@@ -674,7 +676,8 @@ namespace DVD_Protection
 
                 }
 
-                if (BuildFilePath.Count > 0)
+                // Nothing is built when no drive was mounted (Y is still empty).
+                if (BuildFilePath.Count > 0 && Y != "")
                 {
                     // Only an exception from the call triggers a retry. A non-zero exit code ends
                     // the loop just like success.

@@ -116,15 +116,15 @@ namespace DVD_Protection
                 Byte DiscStatus = (Byte)(Buffer4096[2] & 0x03);
                 Byte BGF_Code = (Byte)((Buffer4096[2] & 0x0C) >> 2);
 
-                // If either field is zero, the disc counts as "none", and the eject-and-insert
-                // prompt below is skipped.
-                if ((DiscStatus == 0) || (BGF_Code == 0))
+                // If both fields are zero (a blank disc), the disc counts as "none", and the
+                // eject-and-insert prompt below is skipped.
+                if ((DiscStatus == 0) && (BGF_Code == 0))
                 {
                     DiscIsNone = true;
                 }
                 else
                 {
-                    // The profile is read only when both status fields are non-zero. It can still
+                    // The profile is read only when a status field is non-zero. It can still
                     // set DiscIsNone when the dtpf2 flag is raised on a disc where dtpf0 or dtpf1
                     // is set.
                     DriveInfoEjectLoadExtensions.Get_Configuration_Type(di, ref vcode, ref senseBuffer, ref Buffer4096);
@@ -167,9 +167,10 @@ namespace DVD_Protection
 
                 DialogResult dialog = MessageBox.Show(LanguageString.Message_Insert_Blank_Disc, LanguageString.MessageBoxTitle_Message, MessageBoxButtons.OKCancel);
 
-                // Cancelling leaves the tray open and returns without calling close_drive.
+                // Cancelling leaves the tray open and closes the drive.
                 if (dialog == DialogResult.Cancel)
                 {
+                    DriveInfoEjectLoadExtensions.close_drive(di);
                     return false;
                 }
 
@@ -492,6 +493,7 @@ namespace DVD_Protection
 
             // True is returned whenever a burn was attempted, whatever its result. The outcome
             // reaches the user only through the messages above.
+            DriveInfoEjectLoadExtensions.close_drive(di);
             return true;
         }
 

@@ -20,7 +20,7 @@ namespace DVD_Protection
             sourceIso.format = detectSIsoFormat(sIsoStream);
             parseError = false;
             parseErrorToRebuild = false;
-            // Read-only mode is true for a path that starts with FilePath or for a CD-ROM drive.
+            // Read-only mode is true for the first path in FilePath or for a CD-ROM drive.
             // Error dialogs and the size label are touched only in this mode; otherwise failures
             // set only parseError and JobErrorCode.
             bool isReadOnlyMode = (FilePath.IndexOf(sIsoPos) == 0) || (new DriveInfo(sIsoPos).DriveType == DriveType.CDRom);

@@ -77,6 +77,7 @@ namespace DVD_Protection {
                         // Any failure opening the device or the output ends the disc job. Setting
                         // ErrorFileName lets RunWorkerCompleted report the failing step, and the
                         // partial target is removed.
+                        input.Dispose();
                         this.parseError = true;
                         this.ErrorFileName = Language.Label_prepare;
                         Console.WriteLine(dIsoPos + "失败: " + ex.Message);
@@ -104,6 +105,7 @@ namespace DVD_Protection {
                     }
                 } catch (Exception ex) {
                     this.parseError = true;
+                    this.ErrorFileName = Language.Label_open_src;
                     Console.WriteLine(sIsoPos + "失败: " + ex.Message);
                     MessageBox.Show(ex.Message);
                 }
@@ -314,7 +316,7 @@ namespace DVD_Protection {
                                 // Bar units are thousands of bytes. The label is the percentage of
                                 // Maximum, raised to 1 once any progress exists. For example,
                                 // Value 23,500 of Maximum 4,700,000 gives 0, which is shown as 1%.
-                                progressPercentageNumber = 100 * progressBar.Value / progressBar.Maximum;
+                                progressPercentageNumber = 100L * progressBar.Value / progressBar.Maximum;
                                 if (progressPercentageNumber == 0) {
                                     progressPercentageNumber = 1;
                                 }
@@ -380,7 +382,7 @@ namespace DVD_Protection {
                             tw.Write("<Job Info>");
                             tw.WriteLine("Build CPI Success.");
                             if (JobErrorCode != FileSystem.ErrorCode.ERR_OK) {
-                                tw.WriteLine("ErrorCode=0x{0:x8}", JobErrorCode);
+                                tw.WriteLine("ErrorCode=0x{0:x8}", (int)JobErrorCode);
                             }
                             for (int j = 0; j < JobBadFiles.Count; j++) {
                                 tw.WriteLine("BadFile[{0}]:{1}", (j + 1), JobBadFiles[j]);
@@ -452,7 +454,7 @@ namespace DVD_Protection {
                                 tw.WriteLine("Build CPI Success.");
                             }
                             if (JobErrorCode != FileSystem.ErrorCode.ERR_OK) {
-                                tw.WriteLine("ErrorCode=0x{0:x8}", JobErrorCode);
+                                tw.WriteLine("ErrorCode=0x{0:x8}", (int)JobErrorCode);
                             }
                             for (int j = 0; j < JobBadFiles.Count; j++) {
                                 tw.WriteLine("BadFile[{0}]:{1}", (j + 1), JobBadFiles[j]);

@@ -54,14 +54,14 @@ namespace DVD_Protection
             int num = 0;
             if (!this.checkBox_auto.Checked)
             {
-                // Stops at the first non-digit and puts a message in the box; the steps below then
-                // work on the box text.
+                // Stops at the first non-digit and puts a message in the box, which is then the
+                // result.
                 foreach (char c in text)
                 {
                     if (c < '0' || c > '9')
                     {
-                        this.textBox1.Text = Strings.LB_OnlyNum;
-                        break;
+                        this.rtn = this.textBox1.Text = Strings.LB_OnlyNum;
+                        return;
                     }
                 }
                 int num2 = 0;
@@ -82,7 +82,8 @@ namespace DVD_Protection
                 }
                 else
                 {
-                    text = Strings.LB_ZeroNotAllowed;
+                    this.rtn = this.textBox1.Text = Strings.LB_ZeroNotAllowed;
+                    return;
                 }
                 this.textBox1.Text = text;
                 // More than 7 characters is refused before conversion; 7 digits, 9,999,999 at

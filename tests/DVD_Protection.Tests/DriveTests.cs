@@ -57,7 +57,21 @@ namespace DVD_Protection.Tests
             return (T)typeof(Form1).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
         }
 
-        void Answering(Action job) { Form1Tests.Answering(boxes, job); }
+        void Answering(Action job, bool cancel = false) { Form1Tests.Answering(boxes, job, null, cancel); }
+
+        [System.Runtime.InteropServices.DllImport("libc")]
+        static extern int readlink(string path, byte[] buffer, int size);
+
+        // How many of this process's open files are the file at path.
+        static int OpenHandles(string path)
+        {
+            byte[] target = new byte[4096];
+            return Directory.GetFiles("/proc/self/fd").Count(fd =>
+            {
+                int n = readlink(fd, target, target.Length);
+                return n > 0 && System.Text.Encoding.UTF8.GetString(target, 0, n) == path;
+            });
+        }
 
         [Fact]
         public void BrowseDiscReadsTheDriveAndShowsItsSizes()
@@ -93,6 +107,24 @@ namespace DVD_Protection.Tests
 
             Assert.Equal(new[] { "MessageBoxTitle_Finish: Message_ImgBurn_Finished" }, boxes);
             Assert.Equal(File.ReadAllBytes(image), File.ReadAllBytes(blank));
+            Assert.Equal(0, OpenHandles(blank));
+        }
+
+        [Fact]
+        public void BuildMasterDiscCancelledAtTheBlankDiscPromptReleasesTheDrive()
+        {
+            string image = Path.Combine(dir, "protected.iso"), written = Path.Combine(dir, "written.img");
+            File.WriteAllBytes(image, new byte[2048]);
+            File.WriteAllBytes(written, new byte[4 * 2048]);
+            Open(written);
+            Call("load_default_values", true);
+
+            List<string> build = Get<List<string>>("BuildFilePath");
+            build.Add(image);
+            Answering(() => Call("createCPIDisc_Form", true, build), true);
+
+            Assert.Equal(new[] { "MessageBoxTitle_Message: Message_Insert_Blank_Disc" }, boxes);
+            Assert.Equal(0, OpenHandles(written));
         }
 
         [Fact]

@@ -70,8 +70,9 @@ namespace DVD_Protection.Tests
         void Answering(Action job, Func<bool> done = null) { Answering(boxes, job, done); }
 
         // Runs a job on this thread, then pumps messages until done() holds; each message box that
-        // opens is noted ("caption: text") and closed with OK or Yes, a dialog with its OK button.
-        internal static void Answering(List<string> boxes, Action job, Func<bool> done = null)
+        // opens is noted ("caption: text") and closed with OK or Yes (Cancel where cancel is set),
+        // a dialog with its OK button.
+        internal static void Answering(List<string> boxes, Action job, Func<bool> done = null, bool cancel = false)
         {
             var timer = new System.Windows.Forms.Timer { Interval = 100 };
             timer.Tick += delegate
@@ -81,7 +82,7 @@ namespace DVD_Protection.Tests
                     if (f.GetType().Name == "MessageBoxForm")
                     {
                         boxes.Add(f.Text + ": " + Get<string>(f, "msgbox_text"));
-                        f.DialogResult = f.Controls.OfType<Button>().Any(b => b.DialogResult == DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
+                        f.DialogResult = cancel ? DialogResult.Cancel : f.Controls.OfType<Button>().Any(b => b.DialogResult == DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
                     }
                     else
                         (f.AcceptButton ?? Controls(f).OfType<Button>().FirstOrDefault(b => b.Text == "OK"))?.PerformClick();
@@ -197,6 +198,44 @@ namespace DVD_Protection.Tests
             Answering(() => { }, () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
             Assert.False(File.Exists(output));
             Assert.Equal(new[] { "MessageBoxTitle_Abort: Message_aborted" }, boxes);
+        }
+
+        [Fact]
+        public void GoOnASourceCutShortFailsAndLogsItsErrorCode()
+        {
+            string image = BrowseDvd(600);
+            string log = (string)Call("getAppDataPath", "system.log");
+            int logStart = File.Exists(log) ? File.ReadAllBytes(log).Length : 0;
+            using (FileStream source = File.Open(image, FileMode.Open))
+                source.SetLength(source.Length / 2);
+
+            Answering(() => Call("goBtn_Go"), () => !Get<System.ComponentModel.BackgroundWorker>("bwConvert").IsBusy && boxes.Count > 0);
+
+            // The run's log entry is written once, whole, with the job's error code in hex.
+            string entry = System.Text.Encoding.UTF8.GetString(File.ReadAllBytes(log).Skip(logStart).ToArray());
+            Assert.Single(System.Text.RegularExpressions.Regex.Matches(entry, "Timestamp :"));
+            Assert.Contains("ErrorCode=0x" + ((int)Get<FileSystem.ErrorCode>("JobErrorCode")).ToString("x8"), entry);
+            Assert.EndsWith("--End--\r\n\r\n", entry);
+        }
+
+        [Fact]
+        public void LayerBreakOkGivesTheMessageForABoxThatHoldsNoNumber()
+        {
+            using (LayerBreakForm dialog = new LayerBreakForm())
+            {
+                MethodInfo ok = typeof(LayerBreakForm).GetMethod("btn_OK_Click", BindingFlags.NonPublic | BindingFlags.Instance);
+                // The box's first text is not a number.
+                ok.Invoke(dialog, new object[] { null, EventArgs.Empty });
+                Assert.Equal(Strings.LB_OnlyNum, dialog.returnmsg());
+
+                Get<TextBox>(dialog, "textBox1").Text = "000";
+                ok.Invoke(dialog, new object[] { null, EventArgs.Empty });
+                Assert.Equal(Strings.LB_ZeroNotAllowed, dialog.returnmsg());
+
+                Get<TextBox>(dialog, "textBox1").Text = "00123";
+                ok.Invoke(dialog, new object[] { null, EventArgs.Empty });
+                Assert.Equal("123", dialog.returnmsg());
+            }
         }
 
         [Fact]
