@@ -48,16 +48,24 @@ Public Class FBB
             AddNewBar()
         End If
         ' After the call above, m_bar always has at least one element. Growing appends new bars.
-        ' Shrinking keeps only the first m_NumBars entries of all three arrays.
+        ' Shrinking disposes the dropped bars and tooltips, then keeps only the first m_NumBars
+        ' entries of all three arrays. Either way the widths are then recomputed for the current
+        ' size and the control repaints.
         If m_bar.Length < m_NumBars Then
             For k As Integer = m_bar.Length To m_NumBars - 1
                 AddNewBar()
             Next
         Else
+            For k As Integer = m_NumBars To m_bar.Length - 1
+                m_bar(k).Dispose()
+                m_ToolTip(k).Dispose()
+            Next
             ReDim Preserve m_bar(m_NumBars - 1)
             ReDim Preserve m_Value(m_NumBars - 1)
             ReDim Preserve m_ToolTip(m_NumBars - 1)
         End If
+        AdjustWidths()
+        Me.Invalidate()
     End Sub
 
     Private Sub AddNewBar()
@@ -78,7 +86,7 @@ Public Class FBB
         ' The new bar has value 1, so widths are recomputed to include it.
         AdjustWidths()
         ' The picture boxes stay hidden. Their bounds only tell FBB_Paint where to fill each bar's
-        ' color on the control itself.
+        ' color on the control itself, and the tooltips go on the control, which the user hovers.
         m_bar(n - 1).Visible = False
         m_bar(n - 1).Parent = Me
 
@@ -87,7 +95,7 @@ Public Class FBB
         m_ToolTip(n - 1).IsBalloon = True
         m_ToolTip(n - 1).ToolTipTitle = "Balance Bar"
         ' The default text numbers bars from 1, while idx counts from 0.
-        m_ToolTip(n - 1).SetToolTip(m_bar(n - 1), "Bar " & CStr(n))
+        m_ToolTip(n - 1).SetToolTip(Me, "Bar " & CStr(n))
         m_ToolTip(n - 1).UseFading = True
         m_ToolTip(n - 1).UseAnimation = False
         m_ToolTip(n - 1).ShowAlways = False
@@ -119,8 +127,8 @@ Public Class FBB
         ' The two pixels taken off leave a one-pixel margin on each side. For example, Width 194
         ' with values 1,2,1 gives 192 / 4 = 48 pixels per point.
         Dim PixelsPerPoint As Double = (Me.Width - 2) / TotVal                  ' Calculate how many pixels each percentage point represents
-        ' Bars after the last positive value are not laid out. z is never below 0 here, because
-        ' the total is positive.
+        ' Bars after the last positive value get no width, so FBB_Paint draws nothing for them. z
+        ' is never below 0 here, because the total is positive.
         For z = UBound(pv) To 0 Step -1                                         ' Find the last element with a not-null value and use it for calculating the end of the ownerdraw bar
             If pv(z) > 0 Then Exit For
         Next z
@@ -139,6 +147,9 @@ Public Class FBB
         Left = Left + m_bar(z).Width
         m_bar(z).Height = Me.Height - 2
         m_bar(z).Invalidate()
+        For k As Integer = z + 1 To UBound(pv)
+            m_bar(k).Width = 0
+        Next k
     End Sub
 
     Private Sub setCaptionSize()
@@ -175,7 +186,7 @@ Public Class FBB
         Set(ByVal Value As Color)
             If idx >= m_bar.GetLowerBound(0) And idx <= m_bar.GetUpperBound(0) Then
                 m_bar(idx).BackColor = Value
-                m_bar(idx).Invalidate()
+                Me.Invalidate()
             End If
         End Set
     End Property
@@ -188,7 +199,7 @@ Public Class FBB
             If idx >= m_Value.GetLowerBound(0) And idx <= m_Value.GetUpperBound(0) Then
                 m_Value(idx) = [Value]
                 AdjustWidths()
-                m_bar(idx).Invalidate()
+                Me.Invalidate()
             End If
         End Set
     End Property
@@ -206,7 +217,7 @@ Public Class FBB
     Public Property BarToolTipText(ByVal idx As Integer) As String
         Get
             If idx >= m_bar.GetLowerBound(0) And idx <= m_bar.GetUpperBound(0) Then
-                BarToolTipText = m_ToolTip(idx).GetToolTip(m_bar(idx))
+                BarToolTipText = m_ToolTip(idx).GetToolTip(Me)
             Else
                 BarToolTipText = ""
             End If
@@ -214,7 +225,7 @@ Public Class FBB
         Set(ByVal Value As String)
 
             If idx >= m_bar.GetLowerBound(0) And idx <= m_bar.GetUpperBound(0) Then
-                m_ToolTip(idx).SetToolTip(m_bar(idx), Value)
+                m_ToolTip(idx).SetToolTip(Me, Value)
             End If
 
         End Set
@@ -340,6 +351,13 @@ Public Class FBB
     Private Sub FBB_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         Makebars()
         setCaptionSize()
+    End Sub
+
+    ' Every bar's tooltip is on the control, so only the one of the bar under the pointer is active.
+    Private Sub FBB_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+        For k As Integer = 0 To m_bar.Length - 1
+            m_ToolTip(k).Active = m_bar(k).Bounds.Contains(e.Location)
+        Next
     End Sub
 
     Private Sub labCaption_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles labCaption.Paint

@@ -16,9 +16,10 @@ Public Class FPB
     Private m_BarBackColor As Color = SystemColors.Control
     ''' <summary>
     ''' Sub-bars live in slots 1 to m_SubBarsQty and slot 0 is never filled, so the array length is
-    ''' always m_SubBarsQty + 1 once built.
+    ''' always m_SubBarsQty + 1 once built. It starts with slot 0 alone, and the sub-bar properties
+    ''' take only indexes above slot 0.
     ''' </summary>
-    Private m_SubBars() As FPB
+    Private m_SubBars(0) As FPB
     Private m_SubBar As Boolean = False
     Private m_MultiBar As Boolean = False
     Private m_initalised As Boolean = False
@@ -165,7 +166,9 @@ Public Class FPB
 
             If (Me.m_SubBars IsNot Nothing) Then
                 Dim i As Integer
-                For i = 1 To Me.m_SubBarsQty
+                ' While MultiBar is off the count may be ahead of the array, which makeSubBars only
+                ' catches up once MultiBar is on again.
+                For i = 1 To Math.Min(Me.m_SubBarsQty, Me.m_SubBars.GetUpperBound(0))
                     Me.m_SubBars(i).Top = CInt((Me.ClientSize.Height / 2))
                     Me.m_SubBars(i).Height = CInt(((Me.ClientSize.Height / 2) - 1))
                     Me.m_SubBars(i).Left = CInt(((Me.ClientSize.Width / Me.m_SubBarsQty) * (i - 1)))
@@ -190,14 +193,14 @@ Public Class FPB
     ''' </summary>
     Default Public Property SubBarMainBackColor(ByVal idx As Integer) As Color
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).BackColor
             Else
                 Return SystemColors.Control
             End If
         End Get
         Set(value As Color)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).BackColor = value
                 Me.m_SubBars(idx).Invalidate()
             End If
@@ -215,14 +218,14 @@ Public Class FPB
 
     Public Property SubBarMax(ByVal idx As Integer) As Integer
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).MainMax
             Else
                 Return 0
             End If
         End Get
         Set(value As Integer)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 If (Me.m_SubBars(idx).MainMax > Me.m_SubBars(idx).MainMin) Then
                     Me.m_SubBars(idx).MainMax = value
                     ' After the range changes, the sub-bar's Value is pulled back inside it. The
@@ -236,14 +239,14 @@ Public Class FPB
 
     Public Property SubBarMin(ByVal idx As Integer) As Integer
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).MainMin
             Else
                 Return 0
             End If
         End Get
         Set(value As Integer)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 If (Me.m_SubBars(idx).MainMin < Me.m_SubBars(idx).MainMax) Then
                     Me.m_SubBars(idx).MainMin = value
                     ' After the range changes, the sub-bar's Value is pulled back inside it.
@@ -256,14 +259,14 @@ Public Class FPB
 
     Public Property SubBarDividerColor(ByVal idx As Integer) As Color
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).BarDividerColor
             Else
                 Return SystemColors.Control
             End If
         End Get
         Set(value As Color)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).BarDividerColor = value
                 Me.mainset.Invalidate()
             End If
@@ -272,14 +275,14 @@ Public Class FPB
 
     Public Property SubBarTextForeColor(ByVal idx As Integer) As Color
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).BarTextForeColor
             Else
                 Return SystemColors.Control
             End If
         End Get
         Set(value As Color)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).BarTextForeColor = value
             End If
         End Set
@@ -287,14 +290,14 @@ Public Class FPB
 
     Public Property SubBarForeColor(ByVal idx As Integer) As Color
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).BarForeColor
             Else
                 Return SystemColors.Control
             End If
         End Get
         Set(value As Color)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).BarForeColor = value
             End If
         End Set
@@ -302,14 +305,14 @@ Public Class FPB
 
     Public Property SubBarBackColor(ByVal idx As Integer) As Color
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).BarBackColor
             Else
                 Return SystemColors.Control
             End If
         End Get
         Set(value As Color)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).BarBackColor = value
             End If
         End Set
@@ -317,14 +320,14 @@ Public Class FPB
 
     Public Property SubBarText(ByVal idx As Integer) As String
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).BarText
             Else
                 Return ""
             End If
         End Get
         Set(value As String)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).BarText = value
             End If
         End Set
@@ -332,14 +335,14 @@ Public Class FPB
 
     Public Property SubBarToolTipBackColor(ByVal idx As Integer) As Color
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).ToolTipBackColor
             Else
                 Return Me.ttFBP.BackColor
             End If
         End Get
         Set(value As Color)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).ToolTipBackColor = value
             End If
         End Set
@@ -347,14 +350,14 @@ Public Class FPB
 
     Public Property SubBarToolTipText(ByVal idx As Integer) As String
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).ToolTipText
             Else
                 Return ""
             End If
         End Get
         Set(value As String)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).ToolTipText = value
             End If
         End Set
@@ -362,7 +365,7 @@ Public Class FPB
 
     Property SubBarToolTipTitle(ByVal idx As Integer) As String
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) _
+            If (idx > Me.m_SubBars.GetLowerBound(0)) _
             And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).ToolTipTitle
             Else
@@ -370,7 +373,7 @@ Public Class FPB
             End If
         End Get
         Set(value As String)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) _
+            If (idx > Me.m_SubBars.GetLowerBound(0)) _
             And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).ToolTipTitle = value
             End If
@@ -379,14 +382,14 @@ Public Class FPB
 
     Public Property SubBarValue(ByVal idx As Integer) As Integer
         Get
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Return Me.m_SubBars(idx).Value
             Else
                 Return 0
             End If
         End Get
         Set(value As Integer)
-            If (idx >= Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
+            If (idx > Me.m_SubBars.GetLowerBound(0)) And (idx <= Me.m_SubBars.GetUpperBound(0)) Then
                 Me.m_SubBars(idx).Value = value
             End If
         End Set
@@ -519,6 +522,7 @@ Public Class FPB
         Set(ByVal Value As Boolean)
             Me.m_MultiBar = Value
             If Me.m_MultiBar Then Me.makeSubBars()
+            Me.setMainBar()
             Me.setCaptionSize()
         End Set
     End Property
@@ -590,9 +594,9 @@ Public Class FPB
 
         ' A zero or negative range would divide by zero, so the fill is left empty instead.
         If Me.m_MainMax - Me.m_MainMin > 0 Then
-            ' The split point scales Value across the control width. For width 518, range 0 to 100
-            ' and Value 50, the divider is 259.
-            divider = CInt((Me.ClientSize.Width / (Me.m_MainMax - Me.m_MainMin)) * Me.m_Value)
+            ' The split point scales Value above MainMin across the control width. For width 518,
+            ' range 0 to 100 and Value 50, the divider is 259.
+            divider = CInt((Me.ClientSize.Width / (Me.m_MainMax - Me.m_MainMin)) * (Me.m_Value - Me.m_MainMin))
         Else
             divider = 0
         End If

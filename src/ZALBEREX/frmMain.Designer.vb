@@ -97,7 +97,7 @@ Partial Class frmMain
         '
         'sfdDestination
         '
-        Me.sfdDestination.CheckFileExists = True
+        Me.sfdDestination.CheckFileExists = False
         '
         'ofdSource
         '

@@ -169,11 +169,9 @@ Public Class frmMain
         ' Here the source is already in the DVD9 range and the projection exceeds 4173824 sectors.
         If ((ifileNameSize / 2048 > 2298368 And ifileNameSize / 2048 <= 4173824) And projectedSize > 4173824) Then
             Mbox.MBox(Me, "WARNING!" + vbCrLf + vbCrLf + "Projected Protected ISO Image" + vbCrLf + "is larger than DVD9. Patronus" + vbCrLf + "can make the image file, but you" + vbCrLf + "may not be able to Burn it to DVD.", Mbox.mbStyle.mbWarning, "CopyLock Message")
-        End If
-
-        ' This test ignores the source size, so it also fires for every case the test above
-        ' caught.
-        If projectedSize > 4173824 Then
+        ' Any other projection above 4173824 sectors, whatever the source size, gets the same
+        ' warning, shown once.
+        ElseIf projectedSize > 4173824 Then
             Mbox.MBox(Me, "WARNING!" + vbCrLf + vbCrLf + "Projected Protected ISO Image" + vbCrLf + "is larger than DVD9. Patronus" + vbCrLf + "can make the image file, but you" + vbCrLf + "may not be able to Burn it to DVD.", Mbox.mbStyle.mbWarning, "CopyLock Message")
         End If
 
@@ -257,7 +255,7 @@ Public Class frmMain
         With sfdDestination
             .Title = "Please Specify Destination Image File"
             .Filter = "VCP Images (*.vcp)|*.vcp|All Files (*.*)|*.*"
-            ' Overrides the designer's True so that a new file name can be typed.
+            ' Kept False, as in the designer, so that a new file name can be typed.
             .CheckFileExists = False
             .InitialDirectory = StoreFolder
             If .ShowDialog() = DialogResult.Cancel Then

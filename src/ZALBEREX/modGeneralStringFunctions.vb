@@ -304,7 +304,7 @@ Module modGeneralStringFunctions
 		' Index must be below the upper bound, or the result is "".
 		If UBound(ByteArray) > Index Then
 			If UBound(ByteArray) < (Index + Length) Then
-				Length = UBound(ByteArray) - Index
+				Length = UBound(ByteArray) - Index + 1
 			End If
 			For i = Index To Index + Length - 1
 				If ByteArray(i) >= Asc(" ") And ByteArray(i) < 128 Then

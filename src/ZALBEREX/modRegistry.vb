@@ -41,6 +41,7 @@ Module modRegistry
 
             If (Not SubKey Is Nothing) Then
                 ReturnString = CStr(SubKey.GetValue(ValueName))
+                SubKey.Close()
             End If
         Catch ex As Exception
             ErrInfo = ex.Message
@@ -67,8 +68,11 @@ Module modRegistry
 
         MainKey = Registry.CurrentUser
         BaseKey = MainKey.CreateSubKey("Software")
+        BaseKey.Close()
         BaseKey = MainKey.CreateSubKey("Software\Fentafen Tech")
+        BaseKey.Close()
         BaseKey = MainKey.CreateSubKey(REGBASE)
+        BaseKey.Close()
     End Sub
 
     ''' <summary>
@@ -107,6 +111,7 @@ Module modRegistry
             ' SetValue picks the registry type from the runtime type of Value, e.g. String becomes
             ' REG_SZ and Integer becomes REG_DWORD.
             SubKey.SetValue(ValueName, Value)
+            SubKey.Close()
             Return True
 
         Catch ex As Exception

@@ -252,3 +252,108 @@ Public Class FrmMainTests
         End Using
     End Sub
 End Class
+
+''' <summary>The window's bar controls and string helpers, used on their own.</summary>
+Public Class BarTests
+    ''' <summary>The colour FBB paints at x in the middle row, drawn into a bitmap the control's size.</summary>
+    Private Shared Function Pixel(ByVal bar As FBB, ByVal x As Integer) As Integer
+        Using bmp As New Bitmap(bar.Width, bar.Height), g = Graphics.FromImage(bmp)
+            GetType(FBB).GetMethod("FBB_Paint", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bar, New Object() {bar, New PaintEventArgs(g, bar.ClientRectangle)})
+            Return bmp.GetPixel(x, bar.Height \ 2).ToArgb()
+        End Using
+    End Function
+
+    ''' <summary>A bar 100 wide and 10 high, bar 0 red and bar 1 blue.</summary>
+    Private Shared Function TwoBars() As FBB
+        Dim bar As New FBB With {.Size = New Size(100, 10), .NumBars = 2}
+        bar.BarBackColor(0) = Color.Red
+        bar.BarBackColor(1) = Color.Blue
+        Return bar
+    End Function
+
+    <Fact>
+    Public Sub BalanceBarsReachRightEdgeAfterWidening()
+        Dim bar = TwoBars()
+        bar.Width = 200
+        Assert.Equal(Color.Blue.ToArgb(), Pixel(bar, 190))
+    End Sub
+
+    <Fact>
+    Public Sub BalanceBarsReachRightEdgeWithFewerBars()
+        Dim bar = TwoBars()
+        bar.NumBars = 3
+        bar.NumBars = 2
+        Assert.Equal(Color.Blue.ToArgb(), Pixel(bar, 90))
+    End Sub
+
+    <Fact>
+    Public Sub BalanceBarSetToZeroIsNotDrawn()
+        Dim bar = TwoBars()
+        bar.BarValue(1) = 0
+        Assert.Equal(Color.Red.ToArgb(), Pixel(bar, 90))
+    End Sub
+
+    <Fact>
+    Public Sub BalanceBarValueAndColorRepaintControl()
+        Using f As New Form(), bar = TwoBars()
+            f.Controls.Add(bar)
+            f.Show()
+            Dim n = 0
+            AddHandler bar.Invalidated, Sub(s, e) n += 1
+            bar.BarValue(0) = 3
+            Assert.Equal(1, n)
+            bar.BarBackColor(1) = Color.Green
+            Assert.Equal(2, n)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BalanceBarToolTipIsOnControl()
+        Dim bar = TwoBars()
+        bar.BarToolTipText(1) = "Free"
+        Dim tips = CType(GetType(FBB).GetField("m_ToolTip", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(bar), ToolTip())
+        Assert.Equal("Free", tips(1).GetToolTip(bar))
+        ' Over bar 1, only its tip is active.
+        GetType(FBB).GetMethod("FBB_MouseMove", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bar, New Object() {bar, New MouseEventArgs(MouseButtons.None, 0, 75, 5, 0)})
+        Assert.False(tips(0).Active)
+        Assert.True(tips(1).Active)
+    End Sub
+
+    <Fact>
+    Public Sub ProgressFillCountsFromMinimum()
+        Dim bar As New FPB With {.Size = New Size(200, 20), .BarForeColor = Color.Red, .BarBackColor = Color.Blue}
+        bar.MainMax = 200
+        bar.MainMin = 100
+        bar.Value = 150
+        Using bmp As New Bitmap(200, 20), g = Graphics.FromImage(bmp)
+            GetType(FPB).GetMethod("mainset_Paint", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bar, New Object() {bar, New PaintEventArgs(g, bar.ClientRectangle)})
+            Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(50, 5).ToArgb())
+            Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(150, 5).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProgressSubBarOutOfRangeGivesFallback()
+        Dim bar As New FPB()
+        Assert.Equal(SystemColors.Control, bar(1))
+        bar.ToolTipTitle(True) = "Scan"
+        Assert.Equal("Scan", bar.ToolTipTitle)
+        bar.MultiBar = True
+        bar.SubBars = 2
+        Assert.Equal(SystemColors.Control, bar(0))
+    End Sub
+
+    <Fact>
+    Public Sub ProgressResizesWithMoreSubBarsWhileMultiBarOff()
+        Dim bar As New FPB With {.MultiBar = True, .SubBars = 1}
+        bar.MultiBar = False
+        bar.SubBars = 3
+        bar.Width = 300
+        Assert.Equal(300, bar.Width)
+    End Sub
+
+    <Fact>
+    Public Sub BlockToStringKeepsLastByte()
+        Assert.Equal("ABC", ConvertByteArrayBlockToString(New Byte() {65, 66, 67}, 0, 3))
+    End Sub
+End Class
