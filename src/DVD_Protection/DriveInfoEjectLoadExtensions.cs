@@ -51,6 +51,8 @@ namespace DVD_Protection
         public static void close_drive(this System.IO.DriveInfo drive)
         {
             DiskLib.DeviceIO.CloseHandle(volume);
+            // The handle is closed now; the SafeFileHandle must not close it again when collected.
+            volume.SetHandleAsInvalid();
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]

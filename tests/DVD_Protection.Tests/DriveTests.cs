@@ -125,6 +125,13 @@ namespace DVD_Protection.Tests
 
             Assert.Equal(new[] { "MessageBoxTitle_Message: Message_Insert_Blank_Disc" }, boxes);
             Assert.Equal(0, OpenHandles(written));
+            // Releasing the drive's handle object, as the collector does once the next burn opens
+            // a drive, leaves the files opened since alone.
+            using (FileStream other = File.Create(Path.Combine(dir, "other.bin")))
+            {
+                DriveInfoEjectLoadExtensions.volume.Dispose();
+                other.WriteByte(1);
+            }
         }
 
         [Fact]
