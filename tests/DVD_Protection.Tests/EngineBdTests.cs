@@ -21,7 +21,7 @@ namespace DVD_Protection.Tests
 
         const int P = 257; // partition start
 
-        // Mounts the built image as Form1.7.cs does, protects it with 1 MiB gaps and 3 dummies, and creates the target.
+        // Mounts the built image as Form1.Parse.cs does, protects it with 1 MiB gaps and 3 dummies, and creates the target.
         static UDF_BD Protect(Stream s, Stream d, BackgroundWorker bw)
         {
             UDF_BD bd = new UDF_BD();
@@ -123,7 +123,7 @@ namespace DVD_Protection.Tests
             data = 1 + meta;
             foreach (N n in nodes.Where(n => n.Kids == null && !n.Embedded)) { n.Block = data; data += (n.Data.Length + 2047) / 2048; }
             byte[] img = new byte[(P + data) * 2048];
-            // ISO 9660 descriptors (primary, supplementary, terminator) before the UDF ones, as Form1.7.cs's BD test wants
+            // ISO 9660 descriptors (primary, supplementary, terminator) before the UDF ones, as Form1.Parse.cs's BD test wants
             string[] vrs = { "CD001", "CD001", "CD001", "BEA01", "NSR03", "TEA01" };
             for (int i = 0; i < 6; i++) { img[(16 + i) * 2048] = (byte)(i < 2 ? i + 1 : i == 2 ? 255 : 0); img[(16 + i) * 2048 + 6] = 1; Put(img, (16 + i) * 2048 + 1, vrs[i]); }
             Put(img, 32 * 2048 + 24, new byte[] { 8 }, "TESTBD"); img[32 * 2048 + 55] = 7; Tag(img, 32 * 2048, 1, 32);
