@@ -9,10 +9,9 @@ internal class CloseButton {
 
    [MethodImpl(MethodImplOptions.NoInlining)]
    public static void EnableDisable(Form form, bool isEnable) {
-      // The literals are SC_CLOSE and MF_GRAYED. When isEnable is true, GetSystemMenu restores the
-      // default window menu, which brings close back; when false, it returns the current menu,
-      // whose close item is greyed.
-      EnableMenuItem(GetSystemMenu(form.Handle, isEnable), 61536, 1);
+      // When isEnable is true, GetSystemMenu restores the default window menu, which brings close
+      // back; when false, it returns the current menu, whose close item is greyed.
+      EnableMenuItem(GetSystemMenu(form.Handle, isEnable), SC_CLOSE, MF_GRAYED);
    }
 
    [DllImport("user32.dll", EntryPoint = "GetSystemMenu", CharSet = CharSet.Ansi)]
