@@ -20,10 +20,6 @@ namespace DVD_Protection
 {
     public partial class Form1 : Form
     {
-        /// <summary>
-        /// NoInlining keeps this method as its own call frame instead of letting the JIT merge it
-        /// into its callers.
-        /// </summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
         private void ChageLanguage()
         {

@@ -22,7 +22,7 @@ namespace DVD_Protection
         /// Puts the form back to a plain, non-dongle state. The licence flags are cleared here so
         /// that a key found during an earlier run cannot carry over once this mode is chosen again.
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void buttonEnableOCP()
         {
             browseSourceBtn.Enabled = true;
@@ -49,7 +49,7 @@ namespace DVD_Protection
         /// Locks every browse, start and abort control before the key check runs, so the user
         /// cannot start any work while the licence state is still unsettled.
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void buttonDisableOCP()
         {
             browseSourceBtn.Enabled = false;
@@ -84,7 +84,7 @@ namespace DVD_Protection
         /// Leaves only Abort enabled while a conversion is running. The mode checkbox and the
         /// options menu are locked as well, so settings cannot change partway through a job.
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void buttonEnableStart()
         {
             browseSourceBtn.Enabled = false;
@@ -105,7 +105,7 @@ namespace DVD_Protection
         /// Destination stays disabled because a new source has to be parsed first, and that step
         /// turns it back on.
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void buttonEnableFinish()
         {
             browseSourceBtn.Enabled = true;
@@ -129,7 +129,7 @@ namespace DVD_Protection
         /// Draws a fresh dummy-file count for each source. The front bad-sector size is reset to
         /// its constant and the rear size to 0x1_0000 (65536).
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void init_BadSector()
         {
             BDBadSectorSize = constBDBadSector;
@@ -150,7 +150,7 @@ namespace DVD_Protection
         /// second. The value is 4488 by default and 23866 for F_PDVD. The label text is rewritten
         /// only when change is true, so callers can fetch the limit without touching the UI.
         /// </summary>
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private int changeDiscTypeLabel(bool change)
         {
             int is_32G_VCBF = 4488;
@@ -165,7 +165,7 @@ namespace DVD_Protection
                         // Source size is in bytes. Dividing by 1048576 gives MB, so a
                         // 30,000,000,000-byte image gives 28610 MB. That is at or below 47732, so
                         // the single-layer texts are shown.
-                        if ((sourceIso.size / (int)1048576) <= volume_size_25GB)
+                        if ((sourceIso.size / 1048576) <= volume_size_25GB)
                         {
                             this.label7.Text = "SL DVD(D):";
                             this.label11.Text = "SL DVD(V):";
@@ -200,7 +200,7 @@ namespace DVD_Protection
         }
 
         // detect source ISO format
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void ParseSourceISO()
         {
             // The dummy-file count and both ISO descriptions are rebuilt for each source, so
@@ -282,7 +282,7 @@ namespace DVD_Protection
                                 // The UHD extension depends on the output size as it stands after
                                 // parse. An output above 47732 MB gets .vcbd, and one at or below
                                 // it gets .vc32g.
-                                if((destinationIso.size / (int)1048576) > volume_size_25GB)
+                                if((destinationIso.size / 1048576) > volume_size_25GB)
                                 { 
                                     auto_ext = ".vcbd";
                                 }
@@ -321,7 +321,7 @@ namespace DVD_Protection
 
                         // Violet marks the media choice. If the source is at or below the limit,
                         // the first label is highlighted; otherwise the second.
-                        if ((sourceIso.size / (int)1048576) <= is_32G_VCBF)
+                        if ((sourceIso.size / 1048576) <= is_32G_VCBF)
                         {
                             label7.BackColor = Color.Violet;
                         }
@@ -331,7 +331,7 @@ namespace DVD_Protection
                         }
 
                         //Change the label image and dIsoPos
-                        if ((destinationIso.size / (int)1048576) <= is_32G_VCBF)
+                        if ((destinationIso.size / 1048576) <= is_32G_VCBF)
                         {
                             label11.BackColor = Color.Violet;
                         }
@@ -345,7 +345,7 @@ namespace DVD_Protection
                             int volume_size_25GB = 47732;
                             // Past 47732 MB a second prefix is added in front, so "x.vc770"
                             // becomes "dl_x.iso" and then "uhd_dl_x.iso".
-                            if ((destinationIso.size / (int)1048576) > volume_size_25GB)
+                            if ((destinationIso.size / 1048576) > volume_size_25GB)
                             {
                                 dIsoPos = Path.GetDirectoryName(dIsoPos) + "\\uhd_" + Path.GetFileNameWithoutExtension(dIsoPos) + ".iso";
                             }
@@ -379,7 +379,7 @@ namespace DVD_Protection
             fr.Dispose();
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void Monitor(Object DesStream)
         {
             int timeCount = 0;
@@ -432,14 +432,14 @@ namespace DVD_Protection
             bwConvert.CancelAsync();
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void help()
         {
             // The file name is relative, so it is resolved against the current working directory.
             System.Diagnostics.Process.Start("ZalroRix.pdf");
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void about()
         {
             string caption = LanguageString.Message_About;
@@ -449,7 +449,7 @@ namespace DVD_Protection
         }
 
         // To select the source of DVD conversion
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private void browseSource(string SourceISO_path, string DestISO_path)
         {
             // Displays an OpenFileDialog so the user can select a source ISO.
@@ -555,7 +555,7 @@ namespace DVD_Protection
                             }
                             FileInfo infoSourceISO = new FileInfo(sIsoPos);
                             sourceIso.size = infoSourceISO.Length;
-                            sourceSizeLabel.Text = (sourceIso.size / (int)1048576).ToString() + "MB";
+                            sourceSizeLabel.Text = (sourceIso.size / 1048576).ToString() + "MB";
                             progressLabel.Text = "...";
                                                         
                             try
@@ -586,7 +586,7 @@ namespace DVD_Protection
                             {
                                 int is_32G_VCBF = changeDiscTypeLabel(true);
 
-                                if ((sourceIso.size / (int)1048576) <= is_32G_VCBF)
+                                if ((sourceIso.size / 1048576) <= is_32G_VCBF)
                                 {
                                     label7.BackColor = Color.Violet;
                                 }
@@ -595,10 +595,10 @@ namespace DVD_Protection
                                     label8.BackColor = Color.Violet;
                                 }
 
-                                destinationSizeLabel.Text = (destinationIso.size / (int)1048576).ToString() + "MB";
+                                destinationSizeLabel.Text = (destinationIso.size / 1048576).ToString() + "MB";
                                 browseDestinationBtn.Enabled = true;
                                 browseDestinationToolStripMenuItem.Enabled = true;
-                                if ((destinationIso.size / (int)1048576) <= is_32G_VCBF)
+                                if ((destinationIso.size / 1048576) <= is_32G_VCBF)
                                 {
                                     label11.BackColor = Color.Violet;
                                 }
@@ -614,12 +614,12 @@ namespace DVD_Protection
                                         // source itself is under the limit and no rebuild has
                                         // already chosen dual layer. Every other case is accepted
                                         // as Yes.
-                                        if ((!parseRebuildUseDL) && ((sourceIso.size / (int)1048576) < is_32G_VCBF))
+                                        if ((!parseRebuildUseDL) && ((sourceIso.size / 1048576) < is_32G_VCBF))
                                             dialogResult_flag = MessageBox.Show(LanguageString.Message_Alert_useDL, LanguageString.MessageBoxTitle_Warning, MessageBoxButtons.YesNo);
                                         else
                                             dialogResult_flag = DialogResult.Yes;
                                     }
-                                    else if ((destinationIso.size / (int)1048576) >= 8355)
+                                    else if ((destinationIso.size / 1048576) >= 8355)
                                     {
                                         System.Console.WriteLine("Output ISO too large");
                                         MessageBox.Show(LanguageString.Message_OverDVDDL_volume_size, LanguageString.MessageBoxTitle_Error);
@@ -628,7 +628,7 @@ namespace DVD_Protection
                                         sourceLabel.Text = "..." + resourceManager.GetString("sourceString");
                                         sourceSizeLabel.Text = "";
                                     }
-                                    else if ((destinationIso.size / (int)1048576) >= 8152)
+                                    else if ((destinationIso.size / 1048576) >= 8152)
                                     {
                                         dialogResult_flag = MessageBox.Show(LanguageString.Message_OverStandardDVDDL_volume, LanguageString.MessageBoxTitle_Warning, MessageBoxButtons.YesNo);
                                     }
@@ -674,7 +674,7 @@ namespace DVD_Protection
             }
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining)] // Disable inlining this method
+        [MethodImpl(MethodImplOptions.NoInlining)]
         private string ReplaceAllExtention(string InputPath, string rep_ext)
         {
             string DestNameOnlyOne = Path.GetFileNameWithoutExtension(InputPath);
