@@ -32,13 +32,12 @@ namespace DVD_Protection {
             if (new DriveInfo(sIsoPos).DriveType == DriveType.CDRom) {
                 isfromDisc = true;
                 try {
-                    // Read-only access with read sharing, opening an existing device. The handle
-                    // is passed to the FileStream below, which then owns it.
-                    Microsoft.Win32.SafeHandles.SafeFileHandle disk1 =
+                    // The handle is passed to the FileStream below, which then owns it.
+                    Microsoft.Win32.SafeHandles.SafeFileHandle disc =
                         DiskLib.DeviceIO.CreateFile(@"\\.\" + sIsoPos,
-                        0x80000000,
-                        0x1,
-                        IntPtr.Zero, 0x3,
+                        DiskLib.DeviceIO.GENERIC_READ,
+                        DiskLib.DeviceIO.FILE_SHARE_READ,
+                        IntPtr.Zero, DiskLib.DeviceIO.OPEN_EXISTING,
                         0x80,
                         IntPtr.Zero);
 
@@ -49,18 +48,18 @@ namespace DVD_Protection {
                     readSpeed.RequestType = DeviceControl._CDROM_SPEED_REQUEST.CdromSetSpeed;
                     readSpeed.ReadSpeed = UInt16.MaxValue;
 
-                    UInt32 dwBytesReturned1 = 8;
-                    DeviceControl.DeviceIoControl(disk1, 0x24060, &readSpeed, (UInt32)sizeof(DeviceControl._CDROM_SET_SPEED), null, (UInt32)0, &dwBytesReturned1, null);
+                    UInt32 bytesReturned = 8;
+                    DeviceControl.DeviceIoControl(disc, DeviceControl.IOCTL_CDROM_SET_SPEED, &readSpeed, (UInt32)sizeof(DeviceControl._CDROM_SET_SPEED), null, 0, &bytesReturned, null);
 
-                    System.IO.Stream input = new System.IO.FileStream(disk1, System.IO.FileAccess.Read);
+                    System.IO.Stream input = new System.IO.FileStream(disc, System.IO.FileAccess.Read);
                     try {
                         // FileMode.Create truncates any earlier output at dIsoPos.
                         using (System.IO.Stream output = System.IO.File.Open(dIsoPos, System.IO.FileMode.Create)) {
                             if (!bwConvert.CancellationPending) {
-                                // Format 5 takes the BD path and gives a .cpr result; every other
+                                // BD_ComboCD takes the BD path and gives a .cpr result; every other
                                 // format goes through convert and gives .vcp, matching the labels
                                 // set in ProgressChanged.
-                                if (sourceIso.format == 5) {
+                                if (sourceIso.format == (int)ISOType.Format.BD_ComboCD) {
                                     JobErrorCode = convertBD(input, output);
                                 } else {
                                     JobErrorCode = convert(input, output);
@@ -121,7 +120,7 @@ namespace DVD_Protection {
                     try {
                         using (System.IO.Stream output = System.IO.File.Open(dIsoPos, System.IO.FileMode.Create)) {
                             if (!bwConvert.CancellationPending) {
-                                if (sourceIso.format == 5) {
+                                if (sourceIso.format == (int)ISOType.Format.BD_ComboCD) {
                                     JobErrorCode = convertBD(srcIso, output);
                                 } else {
                                     JobErrorCode = convert(srcIso, output);
@@ -235,7 +234,7 @@ namespace DVD_Protection {
                                         // Waits ReadDisc_TimeOutCount milliseconds before each
                                         // conversion attempt.
                                         System.Threading.Thread.Sleep(ReadDisc_TimeOutCount);
-                                        if (sourceIso.format == 5) {
+                                        if (sourceIso.format == (int)ISOType.Format.BD_ComboCD) {
                                             JobErrorCode = convertBD(srcIso, output);
                                         } else {
                                             JobErrorCode = convert(srcIso, output);
@@ -330,7 +329,7 @@ namespace DVD_Protection {
                             sourceLabel.Text += (" (" + (FilePath.IndexOf(sIsoPos) + 1) + "/" + FilePath.Count + ")");
                         }
                         destinationLabel.Text = Path.GetFileNameWithoutExtension(dIsoPos) + ".vcp";
-                        if (sourceIso.format == 5) {
+                        if (sourceIso.format == (int)ISOType.Format.BD_ComboCD) {
                             destinationLabel.Text = Path.GetFileNameWithoutExtension(dIsoPos) + ".cpr";
                         }
                         sourceSizeLabel.Text = (sourceIso.size / (1024 * 1024)).ToString() + " MB";

@@ -32,7 +32,7 @@ namespace DVD_Protection
                 // For UHD Blu-ray sources (format 5) the name gets a capacity suffix. 47732 MB is
                 // the threshold: a destination of 47733 MB or more is tagged 100G, anything up to
                 // 47732 MB is tagged 66G.
-                if (sourceIso.format == 5 && bdUDFImage.isUHD_BD())
+                if (sourceIso.format == (int)ISOType.Format.BD_ComboCD && bdUDFImage.isUHD_BD())
                 {
                     // Integer division truncates, so a size just over 47732 MB that has not
                     // reached 47733 MB still counts as 66G.
@@ -54,7 +54,7 @@ namespace DVD_Protection
                 {
                     saveFileDialog1.FileName = new DriveInfo(sIsoPos).VolumeLabel;
 
-                    if (sourceIso.format == 5 && bdUDFImage.isUHD_BD())
+                    if (sourceIso.format == (int)ISOType.Format.BD_ComboCD && bdUDFImage.isUHD_BD())
                     {
                         if (destinationIso.size / 1048576L > 47732L)
                         {
@@ -73,7 +73,7 @@ namespace DVD_Protection
                 {
                     saveFileDialog1.FileName = Path.GetFileNameWithoutExtension(sIsoPos);
 
-                    if (sourceIso.format == 5 && bdUDFImage.isUHD_BD())
+                    if (sourceIso.format == (int)ISOType.Format.BD_ComboCD && bdUDFImage.isUHD_BD())
                     {
                         if (destinationIso.size / 1048576L > 47732L)
                         {
@@ -112,7 +112,7 @@ namespace DVD_Protection
             }
             // Checked after the OCP filter so Blu-ray sources always get the BD filter, even when
             // OCP is ticked.
-            if (sourceIso.format == 5)
+            if (sourceIso.format == (int)ISOType.Format.BD_ComboCD)
             {
                 saveFileDialog1.Filter =
                     "BD File|*.iso|BD ALL File|*.zip|All Files (*.*)|*.*";
@@ -130,7 +130,7 @@ namespace DVD_Protection
 
                 // The extension is forced to match the output kind whatever filter the user
                 // picked. Blu-ray always gets .iso here, even if the .zip filter was selected.
-                if (sourceIso.format == 5)
+                if (sourceIso.format == (int)ISOType.Format.BD_ComboCD)
                 {
                     saveFileDialog1.FileName = ReplaceAllExtention(saveFileDialog1.FileName, ".iso");
                 }
@@ -338,7 +338,7 @@ namespace DVD_Protection
                                     label12.BackColor = Color.Violet;
 
                                     DialogResult dr = DialogResult.Yes;
-                                    if (sourceIso.format == 5)
+                                    if (sourceIso.format == (int)ISOType.Format.BD_ComboCD)
                                     {
                                         // For Blu-ray, the user is asked only when the source
                                         // itself fits a single layer but the output does not, and

@@ -82,8 +82,8 @@ namespace DVD_Protection
                             // MultiSourceResult, so they must be at least as long.
                             w.WriteLine(j +"　"+ Path.GetFileName(FilePath[i]).PadRight(50)
 								+ string.Format(LanguageString.Message_BuildLog_Title_Hours, (int)ts[i].TotalHours) + "　"
-								+ string.Format(LanguageString.Message_BuildLog_Title_Minutes, (int)ts[i].Minutes) + "　"
-								+ string.Format(LanguageString.Message_BuildLog_Title_Seconds, (int)ts[i].Seconds));
+								+ string.Format(LanguageString.Message_BuildLog_Title_Minutes, ts[i].Minutes) + "　"
+								+ string.Format(LanguageString.Message_BuildLog_Title_Seconds, ts[i].Seconds));
                             j++;
                         }
                     }
@@ -97,8 +97,8 @@ namespace DVD_Protection
                         {
                             w.WriteLine(j + "　" + Path.GetFileName(FilePath[i]).PadRight(50)
 								+ string.Format(LanguageString.Message_BuildLog_Title_Hours, (int)ts[i].TotalHours) + "　"
-								+ string.Format(LanguageString.Message_BuildLog_Title_Minutes, (int)ts[i].Minutes) + "　"
-								+ string.Format(LanguageString.Message_BuildLog_Title_Seconds, (int)ts[i].Seconds));
+								+ string.Format(LanguageString.Message_BuildLog_Title_Minutes, ts[i].Minutes) + "　"
+								+ string.Format(LanguageString.Message_BuildLog_Title_Seconds, ts[i].Seconds));
 
                             if (MultiSourceJobErrorCode[i] != ErrorCode.NoError)
                             {
@@ -444,7 +444,7 @@ namespace DVD_Protection
         {
             const int BD_SL_32GB_Limite = 23866;
             const int MQ_Dummy = 300;
-            if (sourceIso.format == 5)
+            if (sourceIso.format == (int)ISOType.Format.BD_ComboCD)
             {
                 int OverWriteLimit = 47732;
                 int UHD_BD_OverWriteLimit = 95466;
@@ -551,8 +551,8 @@ namespace DVD_Protection
             }
 
 
-            // Any format other than 5 returns false here. The caller only invokes this method when
-            // the format is 5.
+            // Any format other than BD_ComboCD returns false here. The caller only invokes this method
+            // for BD_ComboCD.
             return false;
         }
 
@@ -572,7 +572,7 @@ namespace DVD_Protection
                 return false;
             }
 
-            if (sourceIso.format == 5 && !CheckBDSize())
+            if (sourceIso.format == (int)ISOType.Format.BD_ComboCD && !CheckBDSize())
             {
                 return false;
             }
@@ -603,7 +603,7 @@ namespace DVD_Protection
                 string FS = "UDF";
                 string UDFversion = "2.50";
 
-                if (sourceIso.format != 5)//not BD
+                if (sourceIso.format != (int)ISOType.Format.BD_ComboCD)//not BD
                 {
                     FS = "ISO9660+UDF";
                     UDFversion = "1.02";
@@ -651,10 +651,10 @@ namespace DVD_Protection
 
 
                 BuildFilePath.Clear();
-                // For format 5, the whole drive root is the build source. Otherwise only the
+                // For BD_ComboCD, the whole drive root is the build source. Otherwise only the
                 // VIDEO_TS and AUDIO_TS folders that exist are added, so a root with neither
                 // leaves the list empty and skips the build.
-                if (sourceIso.format == 5)
+                if (sourceIso.format == (int)ISOType.Format.BD_ComboCD)
                 {
                     BuildFilePath.Add(Y);
                 }
