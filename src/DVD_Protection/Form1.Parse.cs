@@ -57,7 +57,7 @@ namespace DVD_Protection
                         Console.WriteLine(@"DVD Protection start. CurrentDVD : {0}sectors, VTS:{1}, Title:{2}", dvdUDFImage.getCurrTotalLength(), numberOfVTS, numberOfTitles);
                         // The first attempt uses scramble mode 2. The OCP check box selects
                         // descramble mode 2, otherwise mode 1.
-                        JobErrorCode = dvdUDFImage.setProtectionParameters(scramble, 32, (int)(2), (uint)50, dIsoActualNumberOfVTS, dIsoVTSNo, false, (uint)0x00000001, descramble, true, CCCD_Protection, dIsoVTSNo, true, true, true, true, fDummyProcess, 0, dIsoNumberOfTitles, true);
+                        JobErrorCode = dvdUDFImage.setProtectionParameters(scramble, 32, 2, 50, dIsoActualNumberOfVTS, dIsoVTSNo, false, 0x00000001, descramble, true, CCCD_Protection, dIsoVTSNo, true, true, true, true, fDummyProcess, 0, dIsoNumberOfTitles, true);
                         if (JobErrorCode != ErrorCode.ERR_OK)
                         {
                             parseError = true;
@@ -79,7 +79,7 @@ namespace DVD_Protection
                             // Images that are too large get a second attempt with scramble mode 1.
                             // Every other parameter stays the same.
                             scramble = 1;
-                            JobErrorCode = dvdUDFImage.setProtectionParameters(scramble, 32, (int)(2), (uint)50, dIsoActualNumberOfVTS, dIsoVTSNo, false, (uint)0x00000001, descramble, true, CCCD_Protection, dIsoVTSNo, true, true, true, true, fDummyProcess, 0, dIsoNumberOfTitles, true);
+                            JobErrorCode = dvdUDFImage.setProtectionParameters(scramble, 32, 2, 50, dIsoActualNumberOfVTS, dIsoVTSNo, false, 0x00000001, descramble, true, CCCD_Protection, dIsoVTSNo, true, true, true, true, fDummyProcess, 0, dIsoNumberOfTitles, true);
                             if (JobErrorCode != ErrorCode.ERR_OK)
                             {
                                 parseError = true;
