@@ -589,17 +589,17 @@ namespace DVD_Protection
                 return false;
             }
 
-            DriveInfo D = new DriveInfo(dIsoPos);
+            DriveInfo destinationDrive = new DriveInfo(dIsoPos);
             // Requires free space on the destination drive of more than twice the source size plus
             // Twogigabyte. For example, an 8 GiB source needs more than 16 GiB plus Twogigabyte.
-            if (sourceIso.size * 2 + Twogigabyte < D.TotalFreeSpace)
+            if (sourceIso.size * 2 + Twogigabyte < destinationDrive.TotalFreeSpace)
             {
                 rIsoPos = null;
                 rMDSPos = null;
                 sourceLabel.Text = System.IO.Path.GetFileName(sIsoPos);
 
-                string Y = "";
-                string n = "";
+                string sourceRoot = "";
+                string volumeLabel = "";
                 string FS = "UDF";
                 string UDFversion = "2.50";
 
@@ -613,10 +613,10 @@ namespace DVD_Protection
                 // its volume label. Any other source is an image, which is mounted first.
                 if (new DriveInfo(sIsoPos).DriveType == DriveType.CDRom)
                 {
-                    n = new DriveInfo(sIsoPos).VolumeLabel;
-                    Y = System.IO.Path.GetPathRoot(sIsoPos);
-                    rIsoPos = Path.Combine(Path.GetDirectoryName(dIsoPos), n + ".iso");
-                    rMDSPos = Path.Combine(Path.GetDirectoryName(dIsoPos), n + ".mds");
+                    volumeLabel = new DriveInfo(sIsoPos).VolumeLabel;
+                    sourceRoot = System.IO.Path.GetPathRoot(sIsoPos);
+                    rIsoPos = Path.Combine(Path.GetDirectoryName(dIsoPos), volumeLabel + ".iso");
+                    rMDSPos = Path.Combine(Path.GetDirectoryName(dIsoPos), volumeLabel + ".mds");
                 }
                 else
                 {
@@ -624,7 +624,7 @@ namespace DVD_Protection
                     rMDSPos = Path.Combine(Path.GetDirectoryName(dIsoPos), Path.GetFileNameWithoutExtension(sIsoPos) + "_REBUILD.mds");
 
                     //启用重试机制
-                    for (int try1oopTime = 0; try1oopTime < 5; try1oopTime++)
+                    for (int attempt = 0; attempt < 5; attempt++)
                     {
 
                         try
@@ -634,15 +634,15 @@ namespace DVD_Protection
                             callUnMountISO();
                             System.Threading.Thread.Sleep(ReadDisc_TimeOutCount);
 
-                            callMountISO(sIsoPos, ref Y);
+                            callMountISO(sIsoPos, ref sourceRoot);
                             // The pause lets the new drive become readable before its volume label
                             // is read.
                             System.Threading.Thread.Sleep(3000);
-                            n = new DriveInfo(Y).VolumeLabel;
+                            volumeLabel = new DriveInfo(sourceRoot).VolumeLabel;
                         }
                         catch
                         {
-                            Console.WriteLine("DirveCheck Fail " + sIsoPos + Y);
+                            Console.WriteLine("DirveCheck Fail " + sIsoPos + sourceRoot);
                             continue;
                         }
                         break;
@@ -656,19 +656,19 @@ namespace DVD_Protection
                 // leaves the list empty and skips the build.
                 if (sourceIso.format == (int)ISOType.Format.BD_ComboCD)
                 {
-                    BuildFilePath.Add(Y);
+                    BuildFilePath.Add(sourceRoot);
                 }
                 else
                 {
-                    // Y is expected to end with a separator, as in "E:\" or "E:", so the folder
-                    // name is appended directly.
-                    string dirVideoTsPath = Y + "VIDEO_TS";
+                    // sourceRoot is expected to end with a separator, as in "E:\" or "E:", so the
+                    // folder name is appended directly.
+                    string dirVideoTsPath = sourceRoot + "VIDEO_TS";
                     if (Directory.Exists(dirVideoTsPath))
                     {
                         BuildFilePath.Add(dirVideoTsPath);
                     }
 
-                    dirVideoTsPath = Y + "AUDIO_TS";
+                    dirVideoTsPath = sourceRoot + "AUDIO_TS";
                     if (Directory.Exists(dirVideoTsPath))
                     {
                         BuildFilePath.Add(dirVideoTsPath);
@@ -676,16 +676,16 @@ namespace DVD_Protection
 
                 }
 
-                // Nothing is built when no drive was mounted (Y is still empty).
-                if (BuildFilePath.Count > 0 && Y != "")
+                // Nothing is built when no drive was mounted (sourceRoot is still empty).
+                if (BuildFilePath.Count > 0 && sourceRoot != "")
                 {
                     // Only an exception from the call triggers a retry. A non-zero exit code ends
                     // the loop just like success.
-                    for (int try1oopTime = 0; try1oopTime < 5; try1oopTime++)
+                    for (int attempt = 0; attempt < 5; attempt++)
                     {
                         try
                         {
-                            int processResult = callImgBurn(false, "build", "", "", BuildFilePath, rIsoPos, FS, UDFversion, n, "", false, false);
+                            callImgBurn(false, "build", "", "", BuildFilePath, rIsoPos, FS, UDFversion, volumeLabel, "", false, false);
 
                         }
                         catch
