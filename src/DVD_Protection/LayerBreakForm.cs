@@ -51,7 +51,7 @@ namespace DVD_Protection
         private void btn_OK_Click(object sender, EventArgs e)
         {
             string text = this.textBox1.Text;
-            int num = 0;
+            int layerBreak = 0;
             if (!this.checkBox_auto.Checked)
             {
                 // Stops at the first non-digit and puts a message in the box, which is then the
@@ -64,7 +64,7 @@ namespace DVD_Protection
                         return;
                     }
                 }
-                int num2 = 0;
+                int leadingZeros = 0;
                 // Counts leading zeros but keeps a lone character: "00123" counts 2 and leaves
                 // "123". An all-zero entry like "000", or an empty box, counts its whole length
                 // and gets LB_ZeroNotAllowed.
@@ -74,11 +74,11 @@ namespace DVD_Protection
                     {
                         break;
                     }
-                    num2++;
+                    leadingZeros++;
                 }
-                if (num2 != this.textBox1.Text.Length)
+                if (leadingZeros != this.textBox1.Text.Length)
                 {
-                    text = this.textBox1.Text.Substring(num2, this.textBox1.Text.Length - num2);
+                    text = this.textBox1.Text.Substring(leadingZeros, this.textBox1.Text.Length - leadingZeros);
                 }
                 else
                 {
@@ -94,9 +94,9 @@ namespace DVD_Protection
                 }
                 else
                 {
-                    num = Convert.ToInt32(text);
+                    layerBreak = Convert.ToInt32(text);
                     // 0x3fb000 is 4,173,824; entries above it are replaced by a message.
-                    if (num > 0x3fb000)
+                    if (layerBreak > 0x3fb000)
                     {
                         this.textBox1.Text = Strings.LB_InputNumberTooLarge;
                     }
