@@ -309,39 +309,39 @@ namespace DVD_Protection
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public static Int64 getBDFreeSize(this System.IO.DriveInfo drive, byte[] rfc_data, int isRW)
         {
-            Int64 temp;
+            Int64 numberOfBlocks;
 
-            temp = (Int64)rfc_data[4] << 24;
-            temp += (Int64)rfc_data[5] << 16;
-            temp += (Int64)rfc_data[6] << 8;
-            temp += rfc_data[7];
+            numberOfBlocks = (Int64)rfc_data[4] << 24;
+            numberOfBlocks += (Int64)rfc_data[5] << 16;
+            numberOfBlocks += (Int64)rfc_data[6] << 8;
+            numberOfBlocks += rfc_data[7];
 
             // The descriptor type is in the low two bits of byte 8. 01b means unformatted media,
             // whose count is used as reported.
             if ((rfc_data[8] & 0x03) == 0x01)		// Unformatted Disc
             {
-                return temp / 512;
+                return numberOfBlocks / 512;
             }
 
             else if (isRW == 1)
             {                                   // BD-Re
                 // Both counts give 12219392 (23866), so either reported value yields the same
                 // result.
-                if (temp == 11826176 || temp == 12219392)
+                if (numberOfBlocks == 11826176 || numberOfBlocks == 12219392)
                 {
-                    temp = 12219392;
-                    return temp / 512;
+                    numberOfBlocks = 12219392;
+                    return numberOfBlocks / 512;
                 }
 
-                else if (temp == 23652352 || temp == 24438784)
+                else if (numberOfBlocks == 23652352 || numberOfBlocks == 24438784)
                 {	// BD-Re DL					
-                    temp = 24438784;
-                    return temp / 512;
+                    numberOfBlocks = 24438784;
+                    return numberOfBlocks / 512;
                 }
 
-                else if (temp > 24438784 && temp <= 97755136)
+                else if (numberOfBlocks > 24438784 && numberOfBlocks <= 97755136)
                 {
-                    return temp / 512;
+                    return numberOfBlocks / 512;
                 }
             }
 

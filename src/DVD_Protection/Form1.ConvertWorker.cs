@@ -21,7 +21,7 @@ namespace DVD_Protection {
             FileSystem.ErrorCode[] JobErrorCodes = new FileSystem.ErrorCode[FilePath.Count];
             TimeSpan[] SpentTimes = new TimeSpan[FilePath.Count];
 
-            String dt = getAppDataPath_LogDir(null) + @"\ExtraLog_" + DateTime.Now.ToString("yyyyMMdd_HHmm") + ".txt";
+            String extraLogPath = getAppDataPath_LogDir(null) + @"\ExtraLog_" + DateTime.Now.ToString("yyyyMMdd_HHmm") + ".txt";
             String TimeFormat = "yyyy/MM/dd HH:mm:ss";
             DateTime JobTime = DateTime.Now;
             System.IO.Stream srcIso = new MemoryStream();
@@ -94,7 +94,7 @@ namespace DVD_Protection {
                     // The extra log is only started when several files are queued; OutputExtraLog
                     // appends the per-job results to the same file at the end.
                     if (FilePath.Count > 1) {
-                        using (StreamWriter sw = File.AppendText(dt)) {
+                        using (StreamWriter sw = File.AppendText(extraLogPath)) {
                             sw.WriteLine("Build CPI Output");
                             sw.WriteLine("Version:" + ProgramVersion2);
                             sw.WriteLine("");
@@ -157,11 +157,11 @@ namespace DVD_Protection {
                     // The code for the first job is 1 = success, 2 = error, 0 = cancelled without
                     // an error. The same codes are used for JobInfo[i] in the loop.
                     if (ErrorFileName == "" && !bwConvert.CancellationPending) {
-                        RecordSuccessAndFail(JobInfo, dt, TimeFormat, 1);
+                        RecordSuccessAndFail(JobInfo, extraLogPath, TimeFormat, 1);
                     } else if (ErrorFileName != "") {
-                        RecordSuccessAndFail(JobInfo, dt, TimeFormat, 2);
+                        RecordSuccessAndFail(JobInfo, extraLogPath, TimeFormat, 2);
                     } else {
-                        RecordSuccessAndFail(JobInfo, dt, TimeFormat, 0);
+                        RecordSuccessAndFail(JobInfo, extraLogPath, TimeFormat, 0);
                     }
                     SpentTimes[0] = DateTime.Now.Subtract(JobTime);
                     JobErrorCodes[0] = JobErrorCode;
@@ -192,7 +192,7 @@ namespace DVD_Protection {
                 if (bwConvert.CancellationPending || FilePath.Count <= 1 || FilePath.IndexOf(sIsoPos) >= FilePath.Count - 1) {
                     break;
                 }
-                DateTime JobTime2 = DateTime.Now;
+                DateTime JobStartTime = DateTime.Now;
                 sIsoPos = FilePath[i];
                 convertState = 0;
 
@@ -213,8 +213,8 @@ namespace DVD_Protection {
                 }
 
                 if (!this.parseError) {
-                    System.Threading.Thread m = new System.Threading.Thread(new System.Threading.ParameterizedThreadStart(Monitor));
-                    m.Name = "Monitor";
+                    System.Threading.Thread monitor = new System.Threading.Thread(new System.Threading.ParameterizedThreadStart(Monitor));
+                    monitor.Name = "Monitor";
                     // Cleared per job, so an error from an earlier job does not mark this one. A
                     // failure to open the source still stops the remaining jobs through
                     // parseError.
@@ -276,11 +276,11 @@ namespace DVD_Protection {
                     }
                 }
                 JobErrorCodes[i] = JobErrorCode;
-                SpentTimes[i] = DateTime.Now.Subtract(JobTime2);
+                SpentTimes[i] = DateTime.Now.Subtract(JobStartTime);
             }
 
             if (FilePath.Count > 1) {
-                OutputExtraLog(JobInfo, dt, JobTime, SpentTimes, JobErrorCodes);
+                OutputExtraLog(JobInfo, extraLogPath, JobTime, SpentTimes, JobErrorCodes);
             }
 
             #endregion Build

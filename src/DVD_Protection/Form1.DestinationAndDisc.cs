@@ -169,21 +169,21 @@ namespace DVD_Protection
                 // Reset so a later rebuild starts without a dual-layer preference left over from a
                 // previous source.
                 parseRebuildUseDL = false;
-                FolderBrowserDialog dlg1 = new FolderBrowserDialog();
-                dlg1.RootFolder = Environment.SpecialFolder.MyComputer;
+                FolderBrowserDialog folderDialog = new FolderBrowserDialog();
+                folderDialog.RootFolder = Environment.SpecialFolder.MyComputer;
 
                 // Preselects the first optical drive so the dialog opens on a likely source. If
                 // there is none, the dialog keeps its default.
-                foreach (string str in Environment.GetLogicalDrives())
+                foreach (string drive in Environment.GetLogicalDrives())
                 {
-                    if ((new DriveInfo(str)).DriveType == DriveType.CDRom)
+                    if ((new DriveInfo(drive)).DriveType == DriveType.CDRom)
                     {
-                        dlg1.SelectedPath = str;
+                        folderDialog.SelectedPath = drive;
                         break;
                     }
                 }
                 // Show the FolderBrowserDialog.
-                if (dlg1.ShowDialog() == DialogResult.OK)
+                if (folderDialog.ShowDialog() == DialogResult.OK)
                 {
                     init_BadSector();
                     
@@ -196,7 +196,7 @@ namespace DVD_Protection
                     destinationIso = new ISOType();
                     browseDestinationBtn.Enabled = false;
                     browseDestinationToolStripMenuItem.Enabled = false;
-                    sIsoPos = dlg1.SelectedPath;
+                    sIsoPos = folderDialog.SelectedPath;
                     // Strips the trailing backslash so the device path below becomes "\\.\X:" and
                     // the selection compares with the drive's name, which is the root.
                     if (sIsoPos.EndsWith("\\")) sIsoPos = sIsoPos.Remove(sIsoPos.Length - 1);
@@ -251,11 +251,11 @@ namespace DVD_Protection
                         // request is not checked, so reading continues at whatever speed the drive
                         // keeps.
                         SpeedRequest.ReadSpeed = 0xFFFF;
-                        uint dw1 = 8;
+                        uint bytesReturned = 8;
                         unsafe
                         {
                             DeviceControl.DeviceIoControl(hDevice, DeviceControl.IOCTL_CDROM_SET_SPEED, &SpeedRequest, (uint)sizeof(DeviceControl._CDROM_SET_SPEED),
-                             null, 0, &dw1, null);
+                             null, 0, &bytesReturned, null);
                         }
 
                         Stream sIso_isoReader = new FileStream(hDevice, FileAccess.Read);
@@ -313,9 +313,9 @@ namespace DVD_Protection
                                 // The returned value is the single-layer limit in MB. Sizes at or
                                 // below it highlight the single-layer label, larger sizes the
                                 // dual-layer one.
-                                int MAX_DVD_ISO_SIZE_MB = changeDiscTypeLabel(true);
+                                int singleLayerLimitMB = changeDiscTypeLabel(true);
 
-                                if (sourceIso.size / 1048576L <= MAX_DVD_ISO_SIZE_MB)
+                                if (sourceIso.size / 1048576L <= singleLayerLimitMB)
                                 {
                                     label7.BackColor = Color.Violet;
                                 }
@@ -329,7 +329,7 @@ namespace DVD_Protection
                                 browseDestinationBtn.Enabled = true;
                                 browseDestinationToolStripMenuItem.Enabled = true;
 
-                                if (destinationIso.size / 1048576L <= MAX_DVD_ISO_SIZE_MB)
+                                if (destinationIso.size / 1048576L <= singleLayerLimitMB)
                                 {
                                     label11.BackColor = Color.Violet;
                                 }
@@ -344,7 +344,7 @@ namespace DVD_Protection
                                         // itself fits a single layer but the output does not, and
                                         // no dual-layer rebuild was chosen. Otherwise dual layer
                                         // is accepted silently.
-                                        if (!parseRebuildUseDL && sourceIso.size / 1048576L < MAX_DVD_ISO_SIZE_MB)
+                                        if (!parseRebuildUseDL && sourceIso.size / 1048576L < singleLayerLimitMB)
                                         {
                                             dr = MessageBox.Show(
                                                 LanguageString.Message_Alert_useDL,

@@ -179,7 +179,7 @@ namespace DVD_Protection
 
                 System.Threading.Thread.Sleep(1000);
 
-                bool OK = false;
+                bool ready = false;
                 bool DriveError = false;
                 // The drive is polled up to 60 times, one second apart, for it to become ready
                 // after the tray closes.
@@ -188,7 +188,7 @@ namespace DVD_Protection
                     DriveInfoEjectLoadExtensions.TEST_UNIT_READY(di, ref vcode, ref senseBuffer);
                     if (vcode == 0)
                     {
-                        OK = true;
+                        ready = true;
                         break;
                     }
                     else
@@ -216,7 +216,7 @@ namespace DVD_Protection
                 System.Threading.Thread.Sleep(1000);
 
                 // Either a hard sense error or 60 polls without ready counts as no usable disc.
-                if ((DriveError) || (OK == false))
+                if ((DriveError) || (ready == false))
                 {
                     Console.WriteLine(Support.StringTable.GetString(18282));
                     MessageBox.Show(LanguageString.Message_ErrorCode_011, LanguageString.MessageBoxTitle_Error);
@@ -553,33 +553,33 @@ namespace DVD_Protection
                 return;
             }
 
-            byte[] rand2 = new byte[2];
-            rand.NextBytes(rand2);
+            byte[] randomBytes = new byte[2];
+            rand.NextBytes(randomBytes);
 
-            UInt32 send;
-            UInt32 sendm;
+            UInt32 cut;
+            UInt32 remainder;
 
             // The cut is the size in KiB times a random factor from 1 to 52, which is byte/5 + 1.
             // For example, a size of 1,048,576 and a byte of 100 give 1024 * 21 = 21504.
-            send = (BDBadSectorSize / (1024)) * (UInt32)(((UInt32)rand2[0] / 5) + 1);
-            sendm = (send % 256);
+            cut = (BDBadSectorSize / (1024)) * ((UInt32)randomBytes[0] / 5 + 1);
+            remainder = (cut % 256);
             // The cut is rounded up to the next multiple of 256. For example, 1300 becomes 1536,
             // and 1280 stays as it is.
-            if (sendm > 0)
+            if (remainder > 0)
             {
-                send = send - sendm + 256;
+                cut = cut - remainder + 256;
             }
-            BDBadSectorSize = BDBadSectorSize - send;
+            BDBadSectorSize = BDBadSectorSize - cut;
 
             // The rear area uses the second random byte, so the two cuts vary independently of
             // each other.
-            send = (BDBadSectorSize_Rear / (1024)) * (UInt32)(((UInt32)rand2[1] / 5) + 1);
-            sendm = (send % 256);
-            if (sendm > 0)
+            cut = (BDBadSectorSize_Rear / (1024)) * ((UInt32)randomBytes[1] / 5 + 1);
+            remainder = (cut % 256);
+            if (remainder > 0)
             {
-                send = send - sendm + 256;
+                cut = cut - remainder + 256;
             }
-            BDBadSectorSize_Rear = BDBadSectorSize_Rear - send;
+            BDBadSectorSize_Rear = BDBadSectorSize_Rear - cut;
 
         }
 
