@@ -29,11 +29,10 @@ namespace DVD_Protection
                 // handler just set is persisted even if a later step throws.
                 DVD_Protection.Properties.Settings.Default.Save();
                 int selectlanguage = DVD_Protection.Properties.Settings.Default.SelectLanguage;
-                int languageCase = selectlanguage;
                 // Only values 1 to 4 change the UI culture and the menu check marks. Any other
                 // value leaves CurrentUICulture as it was, but every text below is still reloaded
                 // from that culture.
-                switch (languageCase)
+                switch (selectlanguage)
                 {
                     case 1:
                         // CurrentUICulture is set for the calling thread only. Code on other
@@ -273,7 +272,7 @@ namespace DVD_Protection
             // stream, the mark check below only looks at what lands in buffer.
             sIsoStream.Position = 1024 * 512;
             Read_Stream(sIsoStream, buffer, 0, buffer.Length);
-            bool flag = true;
+            bool marked = true;
             int i = 0;
             int len = StringTable.eh1msj65w(13784).Length;
             for (i = 0; i < len; i++)
@@ -283,12 +282,12 @@ namespace DVD_Protection
                 // within that range. The index i + 2016 must stay below buffer.Length.
                 if (buffer[i + 2016] != Convert.ToByte(StringTable.eh1msj65w(13756)[i]))
                 {
-                    flag = false;
+                    marked = false;
                     // The first mismatching byte ends the scan, and the method reports false.
                     break;
                 }
             }
-            return flag;
+            return marked;
             
         }
         /// <summary>

@@ -150,21 +150,21 @@ namespace DVD_Protection
                     }
                     return;
                 }
-                DialogResult drsl = DialogResult.OK;
+                DialogResult answer = DialogResult.OK;
                 // The BD notice appears only when no destination is set, the user has not opted
-                // out, and the bad-sector size is the default. When it is not shown, drsl stays
+                // out, and the bad-sector size is the default. When it is not shown, answer stays
                 // OK.
                 if (dIsoPos == null && !Properties.Settings.Default.BDmessage_dontask && BDBadSectorSize == constBDBadSector)
                 {
                     if (isReadOnlyMode)
                     {
-                        BDmessage bds = new BDmessage();
-                        bds.StartPosition = FormStartPosition.CenterScreen;
-                        drsl = bds.ShowDialog();
+                        BDmessage bdMessage = new BDmessage();
+                        bdMessage.StartPosition = FormStartPosition.CenterScreen;
+                        answer = bdMessage.ShowDialog();
                     }
                 }
 
-                if (drsl == DialogResult.OK)
+                if (answer == DialogResult.OK)
                 {
                     currStage = 0;
                     JobErrorCode = bdUDFImage.mount(sIsoStream, this, sourceIso);
@@ -321,21 +321,21 @@ namespace DVD_Protection
                                     parseError = true;
                                 }
                             }
-                            // drsl is reset here so that the earlier BDmessage result cannot
+                            // answer is reset here so that the earlier BDmessage result cannot
                             // affect the warnings below.
-                            drsl = DialogResult.OK;
+                            answer = DialogResult.OK;
                             if (bdUDFImage.isUHD_BD())
                             {
                                 // This warning is for UHD images that need a higher-capacity tier.
                                 // Answering No aborts the run. Without read-only mode no dialog is
-                                // shown and drsl stays OK.
+                                // shown and answer stays OK.
                                 if ((sSectors > border50to100) || (sSectors > border25to100 && sTotalSectors >= border50to100))
                                 {
                                     if (isReadOnlyMode)
                                     {
-                                        drsl = MessageBox.Show(LanguageString.Message_Alert_useXL, LanguageString.MessageBoxTitle_Warning, MessageBoxButtons.YesNo);
+                                        answer = MessageBox.Show(LanguageString.Message_Alert_useXL, LanguageString.MessageBoxTitle_Warning, MessageBoxButtons.YesNo);
                                     }
-                                    if (drsl == DialogResult.No)
+                                    if (answer == DialogResult.No)
                                     {
                                         destinationSizeLabel.Text = @"";
                                         parseError = true;
@@ -347,16 +347,16 @@ namespace DVD_Protection
                             // under.
                             if ((sSectors <= border25to100 && sTotalSectorsOnesize > border25to100 && sTotalSectors <= border25to100) || (sSectors > border25to100 && sTotalSectorsOnesize > border50to100 && sTotalSectors <= border50to100))
                             {
-                                SizeMessage SM = new SizeMessage((long)dSectors, (long)sTotalSectorsOnesize);
-                                SM.StartPosition = FormStartPosition.CenterScreen;
+                                SizeMessage sizeMessage = new SizeMessage((long)dSectors, (long)sTotalSectorsOnesize);
+                                sizeMessage.StartPosition = FormStartPosition.CenterScreen;
                                 if (isReadOnlyMode)
                                 {
-                                    drsl = SM.ShowDialog();
+                                    answer = sizeMessage.ShowDialog();
                                 }
                                 // Cancel aborts only when the source itself is above the first
-                                // border. For smaller sources, Cancel just keeps drsl from being
+                                // border. For smaller sources, Cancel just keeps answer from being
                                 // OK, which skips the shrink step below.
-                                if (drsl == DialogResult.Cancel && sSectors > border25to100)
+                                if (answer == DialogResult.Cancel && sSectors > border25to100)
                                 {
                                     if (isReadOnlyMode)
                                     {
@@ -381,7 +381,7 @@ namespace DVD_Protection
                                     // tier and the user did not back out of the size dialog. If
                                     // the dialog returned anything but OK, the protected image is
                                     // kept at its full size.
-                                    if ((dSectors > (border25to100 - 16)) && (sTotalSectors <= border25to100) && (drsl == DialogResult.OK))
+                                    if ((dSectors > (border25to100 - 16)) && (sTotalSectors <= border25to100) && (answer == DialogResult.OK))
                                     {
                                         uint sectorDivider = (uint)(dSectors - (border25to100 - 16));
                                         sector_rear = sector_rear - (sectorDivider / 16);
@@ -407,7 +407,7 @@ namespace DVD_Protection
                                 }
                                 else if (sSectors <= border50to100 - 256)
                                 {
-                                    if ((dSectors > (border50to100 - 16)) && (sTotalSectors <= border50to100) && (drsl == DialogResult.OK))
+                                    if ((dSectors > (border50to100 - 16)) && (sTotalSectors <= border50to100) && (answer == DialogResult.OK))
                                     {
                                         uint sectorDivider = (uint)(dSectors - (border50to100 - 16));
                                         sector_rear = sector_rear - (sectorDivider / 16);
@@ -430,7 +430,7 @@ namespace DVD_Protection
                                 }
                                 else if(bdUDFImage.isUHD_BD() && sSectors <= (border100to128 - 256))
                                 {
-                                    if ((dSectors > (border100to128 - 16)) && (sTotalSectors <= border100to128) && (drsl == DialogResult.OK))
+                                    if ((dSectors > (border100to128 - 16)) && (sTotalSectors <= border100to128) && (answer == DialogResult.OK))
                                     {
                                         uint sectorDivider = (uint)(dSectors - (border100to128 - 16));
                                         sector_rear = sector_rear - (sectorDivider / 16);
@@ -592,11 +592,11 @@ namespace DVD_Protection
             // The timer raises progress callbacks every 500 ms on a thread-pool thread while
             // create and verify run. currStage tells the callback which phase is active: 1 for
             // create, 2 for verify, 3 for done.
-            System.Timers.Timer t = new System.Timers.Timer(500);
-            t.AutoReset = true;
+            System.Timers.Timer progressTimer = new System.Timers.Timer(500);
+            progressTimer.AutoReset = true;
 
-            t.Elapsed += new System.Timers.ElapsedEventHandler(debugShowProgressDVD);
-            t.Start();
+            progressTimer.Elapsed += new System.Timers.ElapsedEventHandler(debugShowProgressDVD);
+            progressTimer.Start();
             currStage = 1;
             bool createError = false;
             bool verifyError = false;
@@ -647,7 +647,7 @@ namespace DVD_Protection
             }
             // The timer is stopped before logging, so no progress callback fires after currStage
             // is set to 3.
-            t.Stop();
+            progressTimer.Stop();
             UDF_BD_DVD_output_log(true, false, false, createError, verifyError);
             currStage = 3;
             // The result is the create error if create failed, otherwise the verify result.

@@ -153,12 +153,12 @@ namespace DVD_Protection
         [MethodImpl(MethodImplOptions.NoInlining)]
         private int changeDiscTypeLabel(bool change)
         {
-            int is_32G_VCBF = 4488;
+            int singleLayerLimitMB = 4488;
             try
             {
                 if (sourceIso.format == (int)E_ISO_FORMAT.F_PDVD)
                 {
-                    is_32G_VCBF = 23866;
+                    singleLayerLimitMB = 23866;
                     int volume_size_25GB = 47732;
                     if (change == true)
                     {
@@ -196,7 +196,7 @@ namespace DVD_Protection
             {
                 System.Console.WriteLine("changeDiscTypeLabel_Error:{0}", changeDiscTypeLabel_exception.Message);
             }
-            return is_32G_VCBF;
+            return singleLayerLimitMB;
         }
 
         // detect source ISO format
@@ -216,12 +216,12 @@ namespace DVD_Protection
             destinationIso = new ISOType();
 
             //Check if the input is used to SourcePath
-            Stream fr = new MemoryStream();
+            Stream sourceStream = new MemoryStream();
             try
             {
                 // If the file cannot be opened, the method returns at once. Nothing further is
                 // reset, and the labels keep their old colours.
-                fr = File.Open(sIsoPos, FileMode.Open, FileAccess.Read);
+                sourceStream = File.Open(sIsoPos, FileMode.Open, FileAccess.Read);
             }
             catch (Exception msg)
             {
@@ -249,11 +249,11 @@ namespace DVD_Protection
 
             // An empty file is reported as "no_source_buffer" and is never passed to checkMark or
             // parse.
-            if (fr.Length > 0)
+            if (sourceStream.Length > 0)
             {
                 // checkMark returning true means the image already carries the mark. It is
                 // refused, so protection is never applied twice.
-                if (checkMark(fr) == false)
+                if (checkMark(sourceStream) == false)
                 {
                     string auto_ext = ".iso";
                     FileInfo infoSourceISO = new FileInfo(sIsoPos);
@@ -264,7 +264,7 @@ namespace DVD_Protection
                         dvdUDFImage = new FileSystem.UDF_DVD();
 
                         System.Console.WriteLine("ISO_info:");
-                        parse(fr);
+                        parse(sourceStream);
 
                         string DestISO_name = Path.GetFileName(dIsoPos);
 
@@ -316,12 +316,12 @@ namespace DVD_Protection
                     {
                         // Passing false gets the limit without changing the label texts while the
                         // images are processed without a dialog.
-                        int is_32G_VCBF = changeDiscTypeLabel(false);
+                        int singleLayerLimitMB = changeDiscTypeLabel(false);
                         bwConvert.ReportProgress(0, "mount_build");
 
                         // Violet marks the media choice. If the source is at or below the limit,
                         // the first label is highlighted; otherwise the second.
-                        if ((sourceIso.size / 1048576) <= is_32G_VCBF)
+                        if ((sourceIso.size / 1048576) <= singleLayerLimitMB)
                         {
                             label7.BackColor = Color.Violet;
                         }
@@ -331,7 +331,7 @@ namespace DVD_Protection
                         }
 
                         //Change the label image and dIsoPos
-                        if ((destinationIso.size / 1048576) <= is_32G_VCBF)
+                        if ((destinationIso.size / 1048576) <= singleLayerLimitMB)
                         {
                             label11.BackColor = Color.Violet;
                         }
@@ -375,8 +375,8 @@ namespace DVD_Protection
             }
             // The stream is closed on every path except the early return after a failed open,
             // where no file was opened.
-            fr.Close();
-            fr.Dispose();
+            sourceStream.Close();
+            sourceStream.Dispose();
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -442,10 +442,7 @@ namespace DVD_Protection
         [MethodImpl(MethodImplOptions.NoInlining)]
         private void about()
         {
-            string caption = LanguageString.Message_About;
-            MessageBoxButtons buttons = MessageBoxButtons.OK;
-
-            MessageBox.Show(resourceManager.GetString("AboutMSG") + "\n" + "Version : " + ProgramVersion2, caption, buttons);
+            MessageBox.Show(resourceManager.GetString("AboutMSG") + "\n" + "Version : " + ProgramVersion2, LanguageString.Message_About, MessageBoxButtons.OK);
         }
 
         // To select the source of DVD conversion
@@ -517,7 +514,7 @@ namespace DVD_Protection
                         {
                             FilePath.Add(openFileDialog1.FileNames[i]);
                         }
-                        Stream fr = openFileDialog1.OpenFile();
+                        Stream sourceStream = openFileDialog1.OpenFile();
                         sIsoPos = openFileDialog1.FileName;
 
                         string[] SourceISO_Name = sIsoPos.Split(Path.DirectorySeparatorChar);
@@ -539,7 +536,7 @@ namespace DVD_Protection
 
                         // A source that already carries the mark is refused before any size or
                         // label update, so the form shows nothing for it.
-                        if (checkMark(fr) == false)
+                        if (checkMark(sourceStream) == false)
                         {
                             sourceLabel.Text = iso_name;
                             if (FilePath.Count > 1) { sourceLabel.Text = sourceLabel.Text + " ...and other " + (FilePath.Count - 1) + " ISO"; }
@@ -563,7 +560,7 @@ namespace DVD_Protection
                                 bdUDFImage = new FileSystem.UDF_BD();
                                 dvdUDFImage = new FileSystem.UDF_DVD();
                                 System.Console.WriteLine("ISO_info:");
-                                parse(fr);
+                                parse(sourceStream);
                                 // A parse that asks for a rebuild is handed to
                                 // mountBuildButton_Click. If that returns true, this method closes
                                 // the stream opened above and exits.
@@ -571,7 +568,7 @@ namespace DVD_Protection
                                 {
                                     parseErrorToRebuild = false;
                                     if(mountBuildButton_Click())
-                                        { fr.Close(); return; }
+                                        { sourceStream.Close(); return; }
                                 }
                             }
                             catch (Exception iso_exception)
@@ -584,9 +581,9 @@ namespace DVD_Protection
 
                             if (!parseError)
                             {
-                                int is_32G_VCBF = changeDiscTypeLabel(true);
+                                int singleLayerLimitMB = changeDiscTypeLabel(true);
 
-                                if ((sourceIso.size / 1048576) <= is_32G_VCBF)
+                                if ((sourceIso.size / 1048576) <= singleLayerLimitMB)
                                 {
                                     label7.BackColor = Color.Violet;
                                 }
@@ -598,7 +595,7 @@ namespace DVD_Protection
                                 destinationSizeLabel.Text = (destinationIso.size / 1048576).ToString() + "MB";
                                 browseDestinationBtn.Enabled = true;
                                 browseDestinationToolStripMenuItem.Enabled = true;
-                                if ((destinationIso.size / 1048576) <= is_32G_VCBF)
+                                if ((destinationIso.size / 1048576) <= singleLayerLimitMB)
                                 {
                                     label11.BackColor = Color.Violet;
                                 }
@@ -614,7 +611,7 @@ namespace DVD_Protection
                                         // source itself is under the limit and no rebuild has
                                         // already chosen dual layer. Every other case is accepted
                                         // as Yes.
-                                        if ((!parseRebuildUseDL) && ((sourceIso.size / 1048576) < is_32G_VCBF))
+                                        if ((!parseRebuildUseDL) && ((sourceIso.size / 1048576) < singleLayerLimitMB))
                                             dialogResult_flag = MessageBox.Show(LanguageString.Message_Alert_useDL, LanguageString.MessageBoxTitle_Warning, MessageBoxButtons.YesNo);
                                         else
                                             dialogResult_flag = DialogResult.Yes;
@@ -661,8 +658,8 @@ namespace DVD_Protection
                             System.Console.WriteLine(iso_name + " already converted");
                             MessageBox.Show(iso_name + LanguageString.Message_already_converted, LanguageString.MessageBoxTitle_Error);
                         }
-                        fr.Close();
-                        fr.Dispose();
+                        sourceStream.Close();
+                        sourceStream.Dispose();
                     }
                 }
             }
