@@ -60,15 +60,13 @@ namespace DVD_Protection {
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         private string getLogName(bool isDVD) {
-            DateTime currentDateTime = System.DateTime.Now;
             string dateStamp = "yyyyMMddHHmmss";
             if (isDVD) {
                 dateStamp = "yyyyMMddHHmmssf";
             }
             string logNameHead;
             if (new System.IO.DriveInfo(this.sIsoPos).DriveType == System.IO.DriveType.CDRom) {
-                DateTime t = DateTime.Now;
-                logNameHead = t.ToString(dateStamp) + this.ProgramVersion + "_" + Path.GetFileNameWithoutExtension(new System.IO.DriveInfo(this.sIsoPos).VolumeLabel);
+                logNameHead = DateTime.Now.ToString(dateStamp) + this.ProgramVersion + "_" + Path.GetFileNameWithoutExtension(new System.IO.DriveInfo(this.sIsoPos).VolumeLabel);
             }
             else {
                 logNameHead = DateTime.Now.ToString(dateStamp) + this.ProgramVersion + "_" + System.IO.Path.GetFileNameWithoutExtension(this.sIsoPos);
