@@ -96,7 +96,7 @@ namespace DVD_Protection {
                     if (FilePath.Count > 1) {
                         using (StreamWriter sw = File.AppendText(extraLogPath)) {
                             sw.WriteLine("Build CPI Output");
-                            sw.WriteLine("Version:" + ProgramVersion2);
+                            sw.WriteLine("Version:" + ProgramVersionDotted);
                             sw.WriteLine("");
                             sw.WriteLine("<Job Info>");
                             sw.WriteLine("DateTime:" + DateTime.Now.ToString(TimeFormat));

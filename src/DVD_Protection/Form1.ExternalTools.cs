@@ -50,7 +50,7 @@ namespace DVD_Protection
                 using (StreamWriter w = System.IO.File.AppendText(LogPath))
                 {
                     TimeSpan elapseTime = DateTime.Now.Subtract(StartTime);
-                    w.WriteLine(LanguageString.Message_BuildLog_Title_AppVersion + ProgramVersion2);
+                    w.WriteLine(LanguageString.Message_BuildLog_Title_AppVersion + ProgramVersionDotted);
                     w.WriteLine(LanguageString.Message_BuildLog_Title_VolumeName + DateTime.Now.ToString(iD_DateTime_format));
                     w.WriteLine("");
 

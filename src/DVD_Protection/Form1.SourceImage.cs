@@ -442,7 +442,7 @@ namespace DVD_Protection
         [MethodImpl(MethodImplOptions.NoInlining)]
         private void about()
         {
-            MessageBox.Show(resourceManager.GetString("AboutMSG") + "\n" + "Version : " + ProgramVersion2, LanguageString.Message_About, MessageBoxButtons.OK);
+            MessageBox.Show(resourceManager.GetString("AboutMSG") + "\n" + "Version : " + ProgramVersionDotted, LanguageString.Message_About, MessageBoxButtons.OK);
         }
 
         // To select the source of DVD conversion

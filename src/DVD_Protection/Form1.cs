@@ -60,7 +60,7 @@ namespace DVD_Protection
         private BackgroundWorker bwConvert;
 
         private System.Resources.ResourceManager resourceManager = new System.Resources.ResourceManager("Strings", typeof(Form1).Assembly);
-        private string ProgramVersion2 = Application.ProductVersion;
+        private string ProgramVersionDotted = Application.ProductVersion;
         private string ProgramVersion = Application.ProductVersion.Replace(".", "");
 
         // The job: queued sources, source and target paths, the rebuilt image and its .mds, and
