@@ -1,654 +1,592 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.ComponentModel;
-using System.Runtime.CompilerServices;
+using System.Text;
+using System.Text.RegularExpressions;
 using DVD_Protection;
-using DVD_Protection.Properties;
 
 namespace FileSystem
 {
-   internal partial class UDF_DVD : UDF
-   {
-      //
-      // output UDF structure in file
-      // 
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      void display(string outputPath)
-      {
-          FileStream f = null;
+    /// <summary>
+    /// UDF_DVD's state and its reading of a UDF volume (ECMA-167 / OSTA UDF): volume recognition,
+    /// anchor, volume descriptors, file set and the directory tree. Sector numbers kept in the
+    /// nodes are relative to the image, which starts ISOStart sectors into the stream.
+    /// </summary>
+    partial class UDF_DVD : UDF
+    {
+        /// <summary>
+        /// Sectors moved per read or write: 32 sectors of 2048 bytes, 64 KiB.
+        /// </summary>
+        internal const UInt64 UDF_ALLOCATION_BASIC = 32;
 
-         // An empty path writes to the console only; output is given a null stream.
-         if (outputPath != "")
-         {
-            try
+        internal Stream myInStream;
+        internal Stream myOutStream;
+        internal Form1 myForm;
+        internal List<String> LogList = new List<String>();
+        internal List<UDF_NODE> directories = new List<UDF_NODE>();
+        internal List<UDF_NODE> files = new List<UDF_NODE>();
+        internal ISO9660_DVD iso;
+        internal UDF_DVD target;
+
+        internal UInt16 mySrcVersion;
+        internal List<UDF_ALLOCATION> metadataAllocations = new List<UDF_ALLOCATION>();
+        internal long mySize;
+        internal long targetSize;
+        internal UInt64 lenHeader;
+        internal int HeaderType;
+        internal int ISOHeaderType;
+        internal UInt64 ISOStart;
+        internal String myVolumeID = "";
+        internal UInt64 lenProcessedFileData;
+        internal UInt64 lenFiledataNew;
+        internal List<BAD_AREA> BadAreaList = new List<BAD_AREA>();
+        internal List<IFO_V> IFO_DATA_V = new List<IFO_V>();
+        internal List<VOBU_V> VOBU_NAV_V = new List<VOBU_V>();
+
+        internal UInt64 ProtectVTSExtent;
+        internal UInt64 ProtectVTSReserve;
+        internal UInt64 ProtectVTSOriginal;
+        internal List<UDF_NODE> ProtectVTS = new List<UDF_NODE>();
+        internal bool SwapProtectVTS;
+        internal List<SWAP_PAIR> SwapVTSList = new List<SWAP_PAIR>();
+        internal int MaxVTSAttributeNo = 99;
+        internal UInt64 currUniqueID = 16;
+        internal bool isDVDVIDEO;
+        internal Byte mySysCoding;
+
+        internal int idxMetadataPartition = -1;
+        internal int idxPhyPartition;
+        internal UInt64 locRootICB;
+        internal int ISONumVTS;
+        internal int ISONumMenuFile;
+
+        // Start sector of the partition each partition map refers to, by map index, and the main
+        // volume descriptor sequence and file set descriptor found on the way.
+        internal List<UInt64> partitionStarts = new List<UInt64>();
+        internal UDF.extent_ad mainVDS;
+        internal UDF.long_ad locFSD;
+
+        internal List<String> BadFileList = new List<String>();
+        internal List<String> ReadErrorFileList = new List<String>();
+
+        internal void log(String format, object[] args)
+        {
+            LogList.Add(DateTime.Now.ToString("HH:mm:ss ") + (args.Length == 0 ? format : String.Format(format, args)));
+        }
+
+        internal void log(String message)
+        {
+            log(message, new object[] { });
+        }
+
+        void output(FileStream f, String format, object[] args)
+        {
+            if (f == null)
+                return;
+            byte[] bytes = Encoding.UTF8.GetBytes((args.Length == 0 ? format : String.Format(format, args)) + "\r\n");
+            f.Write(bytes, 0, bytes.Length);
+        }
+
+        /// <summary>
+        /// Notes a file whose data could not be read: source files in the bad file list, target
+        /// files in the read error list, each name once.
+        /// </summary>
+        internal void logReadErrorFile(String name, bool isTarget)
+        {
+            List<String> list = isTarget ? ReadErrorFileList : BadFileList;
+            if (!list.Contains(name))
+                list.Add(name);
+        }
+
+        /// <summary>
+        /// Reads count bytes from image sector lsn. A read past the end of the stream fails
+        /// without asking the stream.
+        /// </summary>
+        internal bool readSector(UInt64 lsn, byte[] buf, int count)
+        {
+            long pos = (long)((lsn + ISOStart) * UDF_SEC_SIZE);
+            if (pos + count > myInStream.Length)
+                return false;
+            myInStream.Position = pos;
+            return myForm.Read_Stream(myInStream, buf, 0, count);
+        }
+
+        /// <summary>
+        /// Image sector of block lbn of the partition that map idxPartition names. Blocks of the
+        /// metadata partition are found through the extents of the metadata file.
+        /// </summary>
+        internal UInt64 getLSN(int idxPartition, UInt64 lbn)
+        {
+            if (idxPartition == idxMetadataPartition && metadataAllocations.Count > 0)
             {
-               f = File.Open(outputPath, FileMode.Create, FileAccess.Write);
+                foreach (UDF_ALLOCATION a in metadataAllocations)
+                {
+                    if (lbn < a.lenSec)
+                        return a.start + lbn;
+                    lbn -= a.lenSec;
+                }
             }
-            catch (Exception e)
+            return partitionStarts[idxPartition] + lbn;
+        }
+
+        // From UDF 2.50 on, file entries sit in the metadata partition.
+        int icbPartition()
+        {
+            return mySrcVersion >= 0x250 && idxMetadataPartition >= 0 ? idxMetadataPartition : idxPhyPartition;
+        }
+
+        static unsafe String getIdentifier(byte* p, int len)
+        {
+            StringBuilder sb = new StringBuilder();
+            for (int i = 0; i < len && p[i] != 0; i++)
+                sb.Append((char)p[i]);
+            return sb.ToString();
+        }
+
+        /// <summary>
+        /// Decodes an OSTA CS0 name: a compression byte (8 or 16) and then one or two bytes a
+        /// character, high byte first.
+        /// </summary>
+        internal static String decodeCS0(byte[] buf, int offset, int len, out Byte encoding)
+        {
+            encoding = len > 0 ? buf[offset] : OSTA_COMPRESS_ALGO_8_BITS;
+            StringBuilder sb = new StringBuilder();
+            if (encoding == OSTA_COMPRESS_ALGO_16_BITS)
             {
-               Console.WriteLine("fail to open file : \r\n " + e.Message);
-               return;
+                for (int i = 1; i + 1 < len; i += 2)
+                    sb.Append((char)((buf[offset + i] << 8) | buf[offset + i + 1]));
             }
-         }
-
-         Console.WriteLine("<data_structure_from_udf_parser>");
-         output(f, "<data_structure_from_udf_parser>", new object[] { });
-
-         Console.WriteLine("Version: [{0}]", mySrcVersion);
-         output(f, "Version: [{0}]", new object[] { mySrcVersion });
-
-         // Metadata allocations are listed only for UDF 2.50 and later, the revisions that use a
-         // metadata partition.
-         if (mySrcVersion >= 0x250)
-         {
-            for (int i = 0; i < metadataAllocations.Count; i++)
+            else
             {
-               Console.WriteLine("{0}, {1}, {2}", i, metadataAllocations [i].start, metadataAllocations [i].lenSec);
-               output(f, "{0}, {1}, {2}", new object[] { i, metadataAllocations [i].start, metadataAllocations [i].lenSec });
+                for (int i = 1; i < len; i++)
+                    sb.Append((char)buf[offset + i]);
             }
-         }
+            return sb.ToString();
+        }
 
-         //
-         // display directory
-         //
-         for (int i = 0; i < directories.Count; i++)
-         {
-            output(f, @"{0}     Children: {1} \", new object[]{directories [i].strName, directories [i].children.Count});
-            
-            for (int n = 0; n < directories [i].children.Count; n++)
+        /// <summary>
+        /// Looks for the volume recognition sequence at sector 16 of the stream, or behind a header
+        /// of whole 32-sector blocks, and sets ISOStart, ISOHeaderType (first byte of such a header)
+        /// and mySrcVersion (0 without an NSR descriptor). Also clears what an earlier mount read.
+        /// </summary>
+        internal ErrorCode parseVRS()
+        {
+            directories.Clear();
+            files.Clear();
+            metadataAllocations.Clear();
+            partitionStarts.Clear();
+            idxMetadataPartition = -1;
+            mySrcVersion = 0;
+            ISOHeaderType = 0;
+            byte[] buf = new byte[UDF_SEC_SIZE];
+            for (ISOStart = 0; ISOStart <= UDF_ALLOCATION_BASIC * 8; ISOStart += UDF_ALLOCATION_BASIC)
             {
-               output(f, "    {0} {1}", new object[]{directories [i].children[n].isDirectory?@"<directory>\":"<file>", directories [i].children[n].strName});
-            }
-         }
-
-         //
-         // display files
-         //
-         for (int i = 0; i < files.Count; i++)
-         {
-            output(f, "{0}     lenData: {1}", new object[]{files [i].strName, files [i].lenData});
-            
-            for (int j=0; j<files [i].allocations.Count; j++)
-            {
-               output(f, @"    <allocation> {0},start: {1}, lenSec: {2}, lenByte: {3}    \", new object[]{j, files [i].allocations[j].start, files [i].allocations[j].lenSec, files [i].allocations[j].lenByte});
-            }
-         }
-
-         // The root is held in directories too, so it is left out of the count.
-         Console.WriteLine("directories.Count - 1: [{0}]   files.Count: [{1}]", directories.Count - 1, files.Count);
-         output(f, "directories.Count - 1: [{0}]   files.Count: [{1}]", new object[]{directories.Count - 1, files.Count});
-
-         Console.WriteLine("</data_structure_from_udf_parser>\r\n\r\n");
-         output(f, "</data_structure_from_udf_parser>", new object[]{});
-
-         if (iso != null)
-         {
-            iso.display(f);
-         }
-         // The file is closed here only after the ISO part has been written to it too.
-         if (f != null)
-         {
-            f.Close();
-         }
-      }
-      
-      /// <summary>
-      /// Output Log to File
-      /// No check to outputLog flag, because old version does not support
-      /// </summary>
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      void outputLog(string outputPath)
-      {
-         try
-         {
-            FileStream f = File.Open(outputPath, FileMode.Create, FileAccess.Write);
-            // The log is written regardless of any log flag on the object.
-            for (int i=0; i<LogList.Count; i++)
-            {
-               output(f, LogList[i], new object[]{});
-            }
-            if (f != null)
-            {
-               f.Close();
-            }
-         }
-         catch ( Exception e )
-         {
-            Console.WriteLine("fail to open file : \r\n " + e.Message);
-         }
-      }
-
-      //
-      // dump source disc to file
-      //
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      public void outputDebugFiles(string debug_file_dir,
-                                   bool output_log,
-                                   bool output_data_structure,
-                                   bool output_src_raw_data,
-                                   bool output_dst_raw_data)
-      {
-          byte []    byteData = new byte [65536];
-          FileStream file = null;
-          string     outputPath;
-
-         try
-         {  
-               System.IO.Directory.CreateDirectory(debug_file_dir);
-         }
-         catch (Exception e)
-         {
-            Console.WriteLine("faile to access file : \r\n " + e.Message);
-            return;
-         }
-
-         if (output_log)
-         {
-            outputPath = debug_file_dir + @"\debug-log.txt";
-            outputLog(outputPath);
-         }
-         if (output_data_structure)
-         {
-            outputPath = debug_file_dir + "\\data_structure_from_udf_parser.txt";
-            display(outputPath);
-
-            if (target != null)
-            {
-               outputPath = debug_file_dir + "\\data_structure_from_udf_parser_dst.txt";
-               target.display(outputPath);
-            }
-         }
-         if (output_src_raw_data && myInStream != null )
-         {  
-            try
-            {
-               outputPath = debug_file_dir + "\\raw_data_from_original_disc.txt";
-               file       = File.Open(outputPath, FileMode.Create, FileAccess.Write);
-               myInStream.Position = 0;
-               long srcLength = myInStream.Position;
-               bool srcReadFailed = false;
-               // The head dump covers the first 10 MiB of the source.
-               while ( myInStream.Position < 0xA00000 )
-               {
-                  if (! myForm.Read_Stream(myInStream, byteData, 0, 65536))
-                  {
-                     file.Close();
-                     srcReadFailed = true;
-                     break;
-                  }
-                  // A read that succeeds without moving the position means no more data can be
-                  // had; stopping here keeps the loop from writing the same buffer forever.
-                  if( srcLength == myInStream.Position){
-                      Console.WriteLine("not longer change!");
-                      break;
-                  }
-                  srcLength = myInStream.Position;
-                  // Each pass writes the full 64 KiB buffer, so a short final read still adds
-                  // 65536 bytes to the dump.
-                  file.Write(byteData, 0, 65536);
-               }
-               file.Close();
-
-               // The tail is dumped only if the head read succeeded and the disc is larger than
-               // the 10 MiB head, so the two dumps never overlap.
-               if (!srcReadFailed && mySize > 0xA00000)
-               {
-                  outputPath = debug_file_dir + "\\raw_data_from_original_disc_tail.txt";
-                  file       = File.Open(outputPath, FileMode.Create, FileAccess.Write);
-                  // The tail dump starts at the last 10 MiB of the source, rounded up to a sector
-                  // boundary so every read stays sector aligned; a 2048-byte sector with mySize =
-                  // 0xA00001 gives position 2048.
-                  myInStream.Position = (mySize - 0xA00000 + (long)UDF_SEC_SIZE - 1) / (long)UDF_SEC_SIZE * (long)UDF_SEC_SIZE;
-                  srcLength = myInStream.Position;
-                  while ( myInStream.Position < (long)mySize )
-                  {
-                     if (! myForm.Read_Stream(myInStream, byteData, 0, 65536))
-                     {
-                        file.Close();
+                if (!readSector(16, buf, (int)UDF_SEC_SIZE))
+                    break;
+                String id = Encoding.ASCII.GetString(buf, 1, 5);
+                if (id != ISO9660.ISO_STD_ID && id != UDF_BEA_ID)
+                    continue;
+                for (UInt64 sec = 16; sec < 16 + 64; sec++)
+                {
+                    if (!readSector(sec, buf, (int)UDF_SEC_SIZE))
+                        return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+                    id = Encoding.ASCII.GetString(buf, 1, 5);
+                    if (id == UDF_NSR_ID_1)
+                        mySrcVersion = 0x102;
+                    else if (id == UDF_NSR_ID_2)
+                        mySrcVersion = 0x250;
+                    else if (id == UDF_TEA_ID || (id != UDF_BEA_ID && id != ISO9660.ISO_STD_ID && id != "BOOT2" && id != "CDW02"))
                         break;
-                     }
-                     if( srcLength == myInStream.Position){
-                         Console.WriteLine("not longer change!");
-                         break;
-                     }
-                     srcLength = myInStream.Position;
-                     file.Write(byteData, 0, 65536);
-                  }
-                  file.Close();
-               }
+                }
+                if (ISOStart > 0)
+                {
+                    myInStream.Position = 0;
+                    if (!myForm.Read_Stream(myInStream, buf, 0, (int)UDF_SEC_SIZE))
+                        return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+                    ISOHeaderType = buf[0];
+                }
+                log("VRS at {0}, version {1:X}", new object[] { ISOStart, mySrcVersion });
+                return ErrorCode.ERR_OK;
             }
-            catch (Exception e)
+            ISOStart = 0;
+            log("no volume recognition sequence");
+            return ErrorCode.ERR_OK;
+        }
+
+        /// <summary>
+        /// Reads the anchor volume descriptor pointer at sector 256 for the main volume descriptor
+        /// sequence.
+        /// </summary>
+        internal unsafe ErrorCode parseAP()
+        {
+            byte[] buf = new byte[UDF_SEC_SIZE];
+            if (!readSector(UDF_ANCHOR_POINTER_LBA_1, buf, (int)UDF_SEC_SIZE))
+                return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+            fixed (byte* p = buf)
             {
-               Console.WriteLine("fail to write file, err = {0}", e.Message);
-               if (file != null)
-                  file.Close();
+                AnchorDescriptorPointer* avdp = (AnchorDescriptorPointer*)p;
+                if (avdp->tag.tagIdentifier != (UInt16)TAG_IDENTIFIER.TAG_IDENTIFIER_ANCHOR_POINTER)
+                {
+                    log("no anchor at {0}", new object[] { UDF_ANCHOR_POINTER_LBA_1 });
+                    return ErrorCode.ERR_UDF_DVD_WRONG_TAG_ID;
+                }
+                mainVDS = avdp->mainVolumeExtent;
             }
-         }
-         
-         if (output_dst_raw_data && myOutStream != null)
-         {  
-            try
+            return ErrorCode.ERR_OK;
+        }
+
+        /// <summary>
+        /// Walks the main volume descriptor sequence up to its terminator: the volume name, the
+        /// partitions and the logical volume with its partition maps and file set location. A
+        /// metadata partition map (UDF 2.50) has its metadata file read into metadataAllocations.
+        /// </summary>
+        internal unsafe ErrorCode parseVDS()
+        {
+            byte[] buf = new byte[UDF_SEC_SIZE];
+            Dictionary<UInt16, UInt64> partStart = new Dictionary<UInt16, UInt64>();
+            List<UInt16> mapPartNo = new List<UInt16>();
+            List<int> mapKind = new List<int>(); // 1 physical, 2 metadata
+            List<UInt32> metadataFile = new List<UInt32>();
+            UInt64 end = mainVDS.location + Math.Max(1u, mainVDS.length / (UInt32)UDF_SEC_SIZE);
+            for (UInt64 sec = mainVDS.location; sec < end; sec++)
             {
-               outputPath = debug_file_dir + "\\raw_data_from_target_disc.txt";
-               file = File.Open(outputPath, FileMode.Create, FileAccess.Write);
-               myOutStream.Position = 0;
-               long srcLength = myOutStream.Position;
-               // The target carries the header in front of the image, so its head dump covers 10
-               // MiB plus the header sectors to show the same image data as the source dump.
-               while ( myOutStream.Position < (long)(0xA00000 + lenHeader * UDF_SEC_SIZE))
-               {
-                  if (!myForm.Read_DStream(myOutStream, byteData, 0, 65536))
-                  {
-                     file.Close();
-                     // A failed target read leaves the whole method, so nothing after the target
-                     // head dump runs.
-                     return;
-                  }
-                  if (srcLength == myOutStream.Position)
-                  {
-                      Console.WriteLine("not longer change!");
-                      break;
-                  }
-                  srcLength = myOutStream.Position;
-                  file.Write(byteData, 0, 65536);
-               }
-               file.Close();
-
-               if (targetSize !=0 && targetSize > (long)(0xA00000 + lenHeader * UDF_SEC_SIZE))
-               {
-                  outputPath = debug_file_dir + "\\raw_data_from_target_disc_tail.txt";
-                  file = File.Open(outputPath, FileMode.Create, FileAccess.Write);
-                  // Same sector-aligned rounding as the source tail, applied to the target size.
-                  myOutStream.Position = (targetSize - 0xA00000 + (long)UDF_SEC_SIZE - 1) / (long)UDF_SEC_SIZE * (long)UDF_SEC_SIZE;
-                  srcLength = myOutStream.Position;
-                  while ( myOutStream.Position < (long)(targetSize))
-                  {
-                     if (!myForm.Read_DStream(myOutStream, byteData, 0, 65536))
-                     {
-                        file.Close();
-                        return;
-                     }
-                     if (srcLength == myOutStream.Position)
-                     {
-                         Console.WriteLine("not longer change!");
-                         break;
-                     }
-                     srcLength = myOutStream.Position;
-                     file.Write(byteData, 0, 65536);
-                  }
-                  file.Close();
-               }
+                if (!readSector(sec, buf, (int)UDF_SEC_SIZE))
+                    return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+                fixed (byte* p = buf)
+                {
+                    DescriptorTag* tag = (DescriptorTag*)p;
+                    switch ((TAG_IDENTIFIER)tag->tagIdentifier)
+                    {
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_PRIMARY_VOL_DESC:
+                            Byte enc;
+                            myVolumeID = decodeCS0(buf, 24, buf[24 + 31], out enc);
+                            break;
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_PARTITION_DESC:
+                            PartitionDescriptor* pd = (PartitionDescriptor*)p;
+                            partStart[pd->partitionNumber] = pd->partitionStartingLocation;
+                            break;
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_LOGIC_VOL_DESC:
+                            LogicalVolumeDescriptor* lvd = (LogicalVolumeDescriptor*)p;
+                            locFSD = lvd->logicalVolumeContentsUse;
+                            if (getIdentifier(&lvd->domainIdentifier.identifier.FixedElementField, 23) == "*OSTA UDF Compliant")
+                            {
+                                UInt16 rev = *(UInt16*)&lvd->domainIdentifier.identifierSuffix.FixedElementField;
+                                if (rev != 0)
+                                    mySrcVersion = rev;
+                            }
+                            byte* map = p + sizeof(LogicalVolumeDescriptor);
+                            for (UInt32 i = 0; i < lvd->numPartitionMaps && map < p + UDF_SEC_SIZE; i++)
+                            {
+                                PartitionMapGeneric* gen = (PartitionMapGeneric*)map;
+                                if (gen->partitionMapType == PARTITION_MAP_TYPE_ONE)
+                                {
+                                    mapKind.Add(1);
+                                    mapPartNo.Add(((PartitionMapType1*)map)->partitionNumber);
+                                    metadataFile.Add(0);
+                                }
+                                else if (gen->partitionMapType == PARTITION_MAP_TYPE_TWO)
+                                {
+                                    PartitionMapMetadata* meta = (PartitionMapMetadata*)map;
+                                    String type = getIdentifier(&meta->partitionTypeIdentifier.identifier.FixedElementField, 23);
+                                    if (type == "*UDF Metadata Partition")
+                                        mapKind.Add(2);
+                                    else if (type == "*UDF Sparable Partition")
+                                        mapKind.Add(1);
+                                    else
+                                    {
+                                        log("unsupported partition map {0}", new object[] { type });
+                                        return ErrorCode.ERR_UDF_DVD_UNSUPPORTED_PARTITION_TYPE;
+                                    }
+                                    mapPartNo.Add(meta->partitionNumber);
+                                    metadataFile.Add(meta->metadataFileLocation);
+                                }
+                                else
+                                {
+                                    return ErrorCode.ERR_UDF_DVD_UNSUPPORTED_PARTITION_TYPE;
+                                }
+                                map += gen->partitionMapLength;
+                            }
+                            break;
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_TERMI_DESC:
+                            sec = end;
+                            break;
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_VOL_DESC_POINTER:
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_IMPLE_USE_DESC:
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_UNALLOC_SPACE_DESC:
+                        case TAG_IDENTIFIER.TAG_IDENTIFIER_LOGIC_VOL_INTI_DESC:
+                            break;
+                        default:
+                            log("wrong tag {0} at {1}", new object[] { tag->tagIdentifier, sec });
+                            return ErrorCode.ERR_UDF_DVD_WRONG_TAG_ID;
+                    }
+                }
             }
-            catch (Exception e)
+            if (mapKind.Count == 0)
+                return ErrorCode.ERR_UDF_DVD_UNSUPPORTED_PARTITION_TYPE;
+            idxPhyPartition = mapKind.IndexOf(1);
+            for (int i = 0; i < mapKind.Count; i++)
             {
-               Console.WriteLine("fail to write file, err = {0}", e.Message);
-               if (file != null)
-                  file.Close();
+                if (!partStart.ContainsKey(mapPartNo[i]))
+                    return ErrorCode.ERR_UDF_DVD_UNSUPPORTED_PARTITION_TYPE;
+                partitionStarts.Add(partStart[mapPartNo[i]]);
             }
-         }
-      }
-
-      //
-      // dump source disc to file
-      //
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      public void dump ( string dirName)
-      { 
-         string dest;
-
-         if ( Settings.Default.DestinationIniDir == "" )
-         {
-            // An empty dirName falls back to the volume ID for the folder name.
-            dest = @"C:\from_" + (dirName =="" ? myVolumeID : dirName );
-         }
-         else
-         {
-            // When a destination directory is configured, the default root path is appended to it
-            // as text.
-            dest = Settings.Default.DestinationIniDir + @"C:\from_" + (dirName =="" ? myVolumeID : dirName );
-         }
-
-         dumpDirectory(directories [0], dest);
-      }
-
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      void dumpDirectory(UDF_NODE          dir,
-                         string            path)
-      {
-          Directory.CreateDirectory(path);
-
-         for (int i=0; i<dir.children.Count; i++)
-         {
-            string childPath = path + @"\" + dir.children[i].strName;
-            // Child names come from the disc; any entry whose resolved path would land outside the
-            // current folder, for example through "..", is skipped rather than written.
-            if (!isInsideFolder(path, childPath))
+            if (idxPhyPartition < 0)
+                return ErrorCode.ERR_UDF_DVD_UNSUPPORTED_PARTITION_TYPE;
+            idxMetadataPartition = mapKind.IndexOf(2);
+            if (idxMetadataPartition >= 0)
             {
-               log("skip entry outside of dump folder [{0}]", new object[]{dir.children[i].strName});
-               continue;
+                // The metadata file lies in the physical partition under the metadata map.
+                UDF_NODE metadata = new UDF_NODE();
+                int idxUnder = mapPartNo.FindIndex(n => n == mapPartNo[idxMetadataPartition]);
+                ErrorCode ret = parseICB(idxUnder, metadataFile[idxMetadataPartition], metadataAllocations, metadata);
+                if (ret != ErrorCode.ERR_OK)
+                    return ret;
             }
-            if (dir.children [i].isDirectory)
+            return ErrorCode.ERR_OK;
+        }
+
+        /// <summary>
+        /// Reads the file set descriptor the logical volume names, for the root directory's ICB.
+        /// </summary>
+        internal unsafe ErrorCode parseFSD()
+        {
+            byte[] buf = new byte[UDF_SEC_SIZE];
+            if (!readSector(getLSN(locFSD.extentLocation.partitionReferenceNumber, locFSD.extentLocation.logicalBlockNumber), buf, (int)UDF_SEC_SIZE))
+                return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+            fixed (byte* p = buf)
             {
-               dumpDirectory(dir.children [i], childPath);
+                FileSetDescriptor* fsd = (FileSetDescriptor*)p;
+                if (fsd->tag.tagIdentifier != (UInt16)TAG_IDENTIFIER.TAG_IDENTIFIER_FILE_SET_DESC)
+                    return ErrorCode.ERR_UDF_DVD_WRONG_TAG_ID;
+                locRootICB = fsd->rootDirectoryICB.extentLocation.logicalBlockNumber;
             }
-            else
+            return ErrorCode.ERR_OK;
+        }
+
+        /// <summary>
+        /// Reads a file entry (or extended file entry) at block locICB of partition idxPartition:
+        /// its length and unique ID into node, its extents into allocations. Embedded data gives one
+        /// allocation inside the entry's own sector, with offset set to where the data starts.
+        /// </summary>
+        internal unsafe ErrorCode parseICB(int idxPartition, UInt64 locICB, List<UDF_ALLOCATION> allocations, UDF_NODE node)
+        {
+            byte[] buf = new byte[UDF_SEC_SIZE];
+            UInt64 lsn = getLSN(idxPartition, locICB);
+            if (!readSector(lsn, buf, (int)UDF_SEC_SIZE))
+                return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+            int posAD, lenAD;
+            UInt16 flags;
+            fixed (byte* p = buf)
             {
-               dumpFile(dir.children [i], childPath);
+                GenericFileEntry* gfe = (GenericFileEntry*)p;
+                if (gfe->icbTag.strategyType != 4)
+                    return ErrorCode.ERR_UDF_DVD_UNSUPPORTED_ICB_STRATEGY;
+                flags = gfe->icbTag.flags;
+                if (gfe->tag.tagIdentifier == (UInt16)TAG_IDENTIFIER.TAG_IDENTIFIER_FILE_ENTRY)
+                {
+                    FileEntry* fe = (FileEntry*)p;
+                    node.lenData = fe->informationLength;
+                    node.uniqueID = fe->uniqueID;
+                    posAD = sizeof(FileEntry) + (int)fe->lenExtendedAttributes;
+                    lenAD = (int)fe->lenAllocationDescriptors;
+                }
+                else if (gfe->tag.tagIdentifier == (UInt16)TAG_IDENTIFIER.TAG_IDENTIFIER_EXTENDED_FILE_ENTRY)
+                {
+                    ExtendedFileEntry* efe = (ExtendedFileEntry*)p;
+                    node.lenData = efe->informationLength;
+                    node.uniqueID = efe->uniqueID;
+                    posAD = sizeof(ExtendedFileEntry) + (int)efe->lenExtendedAttributes;
+                    lenAD = (int)efe->lenAllocationDescriptors;
+                }
+                else
+                {
+                    log("wrong tag {0} at ICB {1}", new object[] { gfe->tag.tagIdentifier, locICB });
+                    return ErrorCode.ERR_UDF_DVD_WRONG_TAG_ID;
+                }
             }
-         }
-      }
+            if (node.uniqueID >= currUniqueID)
+                currUniqueID = node.uniqueID + 1;
+            if (posAD + lenAD > (int)UDF_SEC_SIZE)
+                return ErrorCode.ERR_UDF_DVD_INVALID_LAST_AD;
 
-      private static bool isInsideFolder(string folder, string child)
-      {
-         // A trailing separator is forced onto the base so a sibling such as "dump2" does not
-         // match a prefix "dump".
-         string baseDir = Path.GetFullPath(folder).TrimEnd('\\') + @"\";
-         string full = Path.GetFullPath(child);
-         // The length test rejects a child that resolves to the folder itself, such as an empty
-         // name or ".".
-         return full.Length > baseDir.Length &&
-                full.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase);
-      }
-
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      void dumpFile(UDF_NODE           file,
-                    string             path)
-      {
-          byte[] byteData = new byte[UDF_SEC_SIZE * UDF_ALLOCATION_BASIC];
-
-          FileStream outFile = new FileStream(path, FileMode.Create, FileAccess.Write);
-          int n;
-
-          if (file.allocations.Count > 0)
-          {
-              // A non-zero offset marks data that sits inside a single sector: that sector is read
-              // and only lenByte bytes from the offset are written.
-              if (file.allocations[0].offset != 0)
-              {
-                  // random access file data
-                  myInStream.Position = (long)(file.allocations[0].start + ISOStart) * (long)UDF_SEC_SIZE;
-                  // On a failed read the method returns with the output file still open and partly
-                  // written.
-                  if (!myForm.Read_Stream(myInStream, byteData, 0, (int)UDF_SEC_SIZE))
-                      return;
-                  outFile.Write(byteData, (int)file.allocations[0].offset, (int)file.allocations[0].lenByte);
-              }
-              else
-              {
-                  for (int i = 0; i < file.allocations.Count; i++)
-                  {
-                      ulong lenRemainder = file.allocations[i].lenByte % 65536;
-                      // Number of basic allocation units in the extent, rounded up; 17 sectors
-                      // with a unit of 16 gives 2 reads.
-                      ulong len = (file.allocations[i].lenSec + UDF_ALLOCATION_BASIC - 1) / UDF_ALLOCATION_BASIC;
-
-                      for (n = 0; n < (int)len; n++)
-                      {
-                          myInStream.Position = ((long)file.allocations[i].start + n * (long)UDF_ALLOCATION_BASIC + (long)ISOStart) * (long)UDF_SEC_SIZE;
-                          // The last unit of an extent that does not fill a whole multiple of 64
-                          // KiB reads only the sectors needed for the remainder and writes just
-                          // the remaining bytes.
-                          if (n + 1 == (int)len && lenRemainder != 0)
-                          {
-                              if (!myForm.Read_Stream(myInStream, byteData, 0, (int)((lenRemainder + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE * UDF_SEC_SIZE)))
-                                  return;
-                              outFile.Write(byteData, 0, (int)lenRemainder);
-                          }
-                          else
-                          {
-                              if (!myForm.Read_Stream(myInStream, byteData, 0, (int)(UDF_SEC_SIZE * UDF_ALLOCATION_BASIC)))
-                                  return;
-                              outFile.Write(byteData, 0, (int)(UDF_SEC_SIZE * UDF_ALLOCATION_BASIC));
-                          }
-
-                      }
-                  }
-              }
-          }
-
-          outFile.Close();
-
-      }
-
-      //
-      // verify source disc to target disc
-      // a new UDF_DVD object has been created, use it to call the non-static function
-      //
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      public ErrorCode verify (Stream                      instream,
-                               Stream                      outstream,
-                               bool                        verifyFileData,
-                               BackgroundWorker            bwConvert)
-      {
-         try
-         {
-            log("verify file: {0}", new object[]{verifyFileData});
-            myInStream  = instream;
-            myOutStream = outstream;
-
-            //
-            // start calculate process
-            //
-            lenProcessedFileData = 0;
-            ErrorCode result = ErrorCode.ERR_OK;
-
-            target = new UDF_DVD();
-            // The target is mounted as a separate object sharing this form and log list, so its
-            // parse lines land in the same log.
-            result = target.mount(myOutStream, myForm, LogList);
-            if (result != ErrorCode.ERR_OK)
+            int adType = flags & ICB_FLAGS_AD_TYPE_MASK;
+            if (adType == ICB_FLAGS_EMBEDDED_ALLOC_DESC)
             {
-               log("mount() fail");
-               // Read failures during the mount come from the target stream, so they are reported
-               // as target-side errors to tell them apart from source failures.
-               if (result == ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL)
-               result = ErrorCode.ERR_UDF_DVD_READ_DSTREAM_FAIL;
-                  
-               if (result == ErrorCode.ERR_ISO_READ_STREAM_FAIL)
-               result = ErrorCode.ERR_ISO_READ_DSTREAM_FAIL;
-                  
-               return result;
+                allocations.Add(new UDF_ALLOCATION { start = lsn, offset = (UInt64)posAD, lenByte = (UInt64)lenAD, lenSec = 1 });
+                return ErrorCode.ERR_OK;
             }
-            
-            if (HeaderType != target.ISOHeaderType)
+            if (adType != ICB_FLAGS_SHORT_ALLOC_DESC && adType != ICB_FLAGS_LONG_ALLOC_DESC)
+                return ErrorCode.ERR_UDF_DVD_INVALID_ICB_AD_TYPE;
+            int sizeAD = adType == ICB_FLAGS_SHORT_ALLOC_DESC ? 8 : 16;
+            for (int pos = posAD; pos + sizeAD <= posAD + lenAD; pos += sizeAD)
             {
-               log("header type mismatch");
-               return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;
+                UInt32 extentLength = BitConverter.ToUInt32(buf, pos);
+                UInt32 block = BitConverter.ToUInt32(buf, pos + 4);
+                int part = adType == ICB_FLAGS_SHORT_ALLOC_DESC ? idxPartition : BitConverter.ToUInt16(buf, pos + 8);
+                UInt32 len = extentLength & 0x3FFFFFFF;
+                if (len == 0)
+                    break;
+                if ((extentLength >> 30) == 3)
+                {
+                    // The rest of the descriptors continue in an allocation extent descriptor.
+                    lsn = getLSN(part, block);
+                    if (!readSector(lsn, buf, (int)UDF_SEC_SIZE))
+                        return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+                    if (BitConverter.ToUInt16(buf, 0) != (UInt16)TAG_IDENTIFIER.TAG_IDENTIFIER_ALLOC_EXTENT_DESC)
+                        return ErrorCode.ERR_UDF_DVD_INVALID_LAST_AD;
+                    posAD = 24;
+                    lenAD = (int)Math.Min(BitConverter.ToUInt32(buf, 20), UDF_SEC_SIZE - 24);
+                    pos = posAD - sizeAD;
+                    continue;
+                }
+                // Only recorded extents hold data; allocated or unallocated ones read as zeros
+                // and are left out.
+                if ((extentLength >> 30) == 0)
+                    allocations.Add(new UDF_ALLOCATION { start = getLSN(part, block), lenByte = len, lenSec = (len + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE });
             }
-            // The target's ISOStart must equal the source header length, meaning the image must
-            // begin right after the header sectors.
-            if (lenHeader != target.ISOStart)
+            return ErrorCode.ERR_OK;
+        }
+
+        /// <summary>
+        /// Reads the file identifiers of dir: each child is linked to dir, directories are read
+        /// in turn, files get their extents.
+        /// </summary>
+        internal ErrorCode parseDirectory(UDF_NODE dir)
+        {
+            ErrorCode ret = parseICB(icbPartition(), dir.locICB, dir.allocations, dir);
+            if (ret != ErrorCode.ERR_OK)
+                return ret;
+            if (dir.allocations.Count == 0)
+                return ErrorCode.ERR_UDF_DVD_DIR_NO_ALLOCATIONS;
+            byte[] data = new byte[dir.lenData];
+            UInt64 done = 0;
+            foreach (UDF_ALLOCATION a in dir.allocations)
             {
-               log("header length mismatch");
-               return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;
+                byte[] buf = new byte[a.lenSec * UDF_SEC_SIZE];
+                if (!readSector(a.start, buf, buf.Length))
+                    return ErrorCode.ERR_UDF_DVD_READ_STREAM_FAIL;
+                UInt64 len = Math.Min(a.lenByte, dir.lenData - done);
+                Buffer.BlockCopy(buf, (int)a.offset, data, (int)done, (int)len);
+                done += len;
             }
-
-            result = verifyHeader();
-            if (result != ErrorCode.ERR_OK)
+            for (int pos = 0; pos + 38 <= (int)done; )
             {
-               return result;
+                if (BitConverter.ToUInt16(data, pos) != (UInt16)TAG_IDENTIFIER.TAG_IDENTIFIER_FILE_IDENTI_DESC)
+                {
+                    log("wrong tag in directory {0}", new object[] { dir.strName });
+                    return ErrorCode.ERR_UDF_DVD_WRONG_TAG_ID;
+                }
+                Byte chars = data[pos + 18];
+                Byte lenFI = data[pos + 19];
+                UInt32 icb = BitConverter.ToUInt32(data, pos + 24);
+                UInt16 lenIU = BitConverter.ToUInt16(data, pos + 36);
+                if ((chars & (FILE_CHARACTERISTIC_PARENT | FILE_CHARACTERISTIC_DELETED)) == 0)
+                {
+                    UDF_NODE node = new UDF_NODE();
+                    node.strName = decodeCS0(data, pos + 38 + lenIU, lenFI, out node.encoding);
+                    node.isDirectory = (chars & FILE_CHARACTERISTIC_DIRECTORY) != 0;
+                    node.locICB = icb;
+                    node.parent = dir;
+                    dir.children.Add(node);
+                    if (node.isDirectory)
+                    {
+                        directories.Add(node);
+                        ret = parseDirectory(node);
+                        if (ret != ErrorCode.ERR_OK)
+                            return ret;
+                    }
+                    else
+                    {
+                        files.Add(node);
+                        parseFile(node);
+                    }
+                }
+                pos += (38 + lenIU + lenFI + 3) & ~3;
             }
+            return ErrorCode.ERR_OK;
+        }
 
-            log("verify target directory ....");
-            // Directory trees are compared from the root; children must match in the same order.
-            result = verifyDirectory(directories [0],
-                                     target.directories [0],
-                                     verifyFileData,
-                                     bwConvert);
-            if (result != ErrorCode.ERR_OK)
+        /// <summary>
+        /// Builds the tree from the ISO 9660 view when the image has no UDF volume: the ";1"
+        /// version is dropped from names, and each file is one extent.
+        /// </summary>
+        void sync2ISO9660(ISO9660_DVD iso)
+        {
+            UDF_NODE root = new UDF_NODE();
+            root.isDirectory = true;
+            root.strName = "/";
+            root.parent = root;
+            directories.Add(root);
+            sync2ISO9660(iso.directories[0], root);
+        }
+
+        void sync2ISO9660(ISO_NODE isoDir, UDF_NODE dir)
+        {
+            foreach (ISO_NODE child in isoDir.children)
             {
-               return result;
+                UDF_NODE node = new UDF_NODE();
+                node.isDirectory = child.isDirectory;
+                node.strName = child.strName.Split(';')[0].TrimEnd('.');
+                node.encoding = OSTA_COMPRESS_ALGO_8_BITS;
+                node.locICB = child.locData;
+                node.lenData = child.lenData;
+                node.uniqueID = currUniqueID++;
+                node.parent = dir;
+                node.allocations.Add(new UDF_ALLOCATION { start = child.locData, lenByte = child.lenData, lenSec = (child.lenData + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE });
+                dir.children.Add(node);
+                if (node.isDirectory)
+                {
+                    directories.Add(node);
+                    sync2ISO9660(child, node);
+                }
+                else
+                {
+                    files.Add(node);
+                }
             }
-            log("verify iso inside of udf ....");
-            // The embedded ISO is compared without file data regardless of verifyFileData.
-            result = iso.verify( target.iso,
-                                 false,
-                                 bwConvert);
-            if (result != ErrorCode.ERR_OK)
+        }
+
+        /// <summary>
+        /// The nodes whose path below the root matches pattern, without regard to case: "NAME"
+        /// matches at any depth, "DIR/NAME" from the root; '*' stands for any run of characters.
+        /// </summary>
+        internal List<UDF_NODE> findNode(String pattern)
+        {
+            List<UDF_NODE> found = new List<UDF_NODE>();
+            if (directories.Count == 0)
+                return found;
+            Regex re = new Regex((pattern.Contains("/") ? "^" : "(^|/)") + Regex.Escape(pattern).Replace(@"\*", ".*") + "$", RegexOptions.IgnoreCase);
+            findNode(directories[0], "", re, found);
+            return found;
+        }
+
+        void findNode(UDF_NODE dir, String path, Regex re, List<UDF_NODE> found)
+        {
+            foreach (UDF_NODE child in dir.children)
             {
-               return result;
+                String childPath = path + child.strName;
+                if (re.IsMatch(childPath))
+                    found.Add(child);
+                if (child.isDirectory)
+                    findNode(child, childPath + "/", re, found);
             }
+        }
 
-            // The processed count is updated only after every stage has passed.
-            lenProcessedFileData = lenFiledataNew;
-         }
-         catch (Exception e)
-         {
-            this.log("err = {0}", new object[]{e.Message});
+        /// <summary>
+        /// Number of title sets: VTS_nn_0.IFO files in VIDEO_TS, decoys not counted.
+        /// </summary>
+        public int getVTSNo()
+        {
+            return findNode("VIDEO_TS/VTS_*_0.IFO").Count(n => !n.isDummy);
+        }
 
-            return ErrorCode.ERR_UDF_DVD_VERIFY_UNHANDLED_EXCEPTION;
-         }
-
-         return ErrorCode.ERR_OK;
-      }
-
-      //
-      // verify header
-      //
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      ErrorCode verifyHeader()
-      { 
-          // A zero-length header means there is no header and no bad-sector table to check.
-          if (lenHeader == 0) // no header
-              return ErrorCode.ERR_OK;
-
-         // A type-2 header spans four times the basic allocation unit; every other type spans one.
-         // The whole span is read in one call from the start of the target.
-         ulong         headerBlks = UDF_ALLOCATION_BASIC * (HeaderType == 2 ? 4u : 1u);
-         byte [] byteData = new byte [UDF_SEC_SIZE * headerBlks];
-         
-         myOutStream.Position = 0;
-         if (! myForm.Read_DStream(myOutStream, byteData, 0, (int)(UDF_SEC_SIZE * headerBlks)))
-         {
-            log("fail to read out stream!");
-            return ErrorCode.ERR_UDF_DVD_READ_DSTREAM_FAIL;
-         }
-
-         if ( HeaderType == 2)
-         {  
-            byte[] blk = new byte[UDF_SEC_SIZE];
-
-            // With a type-2 header the sector checked lies 16 sectors past the header, i.e. at
-            // sector 16 of the embedded image; its CRC must equal the 16-bit value stored at byte
-            // 1499 of the target's header block.
-            myOutStream.Position = (long)((16 + lenHeader) * UDF_SEC_SIZE);
-            if (! myForm.Read_DStream(myOutStream, blk, 0, (int)UDF_SEC_SIZE))
-            {
-               log("fail to ready out stream! pos = {0}", new object[]{16 + lenHeader});
-               return ErrorCode.ERR_UDF_DVD_READ_DSTREAM_FAIL;
-            }
-            if (Crc16_ITU_T_V41.ComputeChecksum(blk, 0, 2048) != BitConverter.ToUInt16(byteData, 1499))
-            {
-               log("checksum error!");
-               return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;
-            }
-         }
-
-         // n is the per-disc offset added to each table index; it is the header length in units of
-         // the header span, so a 32-unit header with an 8-unit span gives n = 4.
-         int n          = (int)(lenHeader / headerBlks);
-         // The bad-sector count is stored as a 64-bit value at byte 2040, the last eight bytes of
-         // the first sector, and must equal the number of entries in BadAreaList.
-         int lenSectors = (int)BitConverter.ToUInt64(byteData, 2040);
-
-         if ( lenSectors != BadAreaList.Count)
-         {
-            log("number of sectors inmatch!");
-            return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;
-         }
-            
-         int idx;
-         // The four bytes of each stored value are spread apart by this interval rather than kept
-         // adjacent: 9 bytes apart for fewer than five entries, 25 bytes apart otherwise.
-         int interval = BadAreaList.Count < 5 ? 9 : 25;
-         uint val = 0;
-         
-         for (int i = 0; i < BadAreaList.Count; i++)
-         {
-            //
-            // sector
-            //
-            idx = 2048 + 200 * i + n;
-            // The value is rebuilt little-endian: the byte at idx is bits 0-7 and each further
-            // byte, one interval on, supplies the next 8 bits.
-            val = byteData[idx];
-            val += ((uint)byteData[idx + interval] << 8);
-            val += ((uint)byteData[idx + interval * 2] << 16);
-            val += ((uint)byteData[idx + interval * 3] << 24);
-
-            if (val != BadAreaList[i].sec)
-            {
-               log("error null sector [{0}] {1} {2}", new object[]{i, val, BadAreaList[i].sec});
-               return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;
-            }
-
-            //
-            // lsn
-            //
-            idx += 100;
-            val =  byteData[idx];
-            val += ((uint)byteData[idx + interval] << 8);
-            val += ((uint)byteData[idx + interval * 2] << 16);
-            val += ((uint)byteData[idx + interval * 3] << 24);
-
-            if (val != BadAreaList[i].lsn)
-            {
-               log("error lsn[{0}]  {1} {2}", new object[]{i, val, BadAreaList[i].lsn});
-               return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;
-            }
-         }
-         return ErrorCode.ERR_OK;
-      }
-
-      //
-      // verify 2 directory
-      //
-      [MethodImpl(MethodImplOptions.NoInlining)]
-      ErrorCode verifyDirectory(UDF_NODE           dir1,
-                                UDF_NODE           dir2,
-                                bool               verifyFileData,
-                                BackgroundWorker   bwConvert)
-      {
-          // Children are compared by position, so the same entries in a different order count as a
-          // mismatch.
-          if (dir1.children.Count != dir2.children.Count)
-         {
-            log("child count of directory does not equal [{0}] [{1}]", new object[]{dir1.strName, dir2.strName});
-            return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_DIRECTORY;
-         }
-
-         for (int i=0; i<dir1.children.Count; i++)
-         {
-            // Names compare without regard to case, so entries differing only in letter case are
-            // treated as equal.
-            if (!string.Equals(dir1.children[i].strName,dir2.children[i].strName,StringComparison.OrdinalIgnoreCase) ||
-                dir1.children [i].isDirectory != dir2.children [i].isDirectory)
-            {
-               log("fail to compare, [{0}]/[{1}] mismatch", new object[]{dir1.strName, dir2.strName});
-               return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_DIRECTORY;
-            }
-            ErrorCode result = ErrorCode.ERR_OK;
-            if (dir1.children [i].isDirectory)
-            {
-               result = verifyDirectory(dir1.children [i],
-                                        dir2.children [i],
-                                        verifyFileData,
-                                        bwConvert);
-            }
-            else
-            {
-               result = verifyFile(dir1.children [i],
-                                   dir2.children [i],
-                                   verifyFileData,
-                                   bwConvert);
-            }
-            if (result != ErrorCode.ERR_OK)
-            {
-               return result;
-            }
-         }
-         return ErrorCode.ERR_OK;
-      }
-   };
+        /// <summary>
+        /// Number of menu files: VIDEO_TS.VOB and the VTS_nn_0.VOB files, decoys not counted.
+        /// </summary>
+        int getMenuFileNo()
+        {
+            return findNode("VIDEO_TS/VIDEO_TS.VOB").Count + findNode("VIDEO_TS/VTS_*_0.VOB").Count(n => !n.isDummy);
+        }
+    }
 }
