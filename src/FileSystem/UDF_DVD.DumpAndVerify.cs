@@ -201,7 +201,7 @@ namespace FileSystem
                   // 0xA00001 gives position 2048.
                   myInStream.Position = (mySize - 0xA00000 + (long)UDF_SEC_SIZE - 1) / (long)UDF_SEC_SIZE * (long)UDF_SEC_SIZE;
                   srcLength = myInStream.Position;
-                  while ( myInStream.Position < (long)mySize )
+                  while ( myInStream.Position < mySize )
                   {
                      if (! myForm.Read_Stream(myInStream, byteData, 0, 65536))
                      {
@@ -262,7 +262,7 @@ namespace FileSystem
                   // Same sector-aligned rounding as the source tail, applied to the target size.
                   myOutStream.Position = (targetSize - 0xA00000 + (long)UDF_SEC_SIZE - 1) / (long)UDF_SEC_SIZE * (long)UDF_SEC_SIZE;
                   srcLength = myOutStream.Position;
-                  while ( myOutStream.Position < (long)(targetSize))
+                  while ( myOutStream.Position < targetSize)
                   {
                      if (!myForm.Read_DStream(myOutStream, byteData, 0, 65536))
                      {
@@ -538,7 +538,7 @@ namespace FileSystem
                log("fail to ready out stream! pos = {0}", new object[]{16 + lenHeader});
                return ErrorCode.ERR_UDF_DVD_READ_DSTREAM_FAIL;
             }
-            if (Crc16_ITU_T_V41.ComputeChecksum(blk, 0, 2048) != BitConverter.ToUInt16(byteData, 1499))
+            if (Crc16_ITU_T_V41.ComputeChecksum(blk, 0, (int)UDF_SEC_SIZE) != BitConverter.ToUInt16(byteData, 1499))
             {
                log("checksum error!");
                return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;

@@ -66,7 +66,7 @@ namespace FileSystem
                         readbytes = new byte[(file1.lenData + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE * UDF_SEC_SIZE];
                         // ISOStart shifts source LSNs to the start of the image. The IFO/BUP path
                         // assumes the file sits in a single extent, allocations[0].
-                        myInStream.Position = (long)(file1.allocations[0].start + ISOStart) * 2048;
+                        myInStream.Position = (long)(file1.allocations[0].start + ISOStart) * (long)UDF_SEC_SIZE;
                         if (!myForm.Read_Stream(myInStream, readbytes, 0, readbytes.Length))
                         {
                             log("讀取原始檔案時發生錯誤 {0}, LSN {1}", new object[] { file1.strName, file1.allocations[0].start + ISOStart });
@@ -81,7 +81,7 @@ namespace FileSystem
                     byte[] readbytes2;
                     readbytes2 = new byte[(file2.lenData + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE * UDF_SEC_SIZE];
                     // Output LSNs are offset by lenHeader, not ISOStart.
-                    myOutStream.Position = (long)(file2.allocations[0].start + lenHeader) * 2048;
+                    myOutStream.Position = (long)(file2.allocations[0].start + lenHeader) * (long)UDF_SEC_SIZE;
                     if (!myForm.Read_DStream(myOutStream, readbytes2, 0, readbytes2.Length))
                     {
                         log("讀取輸出檔案時發生錯誤 {0}, LSN {1}", new object[] { file2.strName, file2.allocations[0].start + lenHeader });
@@ -182,8 +182,8 @@ namespace FileSystem
                     var res = new
                     {
                         file = file1,
-                        currTargetLSN = (ulong)(file2.allocations[idx_file2].start * UDF_SEC_SIZE + offset_file2 + file1.lenDataOffset) / UDF_SEC_SIZE,
-                        currSecLen = (ulong)(read / UDF_SEC_SIZE)
+                        currTargetLSN = (file2.allocations[idx_file2].start * UDF_SEC_SIZE + offset_file2 + file1.lenDataOffset) / UDF_SEC_SIZE,
+                        currSecLen = read / UDF_SEC_SIZE
                     };
                     // Picks the VOBUs whose recorded LSN falls inside this chunk. Each is patched
                     // at its sector offset from currTargetLSN.
