@@ -166,7 +166,7 @@ namespace FileSystem
                outputPath = debug_file_dir + "\\raw_data_from_original_disc.txt";
                file       = File.Open(outputPath, FileMode.Create, FileAccess.Write);
                myInStream.Position = 0;
-               long srcLength = myInStream.Position;
+               long lastPosition = myInStream.Position;
                bool srcReadFailed = false;
                // The head dump covers the first 10 MiB of the source.
                while ( myInStream.Position < 0xA00000 )
@@ -179,11 +179,11 @@ namespace FileSystem
                   }
                   // A read that succeeds without moving the position means no more data can be
                   // had; stopping here keeps the loop from writing the same buffer forever.
-                  if( srcLength == myInStream.Position){
+                  if( lastPosition == myInStream.Position){
                       Console.WriteLine("not longer change!");
                       break;
                   }
-                  srcLength = myInStream.Position;
+                  lastPosition = myInStream.Position;
                   // Each pass writes the full 64 KiB buffer, so a short final read still adds
                   // 65536 bytes to the dump.
                   file.Write(byteData, 0, 65536);
@@ -200,7 +200,7 @@ namespace FileSystem
                   // boundary so every read stays sector aligned; a 2048-byte sector with mySize =
                   // 0xA00001 gives position 2048.
                   myInStream.Position = (mySize - 0xA00000 + (long)UDF_SEC_SIZE - 1) / (long)UDF_SEC_SIZE * (long)UDF_SEC_SIZE;
-                  srcLength = myInStream.Position;
+                  lastPosition = myInStream.Position;
                   while ( myInStream.Position < mySize )
                   {
                      if (! myForm.Read_Stream(myInStream, byteData, 0, 65536))
@@ -208,11 +208,11 @@ namespace FileSystem
                         file.Close();
                         break;
                      }
-                     if( srcLength == myInStream.Position){
+                     if( lastPosition == myInStream.Position){
                          Console.WriteLine("not longer change!");
                          break;
                      }
-                     srcLength = myInStream.Position;
+                     lastPosition = myInStream.Position;
                      file.Write(byteData, 0, 65536);
                   }
                   file.Close();
@@ -233,7 +233,7 @@ namespace FileSystem
                outputPath = debug_file_dir + "\\raw_data_from_target_disc.txt";
                file = File.Open(outputPath, FileMode.Create, FileAccess.Write);
                myOutStream.Position = 0;
-               long srcLength = myOutStream.Position;
+               long lastPosition = myOutStream.Position;
                // The target carries the header in front of the image, so its head dump covers 10
                // MiB plus the header sectors to show the same image data as the source dump.
                while ( myOutStream.Position < (long)(0xA00000 + lenHeader * UDF_SEC_SIZE))
@@ -245,12 +245,12 @@ namespace FileSystem
                      // head dump runs.
                      return;
                   }
-                  if (srcLength == myOutStream.Position)
+                  if (lastPosition == myOutStream.Position)
                   {
                       Console.WriteLine("not longer change!");
                       break;
                   }
-                  srcLength = myOutStream.Position;
+                  lastPosition = myOutStream.Position;
                   file.Write(byteData, 0, 65536);
                }
                file.Close();
@@ -261,7 +261,7 @@ namespace FileSystem
                   file = File.Open(outputPath, FileMode.Create, FileAccess.Write);
                   // Same sector-aligned rounding as the source tail, applied to the target size.
                   myOutStream.Position = (targetSize - 0xA00000 + (long)UDF_SEC_SIZE - 1) / (long)UDF_SEC_SIZE * (long)UDF_SEC_SIZE;
-                  srcLength = myOutStream.Position;
+                  lastPosition = myOutStream.Position;
                   while ( myOutStream.Position < targetSize)
                   {
                      if (!myForm.Read_DStream(myOutStream, byteData, 0, 65536))
@@ -269,12 +269,12 @@ namespace FileSystem
                         file.Close();
                         return;
                      }
-                     if (srcLength == myOutStream.Position)
+                     if (lastPosition == myOutStream.Position)
                      {
                          Console.WriteLine("not longer change!");
                          break;
                      }
-                     srcLength = myOutStream.Position;
+                     lastPosition = myOutStream.Position;
                      file.Write(byteData, 0, 65536);
                   }
                   file.Close();

@@ -54,12 +54,12 @@ namespace FileSystem
                 {
                     // If IFO_DATA_V holds a version of this file, it is compared against that data
                     // rather than the disc bytes.
-                    List<IFO_V> Result = IFO_DATA_V.FindAll(delegate (IFO_V cs)
+                    List<IFO_V> rewritten = IFO_DATA_V.FindAll(delegate (IFO_V cs)
                     {
                         return cs.position == file1.strName;
                     });
                     byte[] readbytes;
-                    if (Result.Count == 0)
+                    if (rewritten.Count == 0)
                     {
                         // The buffer is rounded up to whole sectors. For example, lenData 5000
                         // with 2048-byte sectors gives 3 sectors, or 6144 bytes.
@@ -76,7 +76,7 @@ namespace FileSystem
                     }
                     else
                     {
-                        readbytes = Result[0].data;
+                        readbytes = rewritten[0].data;
                     }
                     byte[] readbytes2;
                     readbytes2 = new byte[(file2.lenData + UDF_SEC_SIZE - 1) / UDF_SEC_SIZE * UDF_SEC_SIZE];
@@ -179,7 +179,7 @@ namespace FileSystem
                     // currTargetLSN is the output-side sector where this chunk starts, including
                     // lenDataOffset. currSecLen is the chunk length in whole sectors, rounded
                     // down.
-                    var res = new
+                    var chunk = new
                     {
                         file = file1,
                         currTargetLSN = (file2.allocations[idx_file2].start * UDF_SEC_SIZE + offset_file2 + file1.lenDataOffset) / UDF_SEC_SIZE,
@@ -187,42 +187,42 @@ namespace FileSystem
                     };
                     // Picks the VOBUs whose recorded LSN falls inside this chunk. Each is patched
                     // at its sector offset from currTargetLSN.
-                    var res_vobu = VOBU_NAV_V.FindAll(delegate (VOBU_V cs)
+                    var vobus = VOBU_NAV_V.FindAll(delegate (VOBU_V cs)
                     {
-                        return res.currTargetLSN <= cs.lsn && cs.lsn < res.currTargetLSN + res.currSecLen;
+                        return chunk.currTargetLSN <= cs.lsn && cs.lsn < chunk.currTargetLSN + chunk.currSecLen;
                     });
-                    for (int i = 0; i < res_vobu.Count; i++)
+                    for (int i = 0; i < vobus.Count; i++)
                     {
                         // The sector value is byte-swapped to big-endian before being written into
                         // the packet.
-                        byte[] new_sec = BitConverter.GetBytes(UTILITY.changeEndian(res_vobu[i].sec));
-                        if (res_vobu[i].pci_sec_updated)
+                        byte[] new_sec = BitConverter.GetBytes(UTILITY.changeEndian(vobus[i].sec));
+                        if (vobus[i].pci_sec_updated)
                         {
                             // This rewrites the 4-byte sector field in the PCI packet, at offset
                             // 0x2d within the sector.
-                            Buffer.BlockCopy(new_sec, 0, buf1, (int)((res_vobu[i].lsn - res.currTargetLSN) * UDF_SEC_SIZE + 0x2d), 4);
+                            Buffer.BlockCopy(new_sec, 0, buf1, (int)((vobus[i].lsn - chunk.currTargetLSN) * UDF_SEC_SIZE + 0x2d), 4);
                         }
-                        if (res_vobu[i].dsi_sec_updated)
+                        if (vobus[i].dsi_sec_updated)
                         {
                             // This rewrites the 4-byte sector field in the DSI packet, at offset
                             // 0x40b within the sector.
-                            Buffer.BlockCopy(new_sec, 0, buf1, (int)((res_vobu[i].lsn - res.currTargetLSN) * UDF_SEC_SIZE + 0x40b), 4);
+                            Buffer.BlockCopy(new_sec, 0, buf1, (int)((vobus[i].lsn - chunk.currTargetLSN) * UDF_SEC_SIZE + 0x40b), 4);
                         }
-                        if (res_vobu[i].pci_puop_0x40_updated)
+                        if (vobus[i].pci_puop_0x40_updated)
                         {
                             // These bits are ORed into the user-operation byte at 0x38. Bits
                             // already set in the source stay set.
-                            buf1[(int)((res_vobu[i].lsn - res.currTargetLSN) * UDF_SEC_SIZE + 0x38)] |= 0x40;
+                            buf1[(int)((vobus[i].lsn - chunk.currTargetLSN) * UDF_SEC_SIZE + 0x38)] |= 0x40;
                         }
-                        if (res_vobu[i].pci_puop_0x80_updated)
+                        if (vobus[i].pci_puop_0x80_updated)
                         {
-                            buf1[(int)((res_vobu[i].lsn - res.currTargetLSN) * UDF_SEC_SIZE + 0x38)] |= 0x80;
+                            buf1[(int)((vobus[i].lsn - chunk.currTargetLSN) * UDF_SEC_SIZE + 0x38)] |= 0x80;
                         }
-                        if (res_vobu[i].pci_btn_vm_cmd_updated && res_vobu[i].pci_btn != null)
+                        if (vobus[i].pci_btn_vm_cmd_updated && vobus[i].pci_btn != null)
                         {
                             // 648 bytes of button data replace the source bytes from offset 0xbb.
                             // This step is skipped when pci_btn is null, even if the flag is set.
-                            Buffer.BlockCopy(res_vobu[i].pci_btn, 0, buf1, (int)((res_vobu[i].lsn - res.currTargetLSN) * UDF_SEC_SIZE + 0xbb), 648);
+                            Buffer.BlockCopy(vobus[i].pci_btn, 0, buf1, (int)((vobus[i].lsn - chunk.currTargetLSN) * UDF_SEC_SIZE + 0xbb), 648);
                         }
                     }
                 }
@@ -391,10 +391,10 @@ namespace FileSystem
             {
                 return;
             }
-            UDF_NODE node1 = directories[0];
+            UDF_NODE root = directories[0];
             directories.Clear();
             files.Clear();
-            directories.Add(node1);
+            directories.Add(root);
 
             arrange(directories[0]);
         }
@@ -505,29 +505,27 @@ namespace FileSystem
                 return;
             }
             var list_vob = findNode("VIDEO_TS.VOB");
-            var list_enc = findNode("VTS_01_0.IFO");
-            List<UDF_NODE> list_vob_filtered = list_vob;
-            list_vob_filtered.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
+            var list_ifo = findNode("VTS_01_0.IFO");
+            list_vob.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
             {
                 return String.Compare(cd1.parent.strName.Trim(), cd2.parent.strName.Trim());
             });
-            List<UDF_NODE> list_enc_filtered = list_enc;
-            list_enc_filtered.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
+            list_ifo.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
             {
                 return String.Compare(cd1.parent.strName.Trim(), cd2.parent.strName.Trim());
             });
 
             // strName is a file name here, so this check compares the first file's name with
             // DVD_RTAV.
-            if (list_vob_filtered.Count > 0 && list_vob_filtered[0].strName.ToUpper() == "DVD_RTAV")
+            if (list_vob.Count > 0 && list_vob[0].strName.ToUpper() == "DVD_RTAV")
             {
-                list_vob_filtered.RemoveAt(0);
+                list_vob.RemoveAt(0);
             }
-            if (list_enc_filtered.Count > 0 && list_enc_filtered[0].strName.ToUpper() == "HVDVD_TS")
+            if (list_ifo.Count > 0 && list_ifo[0].strName.ToUpper() == "HVDVD_TS")
             {
-                list_enc_filtered.RemoveAt(0);
+                list_ifo.RemoveAt(0);
             }
-            if (list_vob_filtered.Count == 0 || list_enc_filtered.Count == 0)
+            if (list_vob.Count == 0 || list_ifo.Count == 0)
             {
                 return;
             }
@@ -536,9 +534,9 @@ namespace FileSystem
             int cnt = 0;
             // Both lists are walked in parent-name order. Each VOB entry must match one or more
             // IFO entries in a row, or detection stops with isDVDVIDEO false.
-            while (i < list_vob_filtered.Count)
+            while (i < list_vob.Count)
             {
-                if (j < list_enc_filtered.Count && list_enc_filtered[j].parent.strName.Substring(0, 6).ToUpper() == list_vob_filtered[i].parent.strName.Substring(0, 6).ToUpper())
+                if (j < list_ifo.Count && list_ifo[j].parent.strName.Substring(0, 6).ToUpper() == list_vob[i].parent.strName.Substring(0, 6).ToUpper())
                 {
                     cnt++;
                     j++;
@@ -562,33 +560,33 @@ namespace FileSystem
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         private void moveBUPToTheEnd()
         {
-            UDF_NODE node_vts_0 = null;
-            List<UDF_NODE> node_vts = new List<UDF_NODE>();
+            UDF_NODE insert_after = null;
+            List<UDF_NODE> bups = new List<UDF_NODE>();
             for (int i = 0; i < files.Count; i++)
             {
                 if (files[i].parent.parent==directories[0] && files[i].parent.strName.ToUpper()=="VIDEO_TS")
                 {
                     if (files[i].strName.Substring(files[i].strName.Length - 4, 4).ToUpper() != ".BUP")
                     {
-                        node_vts_0 = files[i];
+                        insert_after = files[i];
                     }
                     else
                     {
-                        node_vts.Add(files[i]);
+                        bups.Add(files[i]);
                     } 
                 }
             }
-            for (int i = 0; i < node_vts.Count; i++)
+            for (int i = 0; i < bups.Count; i++)
             {
                 
-                int m;
+                int idx;
 
-                m = files.IndexOf(node_vts[i]);
-                files.RemoveAt(m);
-                m = files.IndexOf(node_vts_0);
-                files.Insert(m + 1, node_vts[i]);
+                idx = files.IndexOf(bups[i]);
+                files.RemoveAt(idx);
+                idx = files.IndexOf(insert_after);
+                files.Insert(idx + 1, bups[i]);
 
-                node_vts_0 = node_vts[i];
+                insert_after = bups[i];
             }
         }
 
