@@ -591,7 +591,7 @@ namespace FileSystem
         }
 
         /// <summary>
-        /// For each protected title set, adds numDummy decoy VOB, BUP and menu entries. The entries
+        /// For each protected title set, adds numDummy decoy IFO, BUP and VOB entries. The entries
         /// reuse the real file's ICB, length and allocations. Numbering starts after the highest
         /// existing two-digit number in the VTS_nn_0.IFO names, the last after the sort. With
         /// SwapProtectVTS, the real set may first be renamed to a random number in the decoy range,
@@ -605,39 +605,38 @@ namespace FileSystem
             {
                 return;
             }
-            List<UDF_NODE> nodes_vmg = findNode("VIDEO_TS/VTS_*_0.IFO");
-            List<UDF_NODE> nodes_vmg_vmg = nodes_vmg;
-            nodes_vmg_vmg.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
+            List<UDF_NODE> vts_ifos = findNode("VIDEO_TS/VTS_*_0.IFO");
+            vts_ifos.Sort(delegate (UDF_NODE cd1, UDF_NODE cd2)
             {
                 return string.Compare(cd1.strName, cd2.strName);
             });
 
-            int suffix_id = Convert.ToInt32(nodes_vmg[nodes_vmg.Count - 1].strName.Substring(4, 2)) + 1;
+            int suffix_id = Convert.ToInt32(vts_ifos[vts_ifos.Count - 1].strName.Substring(4, 2)) + 1;
             Random rnd = new Random();
             for (int j = 0; j < ProtectVTS.Count; j++)
             {
 
-                UDF_NODE podes_vts_new = ProtectVTS[j];
+                UDF_NODE vts_ifo = ProtectVTS[j];
 
-                UDF_NODE podes_bup_new = findNode("VIDEO_TS/" + ProtectVTS[j].strName.Split('.').ToList()[0] + ".BUP")[0];
-                List<UDF_NODE> podes_menu_new = findNode("VIDEO_TS/" + ProtectVTS[j].strName.Substring(0, 7) + "_*.VOB");
-                bool rounded_swap = SwapProtectVTS && suffix_id <= MaxVTSAttributeNo;
+                UDF_NODE vts_bup = findNode("VIDEO_TS/" + ProtectVTS[j].strName.Split('.').ToList()[0] + ".BUP")[0];
+                List<UDF_NODE> vts_vobs = findNode("VIDEO_TS/" + ProtectVTS[j].strName.Substring(0, 7) + "_*.VOB");
+                bool swap = SwapProtectVTS && suffix_id <= MaxVTSAttributeNo;
                 int new_no = 0;
                 int orig_no = 0;
-                if (rounded_swap)
+                if (swap)
                 {
-                    orig_no = Convert.ToInt32(podes_vts_new.strName.Substring(4, 2));
+                    orig_no = Convert.ToInt32(vts_ifo.strName.Substring(4, 2));
                     // The range is capped so that new_no never goes over MaxVTSAttributeNo. The
                     // offset is drawn from 0 up to the smaller of (MaxVTSAttributeNo - suffix_id)
                     // and (numDummy - 1), less one, since Random.Next excludes its upper bound.
                     new_no = suffix_id + rnd.Next(0, MaxVTSAttributeNo - suffix_id < ProtectVTS[j].numDummy - 1 ? MaxVTSAttributeNo - suffix_id : ProtectVTS[j].numDummy - 1);
                     Console.WriteLine("packed_new_no={0}, packed_orig={1}", orig_no, new_no);
                     SwapVTSList.Add(new SWAP_PAIR { fromNo = orig_no, toNo = new_no });
-                    podes_vts_new.strName = podes_vts_new.strName.Substring(0, 4) + string.Format("{0:D2}", new_no) + podes_vts_new.strName.Substring(6, podes_vts_new.strName.Length - 6);
-                    podes_bup_new.strName = podes_bup_new.strName.Substring(0, 4) + string.Format("{0:D2}", new_no) + podes_bup_new.strName.Substring(6, podes_bup_new.strName.Length - 6);
-                    for (int j2 = 0; j2 < podes_menu_new.Count; j2++)
+                    vts_ifo.strName = vts_ifo.strName.Substring(0, 4) + string.Format("{0:D2}", new_no) + vts_ifo.strName.Substring(6, vts_ifo.strName.Length - 6);
+                    vts_bup.strName = vts_bup.strName.Substring(0, 4) + string.Format("{0:D2}", new_no) + vts_bup.strName.Substring(6, vts_bup.strName.Length - 6);
+                    for (int j2 = 0; j2 < vts_vobs.Count; j2++)
                     {
-                        podes_menu_new[j2].strName = podes_menu_new[j2].strName.Substring(0, 4) + string.Format("{0:D2}", new_no) + podes_menu_new[j2].strName.Substring(6, podes_menu_new[j2].strName.Length - 6);
+                        vts_vobs[j2].strName = vts_vobs[j2].strName.Substring(0, 4) + string.Format("{0:D2}", new_no) + vts_vobs[j2].strName.Substring(6, vts_vobs[j2].strName.Length - 6);
                     }
 
                 }
@@ -647,64 +646,64 @@ namespace FileSystem
                 {
                     UDF_NODE node_new = new UDF_NODE();
 
-                    node_new.isDirectory = podes_vts_new.isDirectory;
+                    node_new.isDirectory = vts_ifo.isDirectory;
                     node_new.uniqueID = currUniqueID;
                     currUniqueID++;
-                    node_new.encoding = podes_vts_new.encoding;
+                    node_new.encoding = vts_ifo.encoding;
                     // The decoy that would take the number now used by the real set takes the real
                     // set's old number instead, so no number is used twice.
-                    node_new.strName = podes_vts_new.strName.Substring(0, 4) + string.Format("{0:D2}", (rounded_swap && new_no == suffix_id) ? orig_no : suffix_id) + podes_vts_new.strName.Substring(6, podes_vts_new.strName.Length - 6);
-                    node_new.locICB = podes_vts_new.locICB;
-                    node_new.lenData = podes_vts_new.lenData;
-                    node_new.parent = podes_vts_new.parent;
-                    node_new.allocations = podes_vts_new.allocations;
+                    node_new.strName = vts_ifo.strName.Substring(0, 4) + string.Format("{0:D2}", (swap && new_no == suffix_id) ? orig_no : suffix_id) + vts_ifo.strName.Substring(6, vts_ifo.strName.Length - 6);
+                    node_new.locICB = vts_ifo.locICB;
+                    node_new.lenData = vts_ifo.lenData;
+                    node_new.parent = vts_ifo.parent;
+                    node_new.allocations = vts_ifo.allocations;
 
                     node_new.isDummy = true;
                     // noDummiedVTS is read from the real name after any renaming, so it records
                     // the new number.
-                    node_new.noDummiedVTS = Convert.ToInt32(podes_vts_new.strName.Substring(4, 2));
+                    node_new.noDummiedVTS = Convert.ToInt32(vts_ifo.strName.Substring(4, 2));
 
                     node_new.parent.children.Add(node_new);
-                    // The decoy VOB entries go before the real VOB in files. The BUP decoys go
+                    // The decoy IFO entries go before the real IFO in files. The BUP decoys go
                     // after the real BUP, in order, offset by i.
-                    files.Insert(files.IndexOf(podes_vts_new), node_new);
+                    files.Insert(files.IndexOf(vts_ifo), node_new);
 
                     node_new = new UDF_NODE();
 
-                    node_new.isDirectory = podes_bup_new.isDirectory;
+                    node_new.isDirectory = vts_bup.isDirectory;
                     node_new.uniqueID = currUniqueID;
                     currUniqueID++;
-                    node_new.encoding = podes_bup_new.encoding;
-                    node_new.strName = podes_bup_new.strName.Substring(0, 4) + string.Format("{0:D2}", (rounded_swap && new_no == suffix_id) ? orig_no : suffix_id) + podes_bup_new.strName.Substring(6, podes_bup_new.strName.Length - 6);
-                    node_new.locICB = podes_bup_new.locICB;
-                    node_new.lenData = podes_bup_new.lenData;
-                    node_new.parent = podes_bup_new.parent;
-                    node_new.allocations = podes_bup_new.allocations;
+                    node_new.encoding = vts_bup.encoding;
+                    node_new.strName = vts_bup.strName.Substring(0, 4) + string.Format("{0:D2}", (swap && new_no == suffix_id) ? orig_no : suffix_id) + vts_bup.strName.Substring(6, vts_bup.strName.Length - 6);
+                    node_new.locICB = vts_bup.locICB;
+                    node_new.lenData = vts_bup.lenData;
+                    node_new.parent = vts_bup.parent;
+                    node_new.allocations = vts_bup.allocations;
 
                     node_new.isDummy = true;
-                    node_new.noDummiedVTS = Convert.ToInt32(podes_bup_new.strName.Substring(4, 2));
+                    node_new.noDummiedVTS = Convert.ToInt32(vts_bup.strName.Substring(4, 2));
 
                     node_new.parent.children.Add(node_new);
-                    files.Insert(files.IndexOf(podes_bup_new) + 1 + i, node_new);
+                    files.Insert(files.IndexOf(vts_bup) + 1 + i, node_new);
 
-                    for (int k = 0; k < podes_menu_new.Count; k++)
+                    for (int k = 0; k < vts_vobs.Count; k++)
                     {
                         node_new = new UDF_NODE();
 
-                        node_new.isDirectory = podes_menu_new[k].isDirectory;
+                        node_new.isDirectory = vts_vobs[k].isDirectory;
                         node_new.uniqueID = currUniqueID;
                         currUniqueID++;
-                        node_new.encoding = podes_menu_new[k].encoding;
-                        node_new.strName = podes_menu_new[k].strName.Substring(0, 4) + string.Format("{0:D2}", (rounded_swap && new_no == suffix_id) ? orig_no : suffix_id) + podes_menu_new[k].strName.Substring(6, podes_menu_new[k].strName.Length - 6);
-                        node_new.locICB = podes_menu_new[k].locICB;
-                        node_new.lenData = podes_menu_new[k].lenData;
-                        node_new.parent = podes_menu_new[k].parent;
-                        node_new.allocations = podes_menu_new[k].allocations;
+                        node_new.encoding = vts_vobs[k].encoding;
+                        node_new.strName = vts_vobs[k].strName.Substring(0, 4) + string.Format("{0:D2}", (swap && new_no == suffix_id) ? orig_no : suffix_id) + vts_vobs[k].strName.Substring(6, vts_vobs[k].strName.Length - 6);
+                        node_new.locICB = vts_vobs[k].locICB;
+                        node_new.lenData = vts_vobs[k].lenData;
+                        node_new.parent = vts_vobs[k].parent;
+                        node_new.allocations = vts_vobs[k].allocations;
 
                         node_new.isDummy = true;
-                        node_new.noDummiedVTS = Convert.ToInt32(podes_menu_new[k].strName.Substring(4, 2));
+                        node_new.noDummiedVTS = Convert.ToInt32(vts_vobs[k].strName.Substring(4, 2));
 
-                        // Menu decoys are added only to the folder's children, not to files.
+                        // VOB decoys are added only to the folder's children, not to files.
                         node_new.parent.children.Add(node_new);
                     }
 
