@@ -411,9 +411,9 @@ namespace FileSystem
         bool writeZero(UInt64 lenSec)
         {
             byte[] zero = new byte[64 * 1024];
-            for (UInt64 n = 0; n < lenSec; n += 32)
+            for (UInt64 n = 0; n < lenSec; n += UDF_SEC_IN_BLOCK)
             {
-                if (!myForm.Write_Stream(myOutStream, zero, 0, (int)(Math.Min(32, lenSec - n) * UDF_SEC_SIZE)))
+                if (!myForm.Write_Stream(myOutStream, zero, 0, (int)(Math.Min(UDF_SEC_IN_BLOCK, lenSec - n) * UDF_SEC_SIZE)))
                     return false;
                 lenProcessedFileData = (UInt64)myOutStream.Position / UDF_SEC_SIZE;
             }
@@ -793,7 +793,7 @@ namespace FileSystem
         }
 
         /// <summary>
-        /// Fills a descriptor tag: CRC over the lenBody bytes after the tag, then the checksum.
+        /// Fills a descriptor tag: CRC over the descriptor's bytes after the tag, then the checksum.
         /// </summary>
         static unsafe void setTag(byte[] buf, int off, TAG_IDENTIFIER id, UInt32 location, int lenDescriptor)
         {
