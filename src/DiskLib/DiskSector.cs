@@ -30,7 +30,7 @@ namespace DiskLib {
          [MethodImpl(MethodImplOptions.NoInlining)]
          set {
             // With size 512, 1024 is accepted and 1000 is rejected.
-            if (value % (long) SectorSize != 0L)
+            if (value % SectorSize != 0L)
                throw new ArgumentException("Offset must be a multiple of the sector size.");
             offset = value;
          }
@@ -59,29 +59,27 @@ namespace DiskLib {
          if (sectorData.Length != sectorSize)
             throw new ArgumentException("sectorData.Length must be equal to sectorSize.");
          data = sectorData;
-         if (sectorOffset % (long) sectorSize != 0L)
+         if (sectorOffset % sectorSize != 0L)
             throw new ArgumentException("Offset must be a multiple of sectorSize.");
          offset = sectorOffset;
       }
 
       [MethodImpl(MethodImplOptions.NoInlining)]
       public DiskSector(byte[] sectorData, long sectorOffset) {
-         int num = DEFAULT_SECTOR_SIZE;
-         sectorSize = num;
-         if (sectorData.Length != num)
+         sectorSize = DEFAULT_SECTOR_SIZE;
+         if (sectorData.Length != DEFAULT_SECTOR_SIZE)
             throw new ArgumentException("sectorData.Length must be equal to 512.");
          data = sectorData;
-         if (sectorOffset % (long) num != 0L)
+         if (sectorOffset % DEFAULT_SECTOR_SIZE != 0L)
             throw new ArgumentException("Offset must be a multiple of 512.");
          offset = sectorOffset;
       }
 
       [MethodImpl(MethodImplOptions.NoInlining)]
       public DiskSector(long sectorOffset) {
-         int num = DEFAULT_SECTOR_SIZE;
-         sectorSize = num;
-         data = new byte[num];
-         if (sectorOffset % (long) num != 0L)
+         sectorSize = DEFAULT_SECTOR_SIZE;
+         data = new byte[DEFAULT_SECTOR_SIZE];
+         if (sectorOffset % DEFAULT_SECTOR_SIZE != 0L)
             throw new ArgumentException("Offset must be a multiple of 512.");
          offset = sectorOffset;
       }

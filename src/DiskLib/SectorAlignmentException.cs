@@ -3,19 +3,19 @@ using System.Runtime.CompilerServices;
 
 namespace DiskLib {
    public class SectorAlignmentException : IOException {
-      private long num;
-      private int sectSize;
+      private long number;
+      private int sectorSize;
 
       [MethodImpl(MethodImplOptions.NoInlining)]
-      public SectorAlignmentException(long num, int sectSize) {
-         this.num = num;
-         this.sectSize = sectSize;
+      public SectorAlignmentException(long number, int sectorSize) {
+         this.number = number;
+         this.sectorSize = sectorSize;
       }
 
       [MethodImpl(MethodImplOptions.NoInlining)]
-      public SectorAlignmentException(int num, int sectSize) {
-         this.num = num;
-         this.sectSize = sectSize;
+      public SectorAlignmentException(int number, int sectorSize) {
+         this.number = number;
+         this.sectorSize = sectorSize;
       }
 
       /// <summary>
@@ -24,7 +24,7 @@ namespace DiskLib {
       /// </summary>
       public override string Message {
          [MethodImpl(MethodImplOptions.NoInlining)]
-         get { return string.Format("The number {0} is not a multiple of the sector size {1}, and therefore DiskSector cannot accept it.", num, sectSize); }
+         get { return string.Format("The number {0} is not a multiple of the sector size {1}, and therefore DiskSector cannot accept it.", number, sectorSize); }
       }
    }
 }
