@@ -168,7 +168,7 @@ namespace DiskManagement
         {
             // Opens for reading and shares only reading, so the open fails if another process
             // already has the device open for writing.
-            SafeFileHandle hShadowDevice = IoCtl.CreateFile(
+            SafeFileHandle hDevice = IoCtl.CreateFile(
                 device,
                 IoCtl.EFileAccess.GenericRead,
                 IoCtl.EFileShare.Read,
@@ -177,31 +177,31 @@ namespace DiskManagement
                 IoCtl.EFileAttributes.Device,
                 IntPtr.Zero
                 );
-            if (!hShadowDevice.IsInvalid)
+            if (!hDevice.IsInvalid)
             {
                 Int64 cbVolumeSize = 0;
-                uint nb = 0;
+                uint bytesReturned = 0;
                 // This query takes no input buffer.
-                bool returnResult = IoCtl.DeviceIoControl(hShadowDevice, IoCtl.IOCTL_DISK_GET_LENGTH_INFO,
+                bool returnResult = IoCtl.DeviceIoControl(hDevice, IoCtl.IOCTL_DISK_GET_LENGTH_INFO,
                     IntPtr.Zero, 0,
                     out cbVolumeSize, sizeof(Int64),
-                    out nb, IntPtr.Zero);
+                    out bytesReturned, IntPtr.Zero);
 
-                if (returnResult.Equals(true))
+                if (returnResult)
                 {
                     // The handle is closed on every path before returning.
-                    hShadowDevice.Close();
+                    hDevice.Close();
                     return cbVolumeSize;
                 }
                 else
                 {
-                    hShadowDevice.Close();
+                    hDevice.Close();
                     return 0;
                 }
             }
             else
             {
-                hShadowDevice.Close();
+                hDevice.Close();
                 return 0;
             }
         }
