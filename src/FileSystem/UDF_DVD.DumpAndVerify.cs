@@ -548,11 +548,11 @@ namespace FileSystem
          // n is the per-disc offset added to each table index; it is the header length in units of
          // the header span, so a 32-unit header with an 8-unit span gives n = 4.
          int n          = (int)(lenHeader / headerBlks);
-         // The bad-sector count is stored as a 64-bit value at byte 2040, the last eight bytes of
+         // The bad-area count is stored as a 64-bit value at byte 2040, the last eight bytes of
          // the first sector, and must equal the number of entries in BadAreaList.
-         int lenSectors = (int)BitConverter.ToUInt64(byteData, 2040);
+         int numBadAreas = (int)BitConverter.ToUInt64(byteData, 2040);
 
-         if ( lenSectors != BadAreaList.Count)
+         if ( numBadAreas != BadAreaList.Count)
          {
             log("number of sectors inmatch!");
             return ErrorCode.ERR_UDF_DVD_VERIFY_FAIL_HEADER;
