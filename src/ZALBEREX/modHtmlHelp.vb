@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 
 Namespace ZALBEREX
-Module Module1
+Module modHtmlHelp
 
     ''' <summary>
     ''' A Declare without a charset modifier marshals strings as ANSI, which matches the HtmlHelpA
