@@ -162,16 +162,16 @@ Public Class frmMain
         ' Source sizes are compared as unrounded Doubles of sectors. This warning fires only when
         ' the source fits DVD5 (2298368 sectors or less) but the projection lands in the DVD9
         ' range.
-        If ((ifileNameSize / 2048 <= 2298368) And (projectedSize > 2298368 And projectedSize <= 4173824)) Then
+        If ((ifileNameSize / 2048 <= DVD5) And (projectedSize > DVD5 And projectedSize <= DVD9)) Then
             Mbox.MBox(Me, "WARNING!" + vbCrLf + vbCrLf + "Projected Protected ISO Image" + vbCrLf + "is larger than DVD5. Patronus" + vbCrLf + "can make the image file, but you" + vbCrLf + "will need to Burn it to DVD9 disc.", Mbox.mbStyle.mbWarning, "CopyLock Message")
         End If
 
         ' Here the source is already in the DVD9 range and the projection exceeds 4173824 sectors.
-        If ((ifileNameSize / 2048 > 2298368 And ifileNameSize / 2048 <= 4173824) And projectedSize > 4173824) Then
+        If ((ifileNameSize / 2048 > DVD5 And ifileNameSize / 2048 <= DVD9) And projectedSize > DVD9) Then
             Mbox.MBox(Me, "WARNING!" + vbCrLf + vbCrLf + "Projected Protected ISO Image" + vbCrLf + "is larger than DVD9. Patronus" + vbCrLf + "can make the image file, but you" + vbCrLf + "may not be able to Burn it to DVD.", Mbox.mbStyle.mbWarning, "CopyLock Message")
         ' Any other projection above 4173824 sectors, whatever the source size, gets the same
         ' warning, shown once.
-        ElseIf projectedSize > 4173824 Then
+        ElseIf projectedSize > DVD9 Then
             Mbox.MBox(Me, "WARNING!" + vbCrLf + vbCrLf + "Projected Protected ISO Image" + vbCrLf + "is larger than DVD9. Patronus" + vbCrLf + "can make the image file, but you" + vbCrLf + "may not be able to Burn it to DVD.", Mbox.mbStyle.mbWarning, "CopyLock Message")
         End If
 
@@ -196,7 +196,7 @@ Public Class frmMain
         ' Whole MBytes, truncated by Int. 2298368 sectors show as 4489, and 4173824 as 8152.
         CB.BarText = CStr(Int((sizeInSectors * 2048) / (1024 * 1024))) & " MBytes"
 
-        If sizeInSectors <= 2298368 Then
+        If sizeInSectors <= DVD5 Then
             '2 bars dvd5
             CB.NumBars = 2
             CB.BarBackColor(0) = Color.FromArgb(&HA6, &HEC, &H90)   'green
@@ -204,10 +204,10 @@ Public Class frmMain
             ' usedD is the size as a whole percent of 4173824 sectors, rounded when stored in the
             ' Long. 2298368 sectors gives 55.07, which rounds to 55; that is why 55 marks the DVD5
             ' edge in every branch.
-            usedD = sizeInSectors * 100 / 4173824
+            usedD = sizeInSectors * 100 / DVD9
             CB.BarValue(1) = 110 - usedD
             CB.BarValue(0) = usedD
-        ElseIf sizeInSectors <= 4173824 Then
+        ElseIf sizeInSectors <= DVD9 Then
             '3 bars dvd5 smaller than 55%
             CB.NumBars = 3
             CB.BarBackColor(0) = Color.FromArgb(&HA6, &HEC, &H90)   'green
@@ -216,7 +216,7 @@ Public Class frmMain
             ' Green stays at 55 and yellow takes the part above it. Just over the DVD5 limit usedD
             ' is still 55, so the yellow part is 0. 3000000 sectors give 72, drawn as 55, 17 and
             ' 38.
-            usedD = sizeInSectors * 100 / 4173824
+            usedD = sizeInSectors * 100 / DVD9
             CB.BarValue(2) = 110 - usedD
             CB.BarValue(1) = usedD - 55
             CB.BarValue(0) = 55
@@ -230,7 +230,7 @@ Public Class frmMain
             CB.BarBackColor(1) = Color.FromArgb(&HFD, &HF8, &H71)   'yellow
             CB.BarBackColor(2) = Color.FromArgb(&HFD, &H63, &H6E)   'red
             CB.BarBackColor(3) = SystemColors.Control
-            usedD = sizeInSectors * 100 / 4173824
+            usedD = sizeInSectors * 100 / DVD9
             CB.BarValue(3) = 110 - usedD
             CB.BarValue(2) = usedD - 100
             CB.BarValue(1) = 45
