@@ -43,7 +43,7 @@ Public Class frmMain
 
         ' The folder is kept both in the registry and in memory, so the next source dialog opens
         ' there in this run and in later ones.
-        WriteToRegistry(RegistryHive.CurrentUser, "Software\Fentafen Tech\Patronus", "LastFolder", GetPathFromPathFile(ofdSource.FileName))
+        WriteToRegistry(RegistryHive.CurrentUser, REGBASE, "LastFolder", GetPathFromPathFile(ofdSource.FileName))
         LastFolder = GetPathFromPathFile(ofdSource.FileName)
         FpbSource.BarText = GetFilenameFromPathFile(ofdSource.FileName)
         FpbDest.BarBackColor = SystemColors.Window
@@ -263,7 +263,7 @@ Public Class frmMain
             End If
             DestinationPathFile = .FileName
         End With
-        WriteToRegistry(RegistryHive.CurrentUser, "Software\Fentafen Tech\Patronus", "StoreFolder", GetPathFromPathFile(sfdDestination.FileName))
+        WriteToRegistry(RegistryHive.CurrentUser, REGBASE, "StoreFolder", GetPathFromPathFile(sfdDestination.FileName))
         StoreFolder = GetPathFromPathFile(sfdDestination.FileName)
         FpbDest.BarText = GetFilenameFromPathFile(sfdDestination.FileName)
         cmdGo.Enabled = True
@@ -314,7 +314,7 @@ Public Class frmMain
         Dim wp As System.Security.Principal.WindowsPrincipal
 
         wp = New System.Security.Principal.WindowsPrincipal(System.Security.Principal.WindowsIdentity.GetCurrent)
-        Dim TempDir As String = ""
+        Dim regError As String = ""
 
         Dim retVal As String = ""
 
@@ -362,14 +362,14 @@ Public Class frmMain
         MakeKeys()
         ' RegValue gives Nothing when the value is absent. The default c:\ is then written back so
         ' later runs find it.
-        LastFolder = RegValue(RegistryHive.CurrentUser, "Software\Fentafen Tech\Patronus", "LastFolder", TempDir)
+        LastFolder = RegValue(RegistryHive.CurrentUser, REGBASE, "LastFolder", regError)
         If LastFolder Is Nothing Then
-            WriteToRegistry(RegistryHive.CurrentUser, "Software\Fentafen Tech\Patronus", "LastFolder", "c:\")
+            WriteToRegistry(RegistryHive.CurrentUser, REGBASE, "LastFolder", "c:\")
             LastFolder = "c:\"
         End If
-        StoreFolder = RegValue(RegistryHive.CurrentUser, "Software\Fentafen Tech\Patronus", "StoreFolder", TempDir)
+        StoreFolder = RegValue(RegistryHive.CurrentUser, REGBASE, "StoreFolder", regError)
         If StoreFolder Is Nothing Then
-            WriteToRegistry(RegistryHive.CurrentUser, "Software\Fentafen Tech\Patronus", "StoreFolder", "c:\")
+            WriteToRegistry(RegistryHive.CurrentUser, REGBASE, "StoreFolder", "c:\")
             StoreFolder = "c:\"
         End If
 
