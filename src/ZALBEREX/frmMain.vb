@@ -66,9 +66,9 @@ Public Class frmMain
         ' reads an empty BarText as no source, so every branch has to keep clearing it.
         rv = dvdx_check(fnOnly)
         Select Case rv
-            Case 0
+            Case DVDX_CHECK_RESULT_SUCCESS
                 ' do nothing file ok
-            Case 1, 4
+            Case DVDX_CHECK_RESULT_INPUT_FILE_ERROR, DVDX_CHECK_RESULT_READ_ERROR
                 Mbox.MBox(Me, "ERROR!" + vbCrLf + vbCrLf + "Checking ISO Image File." + vbCrLf + "Can't open or read :-" & vbCrLf & GetFilenameFromPathFile(ofdSource.FileName) + vbCrLf + vbCrLf + "File will not be processed (Result Code " + CStr(rv) + ").", Mbox.mbStyle.mbCritical, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -77,7 +77,7 @@ Public Class frmMain
                 BrowseDestinationToolStripMenuItem.Enabled = False
                 cmdGo.Enabled = False
                 Exit Sub
-            Case 3
+            Case DVDX_CHECK_RESULT_MALLOC_ERROR
                 Mbox.MBox(Me, "ERROR!" + vbCrLf + vbCrLf + "Checking ISO Image File :-" & vbCrLf + GetFilenameFromPathFile(ofdSource.FileName) + vbCrLf + vbCrLf + "Can't allocate required memory (Result Code " + CStr(rv) + ")." & vbCrLf & "File will not be processed.", Mbox.mbStyle.mbCritical, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -86,7 +86,7 @@ Public Class frmMain
                 BrowseDestinationToolStripMenuItem.Enabled = False
                 cmdGo.Enabled = False
                 Exit Sub
-            Case 5
+            Case DVDX_CHECK_RESULT_FILE_SYSTEM_ERROR
                 Mbox.MBox(Me, "ERROR!" + vbCrLf + vbCrLf + "Checking ISO Image File :-" & vbCrLf + GetFilenameFromPathFile(ofdSource.FileName) + vbCrLf + "Error in file system (Result Code " + CStr(rv) + ")." & vbCrLf & "File will not be processed.", Mbox.mbStyle.mbCritical, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -95,7 +95,7 @@ Public Class frmMain
                 BrowseDestinationToolStripMenuItem.Enabled = False
                 cmdGo.Enabled = False
                 Exit Sub
-            Case 6
+            Case DVDX_CHECK_RESULT_INVALID_FILE_SET
                 Mbox.MBox(Me, "ERROR!" + vbCrLf + vbCrLf + "Checking ISO Image File." & vbCrLf & GetFilenameFromPathFile(ofdSource.FileName) + vbCrLf + "Error invalid file set (Result Code " + CStr(rv) + ")." & vbCrLf & "File will not be processed.", Mbox.mbStyle.mbCritical, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -104,7 +104,7 @@ Public Class frmMain
                 BrowseDestinationToolStripMenuItem.Enabled = False
                 cmdGo.Enabled = False
                 Exit Sub
-            Case 7
+            Case DVDX_CHECK_RESULT_ISO_ERROR
                 Mbox.MBox(Me, "ERROR!" + vbCrLf + vbCrLf + "Checking ISO Image File." & vbCrLf & GetFilenameFromPathFile(ofdSource.FileName) + vbCrLf + "Error in ISO file system (Result Code " + CStr(rv) + ")." & vbCrLf & "File will not be processed.", Mbox.mbStyle.mbCritical, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -113,7 +113,7 @@ Public Class frmMain
                 BrowseDestinationToolStripMenuItem.Enabled = False
                 cmdGo.Enabled = False
                 Exit Sub
-            Case 15
+            Case DVDX_CHECK_RESULT_PROTECTED
                 Mbox.MBox(Me, "ISO Image File :-" & vbCrLf & GetFilenameFromPathFile(ofdSource.FileName) & vbCrLf & "is already protected by Patronus." + vbCrLf + vbCrLf + "File will not be processed.", Mbox.mbStyle.mbExclamation, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -122,7 +122,7 @@ Public Class frmMain
                 BrowseDestinationToolStripMenuItem.Enabled = False
                 cmdGo.Enabled = False
                 Exit Sub
-            Case 16
+            Case DVDX_CHECK_RESULT_DONGLE_ERROR
                 Mbox.MBox(Me, "ISO Image File :-" & vbCrLf & GetFilenameFromPathFile(ofdSource.FileName) & vbCrLf & "Dongle Check Error." + vbCrLf + vbCrLf + "File will not be processed.", Mbox.mbStyle.mbExclamation, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -562,7 +562,7 @@ Public Class frmMain
         ' A non-zero return means the engine did not start. The polling loop is skipped and only
         ' this line is logged.
         rv = vcp_dvdx(userP, tempBreak, DestinationPathFile, ThreadNum)
-        If rv <> 0 Then
+        If rv <> DVDX_OK Then
             FpbProgress.BarText = "Failed to start, return code is " & CStr(rv)
             LogString = LogString + "Failed to start, return code is " & CStr(rv) & vbCrLf
             FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
@@ -601,10 +601,10 @@ Public Class frmMain
             LogString = LogString + "Result : " + vbTab & vbTab
             ' An abort replaces whatever dvdx_result returned with &HFFFF, which the Select below
             ' reports as a user abort.
-            If AbortFlag Then rv = &HFFFF
+            If AbortFlag Then rv = DVDX_RESULT_ABORTED
 
 
-            If rv = 0 Then
+            If rv = DVDX_RESULT_SUCCESS Then
                 'main progress at 100%
                 FpbProgress.Value = FpbProgress.MainMax
                 'main progress bar text is "Conversion Process Successful". 
@@ -619,113 +619,113 @@ Public Class frmMain
                 FpbProgress.Value = FpbProgress.MainMax
 
                 Select Case rv
-                    Case &HFFFF
+                    Case DVDX_RESULT_ABORTED
                         FpbProgress.BarText = "User Aborted Conversion Process at " + CStr(lastP) + " %"
                         LogString = LogString + "User Aborted Conversion Process at " + CStr(lastP) + " %" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HF8, &H71)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB0, &HAA, 8)
-                    Case 1
+                    Case DVDX_RESULT_INPUT_FILE_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Input File Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Input File Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 2
+                    Case DVDX_RESULT_OUTPUT_FILE_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Output File Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Output File Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 3
+                    Case DVDX_RESULT_MALLOC_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Memory Allocation Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Memory Allocation Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 4
+                    Case DVDX_RESULT_READ_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Read Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Read Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 5
+                    Case DVDX_RESULT_FILE_SYSTEM_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with File System Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with File System Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 6
+                    Case DVDX_RESULT_INVALID_FILE_SET
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Invalid File System Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Invalid File System Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 7
+                    Case DVDX_RESULT_ISO_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with ISO File System Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with ISO File System Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 8
+                    Case DVDX_RESULT_JOLIET_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Joliet File System Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Joliet File System Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 9
+                    Case DVDX_RESULT_UDF_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with UDF File System Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with UDF File System Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 10
+                    Case DVDX_RESULT_WRITE_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Write Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Write Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 11
+                    Case DVDX_RESULT_VMG_IFO_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with VMG IFO Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with VMG IFO Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 15
+                    Case DVDX_RESULT_SIG_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Signature Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Signature Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 16
+                    Case DVDX_RESULT_DONGLE_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Dongle Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with dongle Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case 17
+                    Case DVDX_RESULT_VMG_MENU_ERROR
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with VMG Menu Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with VMG Menu Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case -1
+                    Case DVDX_RESULT_STILL_ACTIVE
                         FpbProgress.BarText = "Processing Still Active!"
                         LogString = LogString + "Processing Still Active!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
 
-                    Case &HFF0001
+                    Case DVDX_RESULT_PRE_VMG_WARNING
                         FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                         LogString = LogString + "Conversion Process Successful with Warning (Spare sectors before VIDEO_TS.IFO)." + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB3, &H72, &HB)
-                    Case &HFF0003
+                    Case DVDX_RESULT_VTS_1_WARNING
                         FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                         LogString = LogString + "Conversion Process Successful with Warning (Unable to add command to VTS_01_0.IFO)." + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB3, &H72, &HB)
-                    Case &HFF0030
+                    Case DVDX_RESULT_UNABLE_TO_PROTECT
                         FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                         LogString = LogString + "Conversion Process Successful with Warning (Unable to add VOB protection)." + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB3, &H72, &HB)
-                    Case &HFF0041
+                    Case DVDX_RESULT_MAPFILE_OPEN_ERROR
                         FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                         LogString = LogString + "Conversion Process Successful with Warning (Error opening map file)." + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB3, &H72, &HB)
-                    Case &HFF0042
+                    Case DVDX_RESULT_MAPFILE_WRITE_ERROR
                         FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                         LogString = LogString + "Conversion Process Successful with Warning (Error writing map file)." + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB3, &H72, &HB)
-                    Case &HFF0043
+                    Case DVDX_RESULT_MAP_BUFFER_ALLOC_ERROR
                         FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                         LogString = LogString + "Conversion Process Successful with Warning (Map buffer allocation error)." + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
@@ -736,7 +736,7 @@ Public Class frmMain
                         ' &HD. Below &H6313 the set is at most &H63, which is 99, so zero padding
                         ' to two digits is enough. Codes &HC to &HFF give set "00". The plain
                         ' codes 1 to 11 and 15 to 17 are caught by their own cases first.
-                        If rv > &HB And rv < &H6313 Then
+                        If rv > DVDX_RESULT_MIN_VALUE And rv < DVDX_RESULT_MAX_VALUE Then
                             Dim vobset As Integer = Int(rv / 256)
                             Dim vobstr As String = ""
                             If vobset < 10 Then
@@ -746,22 +746,22 @@ Public Class frmMain
                             End If
                             Dim vobfail As Integer = rv Mod 256
                             Select Case vobfail
-                                Case &HC
+                                Case DVDX_RESULT_VTS_IFO_ERROR_BASE
                                     FpbProgress.BarText = "Conversion process failed (See Log File)."
                                     LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with VTS_" + vobstr + "_0 IFO Error!" + vbCrLf
                                     FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                                     FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                                Case &HD
+                                Case DVDX_RESULT_VOB_LOCATION_ERROR_BASE
                                     FpbProgress.BarText = "Conversion process failed (See Log File)."
                                     LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with VTS_" + vobstr + "_1 VOB UDF/IFO pointer mismatch Error!" + vbCrLf
                                     FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                                     FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                                Case &HE
+                                Case DVDX_RESULT_UNABLE_TO_ADD_PROTECTION_BASE
                                     FpbProgress.BarText = "Conversion process failed (See Log File)."
                                     LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Unable to add sectors to VTS_" + vobstr + " Error!" + vbCrLf
                                     FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                                     FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                                Case &H12
+                                Case DVDX_RESULT_VTS_MENU_ERROR_BASE
                                     FpbProgress.BarText = "Conversion process failed (See Log File)."
                                     LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with  VTS_" + vobstr + " Menu Error!" + vbCrLf
                                     FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
@@ -772,7 +772,7 @@ Public Class frmMain
                                     FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                                     FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
                             End Select
-                        ElseIf rv > &HFF0001 And rv < &HFF6306 Then
+                        ElseIf rv > DVDX_RESULT_MIN_W_VALUE And rv < DVDX_RESULT_MAX_W_VALUE Then
                             'error code exists with VOB location in it!
                             rv = rv And &HFFFF
                             ' After masking, for example, &HFF0504 becomes &H504. That gives set
@@ -784,19 +784,19 @@ Public Class frmMain
                             Else
                                 vobstr = CStr(vobset)
                             End If
-                            Dim vobfail As Integer = (rv Mod 256) + &HFF0000
+                            Dim vobfail As Integer = (rv Mod 256) + DVDX_RESULT_WARNING_BASE
                             Select Case vobfail
-                                Case &HFF0002
+                                Case DVDX_RESULT_PRE_VTS_WARNING_BASE
                                     FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                                     LogString = LogString + "Conversion Process Successful with Warning (Spare sectors before VTS_" + vobstr + "_0.IFO)." + vbCrLf
                                     FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
                                     FpbProgress.BarDividerColor = Color.FromArgb(&HB3, &H72, &HB)
-                                Case &HFF0004
+                                Case DVDX_RESULT_VOBU_WARNING_BASE
                                     FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                                     LogString = LogString + "Conversion Process Successful with Warning (Incorrect VOBU pointer in VTS_" + vobstr + ")." + vbCrLf
                                     FpbProgress.BarForeColor = Color.FromArgb(&HFD, &HCB, &H7B)
                                     FpbProgress.BarDividerColor = Color.FromArgb(&HB3, &H72, &HB)
-                                Case &HFF0005
+                                Case DVDX_RESULT_MENU_VOBU_WARNING_BASE
                                     FpbProgress.BarText = "Conversion Process Successful with Warning (See Log File)."
                                     ' Set 0 means the VIDEO_TS menu rather than a numbered title
                                     ' set.
