@@ -39,7 +39,7 @@ Public Class frmMain
             SourcePathFile = .FileName
         End With
 
-        Dim fnOnly As String = GetShortFileName(SourcePathFile)
+        Dim shortPath As String = GetShortFileName(SourcePathFile)
 
         ' The folder is kept both in the registry and in memory, so the next source dialog opens
         ' there in this run and in later ones.
@@ -64,7 +64,7 @@ Public Class frmMain
         ' Only 0 lets the source stand. Every other code clears SourcePathFile, the dialog name
         ' and FpbSource.BarText, and disables the destination and Go controls. The dongle timer
         ' reads an empty BarText as no source, so every branch has to keep clearing it.
-        rv = dvdx_check(fnOnly)
+        rv = dvdx_check(shortPath)
         Select Case rv
             Case DVDX_CHECK_RESULT_SUCCESS
                 ' do nothing file ok
@@ -143,12 +143,12 @@ Public Class frmMain
         End Select
 
         Dim projectedSize As Long = 0
-        Dim fileNameSize As Long = 0
+        Dim sourceSize As Long = 0
 
-        Dim ifileNameSize As Int64 = 0
+        Dim sourceBytes As Int64 = 0
 
         ' Size in bytes of the same name passed to dvdx_check.
-        ifileNameSize = FileLen(fnOnly)
+        sourceBytes = FileLen(shortPath)
         rv = dvdx_size(SourcePathFile, projectedSize)
         ' DestinationFileSize must stay in bytes, because the destination free-space check
         ' compares it with bytes. It is stored before projectedSize is turned into sectors.
@@ -162,12 +162,12 @@ Public Class frmMain
         ' Source sizes are compared as unrounded Doubles of sectors. This warning fires only when
         ' the source fits DVD5 (2298368 sectors or less) but the projection lands in the DVD9
         ' range.
-        If ((ifileNameSize / 2048 <= DVD5) And (projectedSize > DVD5 And projectedSize <= DVD9)) Then
+        If ((sourceBytes / 2048 <= DVD5) And (projectedSize > DVD5 And projectedSize <= DVD9)) Then
             Mbox.MBox(Me, "WARNING!" + vbCrLf + vbCrLf + "Projected Protected ISO Image" + vbCrLf + "is larger than DVD5. Patronus" + vbCrLf + "can make the image file, but you" + vbCrLf + "will need to Burn it to DVD9 disc.", Mbox.mbStyle.mbWarning, "CopyLock Message")
         End If
 
         ' Here the source is already in the DVD9 range and the projection exceeds 4173824 sectors.
-        If ((ifileNameSize / 2048 > DVD5 And ifileNameSize / 2048 <= DVD9) And projectedSize > DVD9) Then
+        If ((sourceBytes / 2048 > DVD5 And sourceBytes / 2048 <= DVD9) And projectedSize > DVD9) Then
             Mbox.MBox(Me, "WARNING!" + vbCrLf + vbCrLf + "Projected Protected ISO Image" + vbCrLf + "is larger than DVD9. Patronus" + vbCrLf + "can make the image file, but you" + vbCrLf + "may not be able to Burn it to DVD.", Mbox.mbStyle.mbWarning, "CopyLock Message")
         ' Any other projection above 4173824 sectors, whatever the source size, gets the same
         ' warning, shown once.
@@ -176,10 +176,10 @@ Public Class frmMain
         End If
 
         ' Same Double-to-Long rounding as the projected size.
-        fileNameSize = ifileNameSize
+        sourceSize = sourceBytes
 
-        fileNameSize = fileNameSize / 2048
-        SetCapacityBar(fbbSource, fileNameSize)
+        sourceSize = sourceSize / 2048
+        SetCapacityBar(fbbSource, sourceSize)
 
         cmdGo.Enabled = CheckGoButton()
     End Sub
@@ -292,9 +292,9 @@ Public Class frmMain
 
     Private Function GetSupportMessage() As String
         Try
-            Dim fnOnly As String = TrailingSlash(System.AppDomain.CurrentDomain.BaseDirectory)
-            fnOnly = TrailingSlash(fnOnly) + "SupportMessage.txt"
-            Dim aFil As New System.IO.FileStream(fnOnly, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+            Dim supportFile As String = TrailingSlash(System.AppDomain.CurrentDomain.BaseDirectory)
+            supportFile = TrailingSlash(supportFile) + "SupportMessage.txt"
+            Dim aFil As New System.IO.FileStream(supportFile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             Dim bText As String = ""
             ' VB array bounds are inclusive, so the buffer is one byte longer than the file and
             ' that last byte stays zero. Any failure returns an empty string, and the message
