@@ -329,9 +329,7 @@ Public Class FBB
         strFormat = New StringFormat(StringFormatFlags.NoClip)
         strFormat.Alignment = StringAlignment.Center
 
-        Dim r As Rectangle
-        r = Me.ClientRectangle
-        Dim captionRC As RectangleF = New RectangleF(r.Left, Me.ClientRectangle.Top, Me.ClientRectangle.Width, Me.ClientRectangle.Height)
+        Dim captionRC As RectangleF = New RectangleF(Me.ClientRectangle.Left, Me.ClientRectangle.Top, Me.ClientRectangle.Width, Me.ClientRectangle.Height)
 
         solbrush = New SolidBrush(Me.ForeColor)
         ' write caption if it is not empty

@@ -4,7 +4,7 @@ Imports Microsoft.Win32
 
 Namespace ZALBEREX
 Public Class frmMain
-    Public appPath As String = System.AppDomain.CurrentDomain.BaseDirectory.ToString
+    Public appPath As String = System.AppDomain.CurrentDomain.BaseDirectory
     Public m_DataPath As String = ""
     Public m_LayerBreak As Integer = 0
 
@@ -292,10 +292,8 @@ Public Class frmMain
 
     Private Function GetSupportMessage() As String
         Try
-            Dim supportFile As String = TrailingSlash(System.AppDomain.CurrentDomain.BaseDirectory)
-            supportFile = TrailingSlash(supportFile) + "SupportMessage.txt"
+            Dim supportFile As String = TrailingSlash(System.AppDomain.CurrentDomain.BaseDirectory) + "SupportMessage.txt"
             Dim aFil As New System.IO.FileStream(supportFile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-            Dim bText As String = ""
             ' VB array bounds are inclusive, so the buffer is one byte longer than the file and
             ' that last byte stays zero. Any failure returns an empty string, and the message
             ' boxes then show no support text.
@@ -303,8 +301,7 @@ Public Class frmMain
             aFil.Read(aBuf, 0, aFil.Length)
             aFil.Close()
             aFil.Dispose()
-            bText = ConvertByteArrayToString(aBuf)
-            Return bText
+            Return ConvertByteArrayToString(aBuf)
         Catch
             Return ""
         End Try
@@ -315,8 +312,6 @@ Public Class frmMain
 
         wp = New System.Security.Principal.WindowsPrincipal(System.Security.Principal.WindowsIdentity.GetCurrent)
         Dim regError As String = ""
-
-        Dim retVal As String = ""
 
         ReadDongleData()
 
@@ -556,12 +551,11 @@ Public Class frmMain
         AbortFlag = False
         ' The file dialogs can move the process current directory. Resetting it to the executable
         ' folder makes relative paths resolve there while the engine runs.
-        Directory.SetCurrentDirectory(GetPathFromPathFile(System.Reflection.Assembly.GetExecutingAssembly().Location.ToString))
+        Directory.SetCurrentDirectory(GetPathFromPathFile(System.Reflection.Assembly.GetExecutingAssembly().Location))
         'run physical
-        Dim tempBreak As Integer = m_LayerBreak
         ' A non-zero return means the engine did not start. The polling loop is skipped and only
         ' this line is logged.
-        rv = vcp_dvdx(userP, tempBreak, DestinationPathFile, ThreadNum)
+        rv = vcp_dvdx(userP, m_LayerBreak, DestinationPathFile, ThreadNum)
         If rv <> DVDX_OK Then
             FpbProgress.BarText = "Failed to start, return code is " & CStr(rv)
             LogString = LogString + "Failed to start, return code is " & CStr(rv) & vbCrLf
@@ -569,8 +563,6 @@ Public Class frmMain
             FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
         Else
             Dim pcnt As Integer
-
-            Dim pcntOffset As Integer = 20
             pcnt = 0
             ' Polls every 250 ms. DoEvents lets the Abort click run between polls. Only values
             ' from 0 to 100 are drawn, and negative values keep the loop going.
@@ -864,8 +856,7 @@ Public Class frmMain
     End Sub
 
     Private Sub cmdAbort_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAbort.Click
-        Dim rv As Integer
-        rv = dvdx_abort(ThreadNum)
+        dvdx_abort(ThreadNum)
         ' The loop in cmdGo_Click sees this flag once its current DoEvents returns, and then
         ' reports code &HFFFF.
         AbortFlag = True
@@ -926,12 +917,8 @@ Public Class frmMain
     ''' the wrappers below.
     ''' </summary>
     Private Sub cmdHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim appPath As String
-
-        appPath = System.AppDomain.CurrentDomain.BaseDirectory.ToString
         Dim aHandle As Integer = Me.Handle.ToInt32
-        Dim ret As Object
-        ret = HtmlHelp(aHandle, TrailingSlash(appPath) + "CopyLock.chm", 0, 0)
+        HtmlHelp(aHandle, TrailingSlash(appPath) + "CopyLock.chm", 0, 0)
         'ignore the html help return value.
         'just use that it doesn't throw an error at all.
 

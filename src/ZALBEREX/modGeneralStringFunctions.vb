@@ -15,8 +15,7 @@ Module modGeneralStringFunctions
         Dim sb As New StringBuilder(BufferSize)
         Dim result As Integer = modGeneralStringFunctions.GetShortPathName(Path, sb, BufferSize)
         If result Then
-            Dim st As String = sb.ToString()
-            Return st
+            Return sb.ToString()
         Else
             Throw New Exception("Failed to return a short path")
         End If
@@ -430,9 +429,7 @@ Module modGeneralStringFunctions
 		End Select
 	End Function
 	Public Function ConvertToFileName(ByVal fileName As String) As String
-		Dim result As String
-		result = fileName
-		ConvertToFileName = result
+		ConvertToFileName = fileName
 	End Function
 	Public Function ConvertToFileName2(ByVal fileName As String) As String
 		Dim i As Integer
