@@ -916,9 +916,9 @@ Public Class frmMain
     ''' There is no Handles clause here. The Help button and the Help menu item reach this through
     ''' the wrappers below.
     ''' </summary>
-    Private Sub cmdHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ShowHelp(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim aHandle As Integer = Me.Handle.ToInt32
-        HtmlHelp(aHandle, TrailingSlash(appPath) + "CopyLock.chm", 0, 0)
+        HtmlHelp(aHandle, TrailingSlash(appPath) + "CopyLock.chm", HH_DISPLAY_TOPIC, 0)
         'ignore the html help return value.
         'just use that it doesn't throw an error at all.
 
@@ -953,8 +953,8 @@ Public Class frmMain
         cmdGo.Enabled = CheckGoButton()
     End Sub
 
-    Private Sub cmdHelp_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
-        cmdHelp_Click(sender, e)
+    Private Sub cmdHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        ShowHelp(sender, e)
     End Sub
 
     Private Sub OptionsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsToolStripMenuItem.Click
@@ -974,7 +974,7 @@ Public Class frmMain
     End Sub
 
     Private Sub HelpToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HelpToolStripMenuItem1.Click
-        cmdHelp_Click(sender, e)
+        ShowHelp(sender, e)
     End Sub
 
     Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click

@@ -1,6 +1,6 @@
 /*
  * Stands in for hhctrl.ocx, the HTML Help control, whose HtmlHelpA ZALBEREX (modHtmlHelp.vb) calls from
- * cmdHelp_Click with the help file beside the program. ZALBEREX.exe.config maps "hhctrl.ocx" to this
+ * ShowHelp with the help file beside the program. ZALBEREX.exe.config maps "hhctrl.ocx" to this
  * libhhctrl.so. Only HH_DISPLAY_TOPIC (0) is served: when the named file exists (the Windows separator
  * "\" read as "/") it is shown by the help viewer hh (stubs/bin/hh, standing in for hh.exe), started on
  * its own, and the answer is the viewer's process id in place of its window handle; a missing file, or
