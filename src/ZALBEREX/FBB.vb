@@ -299,13 +299,13 @@ Public Class FBB
         Dim strFormat As StringFormat
 
         Dim solbrush As SolidBrush = Nothing
-        Dim bormed As System.Drawing.Rectangle = Nothing
+        Dim fillRect As System.Drawing.Rectangle = Nothing
 
         If Me.BorderStyle = Windows.Forms.BorderStyle.FixedSingle Then
 
             solbrush = New SolidBrush(Me.m_borderColor)
-            bormed = New Rectangle(0, 0, Me.Width, Me.Height)
-            e.Graphics.FillRectangle(solbrush, bormed)
+            fillRect = New Rectangle(0, 0, Me.Width, Me.Height)
+            e.Graphics.FillRectangle(solbrush, fillRect)
             solbrush.Dispose()
 
         End If
@@ -314,9 +314,9 @@ Public Class FBB
         For i = 0 To m_NumBars - 1
             'create brush for Bar background
             solbrush = New SolidBrush(m_bar(i).BackColor)
-            bormed = New Rectangle(m_bar(i).Left, m_bar(i).Top, m_bar(i).Width, m_bar(i).Height)
+            fillRect = New Rectangle(m_bar(i).Left, m_bar(i).Top, m_bar(i).Width, m_bar(i).Height)
             'fill rectangle to create background color
-            e.Graphics.FillRectangle(solbrush, bormed)
+            e.Graphics.FillRectangle(solbrush, fillRect)
             'relaese bar background brush
             solbrush.Dispose()
 

@@ -160,7 +160,7 @@ Public Class FPB
         labCaption.BackColor = Color.Transparent
     End Sub
 
-    Private Sub UC_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub FPB_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         If Me.m_initalised Then
             setMainBar()
 

@@ -471,7 +471,7 @@ Public Class frmMain
         Dim LogString As String = ""
         Dim nowDT As String
         Dim aFil As System.IO.FileStream
-        Dim userP As String
+        Dim inFile As String
         Dim version(3) As UInt32
         Dim vStr As String
 
@@ -546,7 +546,7 @@ Public Class frmMain
         aFil.Write(ConvertStringToByteArray(LogString), 0, LogString.Length)
         aFil.Close()
         LogString = ""
-        userP = ofdSource.FileName
+        inFile = ofdSource.FileName
 
         AbortFlag = False
         ' The file dialogs can move the process current directory. Resetting it to the executable
@@ -555,7 +555,7 @@ Public Class frmMain
         'run physical
         ' A non-zero return means the engine did not start. The polling loop is skipped and only
         ' this line is logged.
-        rv = vcp_dvdx(userP, m_LayerBreak, DestinationPathFile, ThreadNum)
+        rv = vcp_dvdx(inFile, m_LayerBreak, DestinationPathFile, ThreadNum)
         If rv <> DVDX_OK Then
             FpbProgress.BarText = "Failed to start, return code is " & CStr(rv)
             LogString = LogString + "Failed to start, return code is " & CStr(rv) & vbCrLf
