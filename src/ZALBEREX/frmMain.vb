@@ -122,7 +122,7 @@ Public Class frmMain
                 BrowseDestinationToolStripMenuItem.Enabled = False
                 cmdGo.Enabled = False
                 Exit Sub
-            Case DVDX_CHECK_RESULT_DONGLE_ERROR
+            Case 16
                 Mbox.MBox(Me, "ISO Image File :-" & vbCrLf & GetFilenameFromPathFile(ofdSource.FileName) & vbCrLf & "Dongle Check Error." + vbCrLf + vbCrLf + "File will not be processed.", Mbox.mbStyle.mbExclamation, "CopyLock Message")
                 SourcePathFile = ""
                 ofdSource.FileName = ""
@@ -676,7 +676,7 @@ Public Class frmMain
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with Signature Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
                         FpbProgress.BarDividerColor = Color.FromArgb(&HB6, 0, 2)
-                    Case DVDX_RESULT_DONGLE_ERROR
+                    Case 16
                         FpbProgress.BarText = "Conversion process failed at " + CStr(lastP) + " %, with Dongle Error!"
                         LogString = LogString + "Conversion process failed at " + CStr(lastP) + " %, with dongle Error!" + vbCrLf
                         FpbProgress.BarForeColor = Color.FromArgb(&HFD, &H63, &H6E)
